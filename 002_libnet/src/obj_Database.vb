@@ -1717,7 +1717,7 @@ Public Class obj_Database
                 Exit Try
             End If
             'Check if the connection type is not nothing
-            If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Unknow Then Throw New Exception("ConnectionType=Unknow")
+            If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Unset Then Throw New Exception("ConnectionType=Unknow")
             'Check if the file is not nothing and it is possible to open a sql connection
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.File Then
                 If _Setup.File Is Nothing Then Throw New Exception("File=Nothing")
@@ -2022,8 +2022,8 @@ Public Class obj_Database
         Dim vConnString As String = Nothing
         Try
             'Check connection type
-            If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.Unknow Then Throw New Exception("ConnectionType=" & ivConnectionType.ToString)
-            If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unknow Then Throw New Exception("AuthenticationType=" & _Setup.AuthenticationType.ToString)
+            If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.Unset Then Throw New Exception("ConnectionType=" & ivConnectionType.ToString)
+            If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unset Then Throw New Exception("AuthenticationType=" & _Setup.AuthenticationType.ToString)
             'Compose connection string
             If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.File Then
                 If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows Then
@@ -2054,8 +2054,8 @@ Public Class obj_Database
         Dim vConnString As String = Nothing
         Try
             'Check connection type
-            If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.Unknow Then Throw New Exception("ConnectionType=" & ivConnectionType.ToString)
-            If ivAuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unknow Then Throw New Exception("AuthenticationType=" & ivAuthenticationType.ToString)
+            If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.Unset Then Throw New Exception("ConnectionType=" & ivConnectionType.ToString)
+            If ivAuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unset Then Throw New Exception("AuthenticationType=" & ivAuthenticationType.ToString)
             'Compose connection string
             If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.File Then
                 ' File mode attaches the file named by ivFile through AttachDbFilename, and

@@ -713,7 +713,7 @@ Public NotInheritable Class obj_License
                     item = New obj_License(True)
 
                     If Not TypeOf lvInputArray.Item(1) Is obj_AppInfo Then Exit Try
-                    item.AppInfo = New obj_AppInfo(ivArgs(1))
+                    item.AppInfo = New obj_AppInfo(DirectCast(lvInputArray.Item(1), obj_AppInfo))
                     If Not TypeOf lvInputArray.Item(2) Is obj_Dictionary Then Exit Try
                     item.Dictionary = ivArgs(2)
                     item.CryptoService = New obj_CryptoService(item.AppInfo.Id.ToString, item.AppInfo.Name)
