@@ -376,7 +376,7 @@ Public Class lib_Remote
             If ivLocalDirectory Is Nothing Then Throw New ArgumentException("ivLocalDirectory = Nothing")
 
             ' Check internet connection
-            If Not Await IsInternetAvailableAsync() Then Return eDownloadResult.NoConnection
+            If Not Await IsInternetAvailableAsync(My.Settings.InternetProbeServer) Then Return eDownloadResult.NoConnection
 
             ' Übergeordneten Ordner erstellen falls nicht vorhanden
             If Not ivLocalDirectory.Exists Then

@@ -27,7 +27,7 @@ Public NotInheritable Class obj_AppUpdates
             If ivAppInfo Is Nothing OrElse ivDictionary Is Nothing OrElse Not ivDictionary.IsValid Then Throw New Exception("Invalid input parameter.")
             _AppInfo = ivAppInfo
             Dim name As String = _AppInfo.Name.Replace(" ", "-")
-            _YakServer = New Uri($"https://yak.rhino3d.com/versions/{name.ToLower}")
+            _YakServer = New Uri($"{My.Settings.UpdateServer}{name.ToLower}")
             _Dictionary = ivDictionary
             ' Return skips the line below, so it only runs after a failed validation.
             Return
@@ -281,7 +281,7 @@ Public NotInheritable Class obj_AppUpdates
 
             ' if tmpUpdates is nothing, query the server (the file doesn't exists or the time has passed or the xml file is wrong)
             If tmpUpdates Is Nothing Then
-                If Not lib_Remote.IsInternetAvailableAsync("1.1.1.1").GetAwaiter().GetResult() Then
+                If Not lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer).GetAwaiter().GetResult() Then
                     _CheckUpdatesResult = eCheckUpdatesResult.NoConnection
                     Return False
                 End If

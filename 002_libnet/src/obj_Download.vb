@@ -54,7 +54,7 @@ Public Class obj_Download
             If _LocalDirectory Is Nothing Then Throw New Exception(String.Format("Argument '{0}'=Nothing", NameOf(_LocalDirectory)))
 
             ' Check Internet available
-            If Await lib_Remote.IsInternetAvailableAsync("1.1.1.1") = False Then
+            If Await lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer) = False Then
                 lvResult = lib_Remote.eDownloadResult.NoConnection
                 Exit Try
             End If

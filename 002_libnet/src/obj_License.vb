@@ -493,7 +493,7 @@ Public NotInheritable Class obj_License
     Friend Function UploadFileToServer(ivFileName As String, ivBase64Data As String) As Boolean
         Try
             ' Verificar internet antes de intentar
-            If Task.Run(Function() lib_Remote.IsInternetAvailableAsync("1.1.1.1")).GetAwaiter().GetResult() Then
+            If Task.Run(Function() lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer)).GetAwaiter().GetResult() Then
                 ' Email is empty when no license properties are loaded.
                 Dim lvCorreo As String = If(_Properties IsNot Nothing, _Properties.User, "")
                 Dim lvUrl As String = _AppInfo.ProductFiles().AbsoluteUri.TrimEnd("/"c) & "/action.php"
@@ -884,7 +884,7 @@ Public NotInheritable Class obj_License
                 ' Check Remote license and sync -------------------------------
                 LogEvent("Attempting to sync remote license...")
 
-                Dim lvHasInternet As Boolean = Await lib_Remote.IsInternetAvailableAsync("1.1.1.1")
+                Dim lvHasInternet As Boolean = Await lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer)
                 If lvHasInternet Then
                     Dim lvDownloadEvents As List(Of String) = Nothing
                     Dim DownloadResult As eDownloadLicenseResult = DownloadLicense(lvDownloadEvents)
@@ -946,7 +946,7 @@ Public NotInheritable Class obj_License
                 ' span as cSyncInterval_MinHours.
                 Case lvDaysOffline.TotalHours >= 24
                     ' Try to remote sync
-                    Dim lvHasInternet As Boolean = Await lib_Remote.IsInternetAvailableAsync("1.1.1.1")
+                    Dim lvHasInternet As Boolean = Await lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer)
                     If lvHasInternet Then
                         ' Sync to download 'Last Sync' from Server.
                         Dim lvEvents As List(Of String) = Nothing

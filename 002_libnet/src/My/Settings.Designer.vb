@@ -42,6 +42,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("1.1.1.1")>  _
+        Public ReadOnly Property InternetProbeServer() As String
+            Get
+                Return CType(Me("InternetProbeServer"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://yak.rhino3d.com/versions/")>  _
+        Public ReadOnly Property UpdateServer() As String
+            Get
+                Return CType(Me("UpdateServer"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
