@@ -95,7 +95,7 @@ Public Class obj_Database
             _Setup.Enabled = True
             _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.File
             _Setup.File = New FileInfo(ivDatabaseFile.FullName)
-            _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows
+            _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Server
             _Setup.User = ivUser
             _Setup.Password = ivPassword
         Catch ex As Exception
@@ -630,7 +630,7 @@ Public Class obj_Database
             If ivDataTable Is Nothing Then Throw New Exception("DataTable=Nothing")
             If ivDataTable.Columns Is Nothing OrElse ivDataTable.Columns.Count = 0 Then Throw New Exception("Columns=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -695,7 +695,7 @@ Public Class obj_Database
         Try
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -747,7 +747,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -794,7 +794,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivOldTableName) Then Throw New Exception("Table=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -843,7 +843,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the server connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -887,7 +887,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             If ivFileInf Is Nothing Then Throw New Exception("File=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -962,7 +962,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             If ivColumn Is Nothing Then Throw New Exception("DataColumn=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1009,7 +1009,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1064,7 +1064,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             If ivData Is Nothing OrElse ivData.Count = 0 Then Throw New Exception("DatabaseQuery=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1131,7 +1131,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             If ivData Is Nothing OrElse ivData.Count = 0 Then Throw New Exception("DatabaseQuery=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1224,7 +1224,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             If ivData Is Nothing OrElse ivData.Count = 0 Then Throw New Exception("DatabaseQuery=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1353,7 +1353,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1452,7 +1452,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivColumnToSort) Then Throw New Exception("Column=Nothing")
             If ivTopRecords <= 0 Then Throw New Exception("TopRecords<=0")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1510,7 +1510,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivColumnToSort) Then Throw New Exception("Column=Nothing")
             If ivBottomRecords <= 0 Then Throw New Exception("BottomRecords<=0")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1567,7 +1567,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1601,7 +1601,7 @@ Public Class obj_Database
         Return vReturnValue
     End Function
 
-    Public Function RowsCounterQuery(iovErrDescription As String, ivDatabaseName As String, ivTableName As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
+    Public Function RowsCounterQuery(ByRef iovErrDescription As String, ivDatabaseName As String, ivTableName As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
         iovErrDescription = Nothing
         Dim vConnection As SqlConnection = Nothing
         Dim vCommand As SqlCommand = Nothing
@@ -1610,7 +1610,7 @@ Public Class obj_Database
             If String.IsNullOrWhiteSpace(ivDatabaseName) Then Throw New Exception("Database=Nothing")
             If String.IsNullOrWhiteSpace(ivTableName) Then Throw New Exception("Table=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1638,7 +1638,7 @@ Public Class obj_Database
         Return vReturnValue
     End Function
 
-    Public Function RowsCounterQuery(iovErrDescription As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
+    Public Function RowsCounterQuery(ByRef iovErrDescription As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
         iovErrDescription = Nothing
         Dim vReturnValue As Integer = 0
         Try
@@ -1649,7 +1649,7 @@ Public Class obj_Database
         Return vReturnValue
     End Function
 
-    Public Function RowsDelete(iovErrDescription As String, ivDatabaseName As String, ivTableName As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
+    Public Function RowsDelete(ByRef iovErrDescription As String, ivDatabaseName As String, ivTableName As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
         iovErrDescription = Nothing
         Dim vConnection As SqlConnection = Nothing
         Dim vCommand As SqlCommand = Nothing
@@ -1661,7 +1661,7 @@ Public Class obj_Database
             ' table.
             If ivCriteria Is Nothing OrElse ivCriteria.Count = 0 Then Throw New Exception("DatabaseQuery=Nothing")
             'Get the database connection
-            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, Nothing, _Setup.User, _Setup.Password)
+            Dim vDatabaseConnection As String = DatabaseConnection(iovErrDescription, _Setup.ConnectionType, _Setup.AuthenticationType, _Setup.Server, ivDatabaseName, _Setup.File, _Setup.User, _Setup.Password)
             If Not String.IsNullOrWhiteSpace(iovErrDescription) Then Throw New Exception(iovErrDescription)
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
@@ -1690,7 +1690,7 @@ Public Class obj_Database
         Return vReturnValue
     End Function
 
-    Public Function RowsDelete(iovErrDescription As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
+    Public Function RowsDelete(ByRef iovErrDescription As String, ivCriteria As List(Of obj_DatabaseQuery)) As Integer
         iovErrDescription = Nothing
         Dim vReturnValue As Integer = 0
         Try
@@ -2023,10 +2023,10 @@ Public Class obj_Database
         Try
             'Check connection type
             If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.Unset Then Throw New Exception("ConnectionType=" & ivConnectionType.ToString)
-            If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unset Then Throw New Exception("AuthenticationType=" & _Setup.AuthenticationType.ToString)
+            If ivAuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Unset Then Throw New Exception("AuthenticationType=" & ivAuthenticationType.ToString)
             'Compose connection string
             If ivConnectionType = obj_DatabaseSetup.eDBConnectionType.File Then
-                If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows Then
+                If ivAuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows Then
                     ' File mode always targets the LocalDB instance (LocalDB)\MSSQLLocalDB and
                     ' ignores ivServer.
                     vConnString = "Data Source=(LocalDB)\MSSQLLocalDB;Integrated Security=True;Connect Timeout=30"
@@ -2037,7 +2037,7 @@ Public Class obj_Database
                 ' No Database key is added, so sessions start in the login's default database.
                 ' Calls that need a specific database use DatabaseConnection.
                 If String.IsNullOrWhiteSpace(ivServer) Then Throw New Exception("Server=Nothing")
-                If _Setup.AuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows Then
+                If ivAuthenticationType = obj_DatabaseSetup.eDBAuthenticationType.Windows Then
                     vConnString = "Server = " & ivServer & ";Integrated Security=True;Connect Timeout=30"
                 Else
                     vConnString = "Server=" & ivServer & ";User Id=" & ivUser & ";Password=" & ivPassword & ";Connect Timeout=30;TrustServerCertificate=True"

@@ -400,14 +400,14 @@ Public NotInheritable Class obj_DatabaseSetup
                                     item.Database = lvElement.Element("Database")?.Value.Trim
                                     If String.IsNullOrWhiteSpace(item.Database) Then Throw New Exception
                                     item.Table = lvElement.Element("Table")?.Value.Trim
-                                    If String.IsNullOrWhiteSpace(item.Database) Then Throw New Exception
+                                    If String.IsNullOrWhiteSpace(item.Table) Then Throw New Exception
                                 Case eDBConnectionType.Server
                                     item.Server = lvElement.Element("Server")?.Value.Trim
                                     If String.IsNullOrWhiteSpace(item.Server) Then Throw New Exception
                                     item.Database = lvElement.Element("Database")?.Value.Trim
                                     If String.IsNullOrWhiteSpace(item.Database) Then Throw New Exception
                                     item.Table = lvElement.Element("Table")?.Value.Trim
-                                    If String.IsNullOrWhiteSpace(item.Database) Then Throw New Exception
+                                    If String.IsNullOrWhiteSpace(item.Table) Then Throw New Exception
                             End Select
                             lvValue = lvElement.Element("AuthenticationType")?.Value.Trim
                             ' A missing AuthenticationType gives Nothing, which TryParse rejects.
