@@ -121,7 +121,7 @@ Public NotInheritable Class lib_BottomCurve
                 iovAxisLine = New Line(fromPoint, toPoint)
                 ' VectorAngle with a plane gives the counterclockwise angle from +X to the line in
                 ' world XY, from 0 to 2π. Turning by its negative lays the line on +X.
-                optangle = Vector3d.VectorAngle(Vector3d.XAxis, (New Line(fromPoint, toPoint)).Direction, Rhino.Geometry.Plane.WorldXY)
+                optangle = Vector3d.VectorAngle(Vector3d.XAxis, (New Line(fromPoint, toPoint)).Direction, Global.Rhino.Geometry.Plane.WorldXY)
                 transformObject = Transform.Rotation(-optangle, New Vector3d(0, 0, 1), Point3d.Origin)
                 bottomCurve.Transform(transformObject)
                 iovAxisLine.Transform(transformObject)
@@ -252,7 +252,7 @@ Public NotInheritable Class lib_BottomCurve
                points.Count <> 2 Then
                 ' On failure the turned working curve is added to the active document in coral,
                 ' leaving a visible object behind.
-                Rhino.RhinoDoc.ActiveDoc.Objects.AddCurve(footCrvNew, axisAttributes)
+                Global.Rhino.RhinoDoc.ActiveDoc.Objects.AddCurve(footCrvNew, axisAttributes)
                 Exit Try
             End If
 
@@ -422,7 +422,7 @@ Public NotInheritable Class lib_BottomCurve
             ' Clipped to its two outline crossings, then mapped back to the outline's plane.
             iovAxisLine = New Line(CType(footCrvInt(0), Point3d), CType(footCrvInt(1), Point3d))
             'transform back to the original plane
-            planeTransform = Transform.PlaneToPlane(worldPlane, Rhino.Geometry.Plane.WorldXY)
+            planeTransform = Transform.PlaneToPlane(worldPlane, Global.Rhino.Geometry.Plane.WorldXY)
             iovAxisLine.Transform(planeTransform)
 
             Return True
@@ -643,9 +643,9 @@ Public NotInheritable Class lib_BottomCurve
                 heelLine.Extend(ivExtend, ivExtend)
                 Return heelLine.ToNurbsCurve
             ElseIf footCrv.IsEllipse() = True Then
-                Dim heelellipse As Rhino.Geometry.Ellipse
+                Dim heelellipse As Global.Rhino.Geometry.Ellipse
                 Dim rotationplane As Plane
-                heelellipse = New Rhino.Geometry.Ellipse()
+                heelellipse = New Global.Rhino.Geometry.Ellipse()
                 footCrv.TryGetEllipse(heelellipse)
                 If heelellipse.IsValid = False Then Return Nothing
                 rotationplane = heelellipse.Plane
@@ -1334,7 +1334,7 @@ Public NotInheritable Class lib_BottomCurve
 
             'morph the crv only along z, so curvature in z direction is moved
             'first morph on original shape
-            Dim morphdefinition As Rhino.Geometry.Morphs.SporphSpaceMorph = New Rhino.Geometry.Morphs.SporphSpaceMorph(extrusion, lineAlter)
+            Dim morphdefinition As Global.Rhino.Geometry.Morphs.SporphSpaceMorph = New Global.Rhino.Geometry.Morphs.SporphSpaceMorph(extrusion, lineAlter)
             ' Morphing from the curved strip to the flat one carries the projected outline onto
             ' the flat strip.
             morphdefinition.PreserveStructure = False

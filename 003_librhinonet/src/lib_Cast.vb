@@ -72,7 +72,7 @@ Public NotInheritable Class lib_Cast
     Public Shared Function Brep(ByVal ivSrfList As List(Of Surface), ByVal ivToleranceMillimeters As Double) As Brep
         Try
             If ivSrfList IsNot Nothing Then
-                Dim brps As New List(Of Rhino.Geometry.Brep)
+                Dim brps As New List(Of Global.Rhino.Geometry.Brep)
 
                 Dim tmpBrp As Brep
 
@@ -80,7 +80,7 @@ Public NotInheritable Class lib_Cast
                 ' surfaces that did convert is returned.
                 For i% = 0 To ivSrfList.Count - 1
 
-                    tmpBrp = Rhino.Geometry.Brep.CreateFromSurface(ivSrfList(i%))
+                    tmpBrp = Global.Rhino.Geometry.Brep.CreateFromSurface(ivSrfList(i%))
 
                     ' One surface that cannot become a Brep discards the ones already
                     ' converted.
@@ -92,7 +92,7 @@ Public NotInheritable Class lib_Cast
 
                 ' The tolerance is passed through unchanged, so it must match what MergeBreps
                 ' expects for the document.
-                tmpBrp = Rhino.Geometry.Brep.MergeBreps(brps, ivToleranceMillimeters)
+                tmpBrp = Global.Rhino.Geometry.Brep.MergeBreps(brps, ivToleranceMillimeters)
 
                 ' If the merge returns Nothing, this call throws and the catch below turns it
                 ' into a Nothing result.
@@ -129,10 +129,10 @@ Public NotInheritable Class lib_Cast
         Return Nothing
     End Function
 
-    Public Shared Function Curve(ByVal ivRhObj As RhinoObject) As Rhino.Geometry.Curve
+    Public Shared Function Curve(ByVal ivRhObj As RhinoObject) As Global.Rhino.Geometry.Curve
         Try
             If ivRhObj IsNot Nothing Then
-                Dim crv As Rhino.Geometry.Curve = TryCast(ivRhObj.Geometry, Rhino.Geometry.Curve)
+                Dim crv As Global.Rhino.Geometry.Curve = TryCast(ivRhObj.Geometry, Global.Rhino.Geometry.Curve)
                 If crv IsNot Nothing Then Return crv.DuplicateCurve()
             End If
         Catch ex As Exception
@@ -141,10 +141,10 @@ Public NotInheritable Class lib_Cast
         Return Nothing
     End Function
 
-    Public Shared Function Curve(ByVal ivGeoObj As GeometryBase) As Rhino.Geometry.Curve
+    Public Shared Function Curve(ByVal ivGeoObj As GeometryBase) As Global.Rhino.Geometry.Curve
         Try
             If ivGeoObj IsNot Nothing Then
-                Dim crv As Rhino.Geometry.Curve = TryCast(ivGeoObj, Rhino.Geometry.Curve)
+                Dim crv As Global.Rhino.Geometry.Curve = TryCast(ivGeoObj, Global.Rhino.Geometry.Curve)
                 If crv IsNot Nothing Then Return crv.DuplicateCurve()
             End If
         Catch ex As Exception
@@ -156,10 +156,10 @@ Public NotInheritable Class lib_Cast
     ''' <summary>
     ''' Wraps the polyline in a PolylineCurve. Any exception from building it gives Nothing.
     ''' </summary>
-    Public Shared Function Curve(ByVal ivPolyline As Polyline) As Rhino.Geometry.Curve
+    Public Shared Function Curve(ByVal ivPolyline As Polyline) As Global.Rhino.Geometry.Curve
 
         Try
-            Dim pL As New Rhino.Geometry.PolylineCurve(ivPolyline)
+            Dim pL As New Global.Rhino.Geometry.PolylineCurve(ivPolyline)
             Return pL.DuplicateCurve()
 
         Catch ex As Exception
@@ -384,10 +384,10 @@ Public NotInheritable Class lib_Cast
     ''' Line is a structure, so Return Nothing here gives the default Line rather than a null
     ''' reference.
     ''' </summary>
-    Public Shared Function Line(ByVal ivRhObj As RhinoObject) As Rhino.Geometry.Line
+    Public Shared Function Line(ByVal ivRhObj As RhinoObject) As Global.Rhino.Geometry.Line
         Try
             If ivRhObj IsNot Nothing Then
-                Dim crv As Rhino.Geometry.Curve = TryCast(ivRhObj.Geometry, Rhino.Geometry.Curve)
+                Dim crv As Global.Rhino.Geometry.Curve = TryCast(ivRhObj.Geometry, Global.Rhino.Geometry.Curve)
 
                 ' Closed curves are rejected first, because a closed polyline repeats its
                 ' start point and can never describe one segment.
@@ -400,7 +400,7 @@ Public NotInheritable Class lib_Cast
                 ' polyline gives Nothing.
                 If Not crv.TryGetPolyline(pln) OrElse pln.Count <> 2 Then Return Nothing
 
-                Return New Rhino.Geometry.Line(pln(0), pln(1))
+                Return New Global.Rhino.Geometry.Line(pln(0), pln(1))
             End If
         Catch ex As Exception
 

@@ -74,7 +74,7 @@ Public NotInheritable Class lib_Curve
             If ivCrv Is Nothing Then Throw New Exception() With {.Source = "ivLine"}
             If Not ivCrv.IsValid Then Throw New Exception() With {.Source = "ivLine"}
             If Not ivPoint.IsValid Then Throw New Exception() With {.Source = "ivPoint"}
-            If ivAxis = eAxisDirection.None Then Throw New Exception() With {.Source = "ivAxis"}
+            If ivAxis = eAxisDirection.Unset Then Throw New Exception() With {.Source = "ivAxis"}
 
             Dim markerPoint As Global.Rhino.Geometry.Point3d
             Dim hits As New List(Of Global.Rhino.Geometry.Point3d)

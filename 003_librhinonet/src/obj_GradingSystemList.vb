@@ -1,5 +1,4 @@
 Imports rhinocommon = Rhino.Geometry
-Imports rhino = Rhino
 Imports [lib].net
 
 

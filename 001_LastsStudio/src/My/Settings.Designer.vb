@@ -43,6 +43,39 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8181/")> _
+        Public ReadOnly Property Website() As String
+            Get
+                Return CType(Me("Website"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")> _
+        Public Property UserAgreementAccepted() As Boolean
+            Get
+                Return CType(Me("UserAgreementAccepted"), Boolean)
+            End Get
+            Set(value As Boolean)
+                Me("UserAgreementAccepted") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("7")> _
+        Public Property UpdateCheckDays() As Integer
+            Get
+                Return CType(Me("UpdateCheckDays"), Integer)
+            End Get
+            Set(value As Integer)
+                Me("UpdateCheckDays") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
