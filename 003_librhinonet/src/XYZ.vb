@@ -230,7 +230,7 @@ Public NotInheritable Class XYZ
     End Function
     Public Function DistanceTo(item As Point3d) As Double
         Try
-            If item = Nothing OrElse item.IsValid = False Then Throw New Exception
+            If item.IsValid = False Then Throw New Exception
             Dim meP As Point3d = Point3d()
             If meP.IsValid = False Then Throw New Exception
             Return meP.DistanceTo(item)

@@ -188,7 +188,7 @@ Err_Exit:
       Dim vBool As Boolean = RhinoApp.RunScript("!-_CPlane _World _Top", False)
       If Not vBool Then GoTo Err_Exit
       'Top View is better, because if the deformation is accurate, HT-03 axial plane will work better.
-      RhinoApp.RunScript("!-_CageEdit " & vDeformation &
+      vBool = RhinoApp.RunScript("!-_CageEdit " & vDeformation &
                                           "_Rectangle " & vMin & " " & vMax &
                                           " _UPointCount=" & vUCount & " _VPointCount=" & vVCount &
                                           " _UDegree=" & vUDegree & " _VDegree=" & vVDegree &
@@ -299,7 +299,7 @@ Err_Exit:
       Dim vBool As Boolean = RhinoApp.RunScript("!-_CPlane _World _Top", False)
       If Not vBool Then GoTo Err_Exit
       'Top View is better, because if the deformation is accurate, HT-03 axial plane will work better.
-      RhinoApp.RunScript("!-_CageEdit " & vDeformation &
+      vBool = RhinoApp.RunScript("!-_CageEdit " & vDeformation &
                          "_BoundingBox _World " &
                                           " _XPointCount=" & vXCount & " _YPointCount=" & vYCount &
                                           " _ZPointCount=" & vZCount &

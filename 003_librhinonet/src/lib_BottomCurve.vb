@@ -1042,7 +1042,7 @@ Public NotInheritable Class lib_BottomCurve
             If IsNothing(extrusion) = True Then Return Nothing
 
             splitFootCrv = Nothing
-            splitFootCrv = footCrv.Split(extrusion, ivToleranceMillimeters, ivToleranceAngleDegrees)
+            splitFootCrv = footCrv.Split(extrusion, ivToleranceMillimeters, RhinoMath.ToRadians(ivToleranceAngleDegrees))
             ' Anything but exactly two pieces fails.
             If IsNothing(splitFootCrv) = True OrElse
                splitFootCrv.Length <> 2 Then

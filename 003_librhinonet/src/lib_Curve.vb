@@ -385,7 +385,7 @@ Public NotInheritable Class lib_Curve
             ' Point on the curve's plane: a circle around ivPoint whose radius is the diagonal of
             ' a box holding both the point and the curve lies outside the whole curve. The curve
             ' point closest to that circle is therefore the curve point farthest from ivPoint.
-            If crvPlane.IsValid AndAlso crvPlane.DistanceTo(ivPoint) <= ivToleranceMillimeters Then
+            If crvPlane.IsValid AndAlso Math.Abs(crvPlane.DistanceTo(ivPoint)) <= ivToleranceMillimeters Then
                 Dim bB As Global.Rhino.Geometry.BoundingBox = ivCurve.GetBoundingBox(True)
                 If Not bB.IsValid Then Throw New Exception() With {.Source = "BoundingBox"}
                 ' Each pass grows the box by its own diagonal on every side, so the loop ends for

@@ -68,7 +68,7 @@ Public NotInheritable Class lib_Geometry
 
           If oPlane.IsValid Then
             'Ensure the point is in the plane.
-            If oPlane.DistanceTo(ivPoint) <= ivToleranceMillimeters Then
+            If Math.Abs(oPlane.DistanceTo(ivPoint)) <= ivToleranceMillimeters Then
 
               Dim oBox = ivCurve.GetBoundingBox(True)
               If oBox.IsValid Then
@@ -155,9 +155,9 @@ Public NotInheritable Class lib_Geometry
           Dim boxBoth = New BoundingBox(boxA.Min, boxA.Max)
           boxBoth.Union(boxB)
 
-          'Set default Line to A Vertice perpendicularish to B Vertice
+          'Start from a zero-length line at B's first vertex (a line between the first vertices could outlast every deviation)
 
-          Dim lineC As New Line(ivMeshA.Vertices(0), ivMeshB.Vertices(0))
+          Dim lineC As New Line(ivMeshB.Vertices(0), ivMeshB.Vertices(0))
 
 
           For i As Integer = 0 To ivMeshB.Vertices.Count - 1
@@ -166,15 +166,8 @@ Public NotInheritable Class lib_Geometry
             Dim Pc As Point3d
             ivMeshA.ClosestPoint(ivMeshB.Vertices(i), Pc, 0)
 
-            Dim nsph = New Sphere(Pc, boxBoth.Diagonal.Length).ToNurbsSurface
-
-            Dim ups As Double, vps As Double
-            ' One failed projection makes the whole result Unset rather than skipping that vertex.
-            If Not nsph.ClosestPoint(Pc, ups, vps) Then Return Line.Unset
-
-            Dim pntCP As Point3d = nsph.PointAt(ups, vps)
-            'Closest point on mesh A
-            Dim pntA As Point3d = ivMeshA.ClosestPoint(pntCP)
+            'Closest point on mesh A (a sphere around Pc and its closest point to Pc, its own centre, gave an arbitrary point far from it)
+            Dim pntA As Point3d = Pc
 
             ' Keeps the longest pair found, running from mesh A to the vertex of B.
             If ivMeshB.Vertices.Item(i).DistanceTo(pntA) > lineC.Length Then

@@ -308,7 +308,7 @@ Public NotInheritable Class lib_Layers
 
                 If optSubLayers = True AndAlso collection IsNot Nothing Then
                     For Each subitem In collection
-                        Dim fn = FindName(ivLayerName, item, optSubLayers)
+                        Dim fn = FindName(ivLayerName, subitem, optSubLayers)
                         If fn IsNot Nothing Then Return fn
                     Next
                 End If

@@ -267,7 +267,7 @@ Public Class obj_GradingIO
     ''' <summary>
     ''' Returns Nothing when the element cannot be built.
     ''' </summary>
-    Friend Function ToXML(ivDecimalResolution As Integer) As String
+    Public Function ToXML(ivDecimalResolution As Integer) As String
         Try
             Dim lvNode As XElement = ToXElement(ivDecimalResolution)
             Return lvNode?.ToString
@@ -275,7 +275,7 @@ Public Class obj_GradingIO
             Return Nothing
         End Try
     End Function
-    Friend Function ToXElement(ivDecimalResolution As Integer) As XElement
+    Public Function ToXElement(ivDecimalResolution As Integer) As XElement
         Try
             Dim lvRoot As XElement = New XElement(Me.GetType.Name)
 

@@ -269,7 +269,7 @@ Rename:
 #Region "Import/Export function"
 
 #Region "ParseXML from String"
-  Friend Shared Function ParseXML(ivNode As System.Xml.Linq.XElement,
+  Public Shared Function ParseXML(ivNode As System.Xml.Linq.XElement,
                                   ByRef item As obj_GradingSystemList) As Boolean
     Try
 
@@ -312,7 +312,7 @@ Rename:
     Return False
   End Function
 
-  Friend Shared Function ParseXML(ivXMLContent As String, ByRef item As obj_GradingSystemList) As Boolean
+  Public Shared Function ParseXML(ivXMLContent As String, ByRef item As obj_GradingSystemList) As Boolean
     Try
       If String.IsNullOrWhiteSpace(ivXMLContent) = False Then
         Return obj_GradingSystemList.ParseXML(System.Xml.Linq.XElement.Parse(ivXMLContent), item)

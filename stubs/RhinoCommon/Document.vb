@@ -224,6 +224,15 @@ Namespace Rhino.DocObjects
             End Get
         End Property
         Public Property Attributes As ObjectAttributes
+        ''' <summary>The object's name is its attributes' name, as in Rhino.</summary>
+        Public Overrides Property Name As String
+            Get
+                Return Attributes?.Name
+            End Get
+            Set(value As String)
+                If Attributes IsNot Nothing Then Attributes.Name = value
+            End Set
+        End Property
         Public ReadOnly Property Document As RhinoDoc
             Get
                 Return _doc
@@ -487,6 +496,11 @@ Namespace Rhino.DocObjects.Tables
         End Function
         Public Function FindGeometry(id As Guid) As GeometryBase
             Return FindId(id)?.Geometry
+        End Function
+        Public Function ModifyAttributes(obj As RhinoObject, newAttributes As ObjectAttributes, quiet As Boolean) As Boolean
+            If obj Is Nothing OrElse Not _list.Contains(obj) Then Return False
+            obj.Attributes = newAttributes.Duplicate()
+            Return True
         End Function
         ''' <summary>Replaces an object's geometry, keeping its id and attributes.</summary>
         Public Function Replace(objectId As Guid, geometry As GeometryBase) As Boolean

@@ -493,7 +493,7 @@ Namespace Rhino.Input.Custom
         Public Function [Get]() As GetResult
             Return GetMultiple(1, 1)
         End Function
-        ''' <summary>Picks objects from ids, "all" or "selected" until Enter, the maximum (0 = no maximum) or the end of the queue.</summary>
+        ''' <summary>Picks objects from ids, names, "all" or "selected" until Enter, the maximum (0 = no maximum) or the end of the queue.</summary>
         Public Function GetMultiple(minimumNumber As Integer, maximumNumber As Integer) As GetResult
             _picked.Clear()
             Dim doc = RhinoDoc.ActiveDoc
@@ -516,7 +516,9 @@ Namespace Rhino.Input.Custom
                                        ElseIf t.StartsWith("sel", StringComparison.OrdinalIgnoreCase) Then
                                            found = doc.Objects.GetSelectedObjects(False, False)
                                        Else
-                                           Return GetResult.NoResult
+                                           ' The host stand-in also picks objects by their name.
+                                           found = doc.Objects.Where(Function(o) String.Equals(o.Attributes.Name, t, StringComparison.OrdinalIgnoreCase)).ToList
+                                           If Not found.Any Then Return GetResult.NoResult
                                        End If
                                        For Each o In found
                                            If Accepts(o) Then Pick(o)

@@ -147,8 +147,12 @@ Namespace Rhino.Geometry
         End Sub
 
         Public Overrides Function Transform(xform As Transform) As Boolean
+            Dim old = _sampling
             Changed()
-            Return TransformCore(xform)
+            If Not TransformCore(xform) Then Return False
+            ' a motion or projection moves the sample with the curve (no stretch, so it stays dense)
+            If old IsNot Nothing AndAlso GeoAlgo.NoStretch(xform) Then _sampling = New CurveSampling(old.Pts.Select(Function(p) xform * p).ToList(), old.Ts.ToList())
+            Return True
         End Function
         Public Function Reverse() As Boolean
             Changed()
@@ -160,8 +164,37 @@ Namespace Rhino.Geometry
                 Return d.IsValid AndAlso d.T0 < d.T1 AndAlso S.Pts.All(Function(p) p.IsValid)
             End Get
         End Property
+        ''' <summary>Box of the samples, each extreme moved to the vertex of a parabola through its neighbours on the exact curve.</summary>
         Friend Overrides Function ComputeBoundingBox() As BoundingBox
-            Return New BoundingBox(S.Pts)
+            Dim p = S.Pts, n = p.Length
+            Dim b As New BoundingBox(p)
+            If n < 3 OrElse TypeOf Me Is LineCurve OrElse TypeOf Me Is PolylineCurve Then Return b
+            Dim closed = p(0).DistanceTo(p(n - 1)) <= 0.000000001 * Math.Max(1.0, b.Diagonal.Length), len = Domain.Length
+            Dim ext(5) As Integer   ' index of min X, max X, min Y, max Y, min Z, max Z
+            For i = 1 To n - 1
+                If p(i).X < p(ext(0)).X Then ext(0) = i
+                If p(i).X > p(ext(1)).X Then ext(1) = i
+                If p(i).Y < p(ext(2)).Y Then ext(2) = i
+                If p(i).Y > p(ext(3)).Y Then ext(3) = i
+                If p(i).Z < p(ext(4)).Z Then ext(4) = i
+                If p(i).Z > p(ext(5)).Z Then ext(5) = i
+            Next
+            For e = 0 To 5
+                Dim i = ext(e), i0 = i - 1, i2 = i + 1, x0, x2 As Double
+                If i = 0 OrElse i = n - 1 Then
+                    If Not closed Then Continue For
+                    i = 0 : i0 = n - 2 : i2 = 1 : x0 = S.Ts(n - 2) - len : x2 = S.Ts(1)
+                Else
+                    x0 = S.Ts(i0) : x2 = S.Ts(i2)
+                End If
+                Dim c = e \ 2
+                Dim x1 = S.Ts(i), y0 = GeoAlgo.Coord(p(i0), c), y1 = GeoAlgo.Coord(p(i), c), y2 = GeoAlgo.Coord(p(i2), c)
+                Dim den = (x1 - x0) * (y1 - y2) - (x1 - x2) * (y1 - y0)
+                If den = 0 Then Continue For
+                Dim t = Math.Max(x0, Math.Min(x2, x1 - 0.5 * ((x1 - x0) ^ 2 * (y1 - y2) - (x1 - x2) ^ 2 * (y1 - y0)) / den))
+                b.Union(PointAt(If(t < Domain.T0, t + len, t)))
+            Next
+            Return b
         End Function
 
         Public Function DuplicateCurve() As Curve
@@ -315,12 +348,12 @@ Namespace Rhino.Geometry
             Dim ia, ib As Integer, fa, fb As Double
             Dim d = GeoAlgo.ClosestSegments(S.Pts, otherCurve.S.Pts, ia, fa, ib, fb)
             If d = Double.MaxValue Then Return False
-            Dim ta = S.ParamOf(ia, fa), tb = otherCurve.S.ParamOf(ib, fb)
-            ' alternate refinement of the two exact curves
-            For k = 1 To 4
-                ClosestPoint(otherCurve.PointAt(tb), ta)
-                otherCurve.ClosestPoint(PointAt(ta), tb)
-            Next
+            Dim ta = S.ParamOf(ia, fa), tb As Double
+            ta = RefineGap(Function(p)
+                               otherCurve.ClosestPoint(p, tb)
+                               Return otherCurve.PointAt(tb)
+                           End Function, ta)
+            otherCurve.ClosestPoint(PointAt(ta), tb)
             pointOnThisCurve = PointAt(ta) : pointOnOtherCurve = otherCurve.PointAt(tb)
             Return True
         End Function
@@ -345,12 +378,35 @@ Namespace Rhino.Geometry
                 Else
                     Dim m = GeoAlgo.MeshOf(g)
                     If m IsNot Nothing Then ok = GeoAlgo.CurveMeshClosest(Me, m, pc, po)
+                    Dim brep = If(TryCast(g, Brep), TryCast(g, Surface)?.ToBrep())
+                    If ok AndAlso brep IsNot Nothing Then
+                        Dim t As Double
+                        ClosestPoint(pc, t)
+                        t = RefineGap(AddressOf brep.ClosestPoint, t)
+                        pc = PointAt(t) : po = brep.ClosestPoint(pc)
+                    End If
                 End If
                 If ok AndAlso pc.DistanceTo(po) < best Then
                     best = pc.DistanceTo(po) : pointOnCurve = pc : pointOnObject = po : whichGeometry = i : found = True
                 End If
             Next
             Return found
+        End Function
+        ''' <summary>Golden-section search near t of the distance from this exact curve to a target given by its closest-point function.</summary>
+        Private Function RefineGap(target As Func(Of Point3d, Point3d), t As Double) As Double
+            Dim gap = Function(x As Double) PointAt(x).DistanceTo(target(PointAt(x)))
+            Dim i = S.Segment(t)
+            Dim a = S.Ts(Math.Max(0, i - 1)), b = S.Ts(Math.Min(S.Ts.Length - 1, i + 2))
+            Dim g = (Math.Sqrt(5) - 1) / 2
+            Dim c = b - g * (b - a), e = a + g * (b - a), fc = gap(c), fe = gap(e)
+            For k = 1 To 60
+                If fc < fe Then
+                    b = e : e = c : fe = fc : c = b - g * (b - a) : fc = gap(c)
+                Else
+                    a = c : c = e : fc = fe : e = a + g * (b - a) : fe = gap(e)
+                End If
+            Next
+            Return If(gap(0.5 * (a + b)) < gap(t), 0.5 * (a + b), t)
         End Function
         Public Shared Function GetDistancesBetweenCurves(curveA As Curve, curveB As Curve, tolerance As Double, ByRef maxDistance As Double, ByRef maxDistanceParameterA As Double, ByRef maxDistanceParameterB As Double, ByRef minDistance As Double, ByRef minDistanceParameterA As Double, ByRef minDistanceParameterB As Double) As Boolean
             If curveA Is Nothing OrElse curveB Is Nothing Then Return False
@@ -452,7 +508,8 @@ Namespace Rhino.Geometry
             Return TryGetCircle(circle, RhinoMath.ZeroTolerance)
         End Function
         Public Function TryGetCircle(ByRef circle As Circle, tolerance As Double) As Boolean
-            If Not IsClosed Then Return False
+            ' A polygon's corners may lie on a circle; it is no circle.
+            If Not IsClosed OrElse IsPolyline() Then Return False
             Dim c As Circle
             If Not Circle.TryFitCircleToPoints(S.Pts, c) Then Return False
             Dim tol = Math.Max(tolerance, 0.000000001 * c.Radius)
@@ -678,7 +735,7 @@ Namespace Rhino.Geometry
             For i = 0 To n
                 Dim p = curve.PointAt(curve.S.ParamAt(curve.S.Length * i / n))
                 Dim hit As Point3d
-                If GeoAlgo.RayMeshNearest(m, p, direction, hit) Then
+                If GeoAlgo.RayMeshNearest(m, p, direction, hit) OrElse GeoAlgo.RayMeshNear(m, p, direction, tolerance, hit) Then
                     If cur Is Nothing Then cur = New List(Of Point3d) : runs.Add(cur)
                     cur.Add(hit)
                 Else

@@ -132,6 +132,17 @@ Namespace Rhino.Geometry.Intersect
                     curveA.ClosestPoint(curveB.PointAt(nb), na)
                     If curveA.PointAt(na).DistanceTo(curveB.PointAt(nb)) <= curveA.PointAt(ta).DistanceTo(curveB.PointAt(tb)) Then ta = na : tb = nb
                 Next
+                ' Newton steps to the closest points of the two tangent lines: the projections above crawl where the curves cross at a small angle.
+                For k = 1 To 20
+                    Dim xA = curveA.PointAt(ta), xB = curveB.PointAt(tb)
+                    Dim hA = curveA.Domain.Length * 0.000001, hB = curveB.Domain.Length * 0.000001
+                    Dim dA = (curveA.PointAt(ta + hA) - curveA.PointAt(ta - hA)) / (2 * hA), dB = (curveB.PointAt(tb + hB) - curveB.PointAt(tb - hB)) / (2 * hB)
+                    Dim r = xA - xB, a = dA * dA, b = dA * dB, e = dB * dB, c = dA * r, f = dB * r, den = a * e - b * b
+                    If den <= 0.000000000001 * a * e Then Exit For
+                    Dim na = Math.Max(curveA.Domain.Min, Math.Min(curveA.Domain.Max, ta + (b * f - c * e) / den)), nb = Math.Max(curveB.Domain.Min, Math.Min(curveB.Domain.Max, tb + (a * f - b * c) / den))
+                    If curveA.PointAt(na).DistanceTo(curveB.PointAt(nb)) >= xA.DistanceTo(xB) Then Exit For
+                    ta = na : tb = nb
+                Next
                 Dim p = curveA.PointAt(ta)
                 If kept.Any(Function(q) curveA.PointAt(q.Item1).DistanceTo(p) <= tol) Then Continue For
                 kept.Add(Tuple.Create(ta, tb))
@@ -370,6 +381,14 @@ Namespace Rhino.Geometry
     End Class
 
     Friend NotInheritable Class GeoAlgo
+        ''' <summary>Affine and no longer along any axis: rotations, translations, projections.</summary>
+        Friend Shared Function NoStretch(x As Transform) As Boolean
+            If x(3, 0) <> 0 OrElse x(3, 1) <> 0 OrElse x(3, 2) <> 0 OrElse x(3, 3) <> 1 Then Return False
+            Return Enumerable.Range(0, 3).All(Function(j) New Vector3d(x(0, j), x(1, j), x(2, j)).Length <= 1.000000001)
+        End Function
+        Friend Shared Function Coord(p As Point3d, axis As Integer) As Double
+            Return If(axis = 0, p.X, If(axis = 1, p.Y, p.Z))
+        End Function
         Friend Shared Function Unit(v As Vector3d) As Vector3d
             v.Unitize()
             Return v
@@ -515,6 +534,16 @@ Namespace Rhino.Geometry
             Dim best = hits.OrderBy(Function(h) Math.Abs(h.Item1 - 0.5)).First()
             hit = a + best.Item1 * (b - a)
             Return True
+        End Function
+        ''' <summary>A hit of a ray moved sideways by the tolerance, for points on the mesh's edge.</summary>
+        Friend Shared Function RayMeshNear(m As Mesh, p As Point3d, dir As Vector3d, tol As Double, ByRef hit As Point3d) As Boolean
+            Dim e1 As Vector3d
+            If tol <= 0 OrElse Not e1.PerpendicularTo(dir) OrElse Not e1.Unitize() Then Return False
+            Dim e2 = Unit(Vector3d.CrossProduct(dir, e1))
+            For k = 0 To 7
+                If RayMeshNearest(m, p + tol * (Math.Cos(k * Math.PI / 4) * e1 + Math.Sin(k * Math.PI / 4) * e2), dir, hit) Then Return True
+            Next
+            Return False
         End Function
         Friend Shared Function TrianglePlane(a As Point3d, b As Point3d, c As Point3d, pl As Plane) As Tuple(Of Point3d, Point3d)
             Dim pts() As Point3d = {a, b, c}

@@ -74,11 +74,25 @@ Namespace Rhino.Geometry
             Next
             Return k
         End Function
-        ''' <summary>Clamped uniform NURBS through the given control points.</summary>
+        ''' <summary>Clamped uniform NURBS on the given control points; periodic: the closed smooth curve on
+        ''' them (wrapped points and uniform knots), stored clamped at its seam.</summary>
         Public Shared Function Create(periodic As Boolean, degree As Integer, points As IEnumerable(Of Point3d)) As NurbsCurve
             Dim pts = points.ToArray()
             If pts.Length < 2 Then Return Nothing
             Dim p = Math.Max(1, Math.Min(degree, pts.Length - 1))
+            If periodic AndAlso pts.Length > 2 Then
+                Dim n = pts.Length, q = pts.Concat(pts.Take(p)).ToArray()
+                Dim c As New NurbsCurve(p, q, Enumerable.Repeat(1.0, q.Length).ToArray(), Enumerable.Range(0, n + 2 * p + 1).Select(Function(i) CDbl(i - p)).ToArray())
+                For Each u In {0.0, CDbl(n)}
+                    While c.Multiplicity(u) < p
+                        c.InsertKnot(u)
+                    End While
+                Next
+                ' the seam point is the control point before the first 0 knot; the end one before the last n knot
+                Dim r0 = Array.IndexOf(c._k, 0.0), e = Array.LastIndexOf(c._k, CDbl(n))
+                Return New NurbsCurve(p, c._p.Skip(r0 - 1).Take(e - p - r0 + 2).ToArray(), c._w.Skip(r0 - 1).Take(e - p - r0 + 2).ToArray(),
+                                      {0.0}.Concat(c._k.Skip(r0).Take(e - r0 + 1)).Concat({CDbl(n)}).ToArray())
+            End If
             Dim w = Enumerable.Repeat(1.0, pts.Length).ToArray()
             Return New NurbsCurve(p, pts, w, UniformKnots(pts.Length, p, 0, pts.Length - p))
         End Function

@@ -408,6 +408,31 @@ Namespace Rhino.Geometry
             If brep Is Nothing Then Return Nothing
             Return {brep.GetMesh()}
         End Function
+        ''' <summary>One mesh of the meshes without the faces whose centre lies inside another of them: the union of closed meshes, to within the faces that cross.</summary>
+        Public Shared Function CreateBooleanUnion(meshes As IEnumerable(Of Mesh)) As Mesh()
+            Dim list = meshes.Where(Function(m) m IsNot Nothing).ToList()
+            Dim r As New Mesh()
+            For Each m In list
+                Dim map As New Dictionary(Of Integer, Integer)
+                Dim index = Function(i As Integer)
+                                If Not map.ContainsKey(i) Then map(i) = r._v.Count : r._v.Add(m._v(i))
+                                Return map(i)
+                            End Function
+                For Each f In m._f
+                    Dim c = New Point3d((New Vector3d(m._v(f.A)) + New Vector3d(m._v(f.B)) + New Vector3d(m._v(f.C)) + If(f.IsQuad, New Vector3d(m._v(f.D)), Vector3d.Zero)) / If(f.IsQuad, 4, 3))
+                    If list.Any(Function(x) x IsNot m AndAlso x.IsPointInside(c)) Then Continue For
+                    r._f.Add(New MeshFace(index(f.A), index(f.B), index(f.C), index(f.D)))
+                Next
+            Next
+            r.Touch()
+            Return If(r._f.Count = 0, New Mesh() {}, {r})
+        End Function
+        ''' <summary>Ray parity: an odd number of crossings of a skew ray from the point.</summary>
+        Friend Function IsPointInside(point As Point3d) As Boolean
+            Dim far = point + New Vector3d(0.5773, 0.5779, 0.5767) * (ComputeBoundingBox().Diagonal.Length + point.DistanceTo(ComputeBoundingBox().Center) + 1)
+            Dim ts = Tree.SegmentHits(point, far).Select(Function(h) h.Item1).OrderBy(Function(t) t).ToList()
+            Return ts.Where(Function(t, i) i = 0 OrElse t - ts(i - 1) > 0.000000001).Count() Mod 2 = 1
+        End Function
     End Class
 #End Region
 
@@ -572,6 +597,15 @@ Namespace Rhino.Geometry
         Friend Sub New(uDegree As Integer, vDegree As Integer, pts(,) As Point3d, w(,) As Double, ku() As Double, kv() As Double)
             _pu = uDegree : _pv = vDegree : _p = pts : _w = w : _ku = ku : _kv = kv
         End Sub
+        ''' <summary>Ruled between two curves: straight lines join points at equal normalised lengths.</summary>
+        Public Shared Function CreateRuledSurface(curveA As Curve, curveB As Curve) As NurbsSurface
+            Dim n = 64
+            Dim pts As New List(Of Point3d)
+            For i = 0 To n
+                pts.Add(curveA.PointAtNormalizedLength(i / n)) : pts.Add(curveB.PointAtNormalizedLength(i / n))
+            Next
+            Return CreateFromPoints(pts, n + 1, 2, 1, 1)
+        End Function
         ''' <summary>Clamped uniform surface on a grid of control points (u index varies slowest).</summary>
         Public Shared Function CreateFromPoints(points As IEnumerable(Of Point3d), uCount As Integer, vCount As Integer, uDegree As Integer, vDegree As Integer) As NurbsSurface
             Dim pts = points.ToArray()
@@ -825,6 +859,18 @@ Namespace Rhino.Geometry
                 b._faces.Add(New BrepFace(New NurbsSurface(1, 1, g, w, {0, 0, 1, 1}, {0, 0, 1, 1})))
             Next
             Return b
+        End Function
+        ''' <summary>One brep of the faces of the breps whose centre lies inside none of the others (see Mesh.CreateBooleanUnion).</summary>
+        Public Shared Function CreateBooleanUnion(breps As IEnumerable(Of Brep), tolerance As Double) As Brep()
+            Dim list = breps.Where(Function(x) x IsNot Nothing).ToList()
+            Dim b As New Brep()
+            For Each x In list
+                For Each f In x.DuplicateBrep()._faces
+                    Dim c = f.PointAt(f.Domain(0).Mid, f.Domain(1).Mid)
+                    If Not list.Any(Function(y) y IsNot x AndAlso y.GetMesh().IsPointInside(c)) Then b._faces.Add(f)
+                Next
+            Next
+            Return If(b._faces.Count = 0, New Brep() {}, {b})
         End Function
         Public Shared Function MergeBreps(brepsToMerge As IEnumerable(Of Brep), tolerance As Double) As Brep
             If brepsToMerge Is Nothing Then Return Nothing
