@@ -200,17 +200,17 @@ Public Class lib_Graphics
             If dR < 0 Then
                 fR = CInt(R1 - dR)
             Else
-                fR = CInt(R1 + dR)
+                fR = CInt(R1 - dR)
             End If
             If dG < 0 Then
                 fG = CInt(G1 - dG)
             Else
-                fG = CInt(G1 + dG)
+                fG = CInt(G1 - dG)
             End If
             If dB < 0 Then
                 fB = CInt(B1 - dB)
             Else
-                fB = CInt(B1 + dB)
+                fB = CInt(B1 - dB)
             End If
 
             Return Color.FromArgb(ivColor1.A, fR, fG, fB)

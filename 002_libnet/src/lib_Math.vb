@@ -518,7 +518,7 @@ Public NotInheritable Class lib_Math
 
             If Not lib_Math.DoubleIsValid(ivStartValue) Then Exit Try
             If Not lib_Math.DoubleIsValid(ivCAGR) Then Exit Try
-            If Not lib_Math.DoubleIsValid(ivStartValue) Then Exit Try
+            If Not lib_Math.DoubleIsValid(ivEndValue) Then Exit Try
 
             Dim lCAGR As Double = ivCAGR / 100
             ' A rate of 0 divides by ln(1) = 0, which gives infinity or NaN rather than an

@@ -116,7 +116,7 @@ Public NotInheritable Class lib_Parse
 		Return False
 	End Function
 
-	Public Shared Function SingleTryParse(ByVal input As String, ByVal result As Single) As Boolean
+	Public Shared Function SingleTryParse(ByVal input As String, ByRef result As Single) As Boolean
 		Try
 			input = input?.Trim(lib_Utils.LineChars)
 			If String.IsNullOrWhiteSpace(input) Then Throw New ArgumentNullException(NameOf(input))

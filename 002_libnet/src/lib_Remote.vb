@@ -128,7 +128,7 @@ Public Class lib_Remote
             If optNTPServers Is Nothing OrElse optNTPServers.Count = 0 Then
                 ' A missing or empty list falls back to these public pools, tried in this
                 ' order.
-                optNTPServers = New List(Of String) From {"pool.ntp.org", "time.google.com", "time.windows.com"}
+                optNTPServers = My.Settings.NtpServers.Split(";"c).ToList
             End If
 
             ' Buffer (48 Bytes) (siehe https://en.wikipedia.org/wiki/Network_Time_Protocol)
@@ -145,7 +145,7 @@ Public Class lib_Remote
                                 ' Port 123 is the standard NTP port. Only IPv4 addresses are
                                 ' tried, and the first address that answers supplies the
                                 ' result.
-                                Dim saEndPoint As New IPEndPoint(ip, 123)
+                                Dim saEndPoint As New IPEndPoint(ip, My.Settings.NtpPort)
 
                                 Using socket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                                     socket.Connect(saEndPoint)
@@ -341,7 +341,7 @@ Public Class lib_Remote
             ' without needing the caller's context.
             Using cts As New Threading.CancellationTokenSource(TimeSpan.FromMilliseconds(ivTimeoutMs))
                 ' Request
-                Dim response As HttpResponseMessage = Await _Client.GetAsync("https://api.ipify.org", cts.Token).ConfigureAwait(False)
+                Dim response As HttpResponseMessage = Await _Client.GetAsync(My.Settings.PublicIPServer, cts.Token).ConfigureAwait(False)
                 ' A non-success status throws here and is swallowed. Nothing therefore covers
                 ' timeout, HTTP error and unparsable text alike.
                 response.EnsureSuccessStatusCode()

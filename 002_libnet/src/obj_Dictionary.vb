@@ -141,7 +141,7 @@ Failed:
                 ' after it. Each cell is an LCID number or a culture name, e.g. "1033;de-DE" gives
                 ' 1033 and 1031.
                 For hR As Integer = 0 To _Lines.Length - 1
-                    If _Lines(hR).StartsWith("//") Or _Lines(hR).StartsWith("'") Then Continue For
+                    If String.IsNullOrWhiteSpace(_Lines(hR)) OrElse _Lines(hR).StartsWith("//") OrElse _Lines(hR).StartsWith("'") Then Continue For
                     ' Char.Parse needs a one-character string, which holds for the semicolon and
                     ' tab separators.
                     _c = _Lines(hR).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
@@ -334,7 +334,7 @@ Failed:
             Dim newDictionary As obj_Dictionary = DefaultProperties()
             Dim dictionaryFile As IO.FileInfo = Nothing
             For aI As Integer = 0 To optLanguageFiles.Length - 1
-                If lib_Parse.FileInfoTryParse(IO.Path.Combine(ivDirectory.FullName, optLanguageFiles(aI)), dictionaryFile) Then Exit For
+                If lib_Parse.FileInfoTryParse(IO.Path.Combine(ivDirectory.FullName, optLanguageFiles(aI)), dictionaryFile) AndAlso dictionaryFile.Exists Then Exit For
             Next
             ' When no file is found, this sets the error text and returns a default instance.
             If dictionaryFile Is Nothing OrElse Not dictionaryFile.Exists Then
@@ -349,6 +349,7 @@ Failed:
                 If Not String.IsNullOrWhiteSpace(iovErrorDescription) Then
                     Return newDictionary
                 End If
+                newDictionary._SearchPath = ivDirectory.FullName : newDictionary._DictionaryFile = dictionaryFile : Return newDictionary
             End If
         Catch ex As Exception
             iovErrorDescription = ex.Message

@@ -62,7 +62,7 @@ Public Class obj_Download
             ' Get Server latency
             Dim lvTimeoutMS As Integer = 2500
 
-            Dim lvLatencyMS As Long = lib_Remote.GetServerLatency("8.8.8.8", lvTimeoutMS).GetAwaiter().GetResult()
+            Dim lvLatencyMS As Long = lib_Remote.GetServerLatency(My.Settings.LatencyProbeServer, lvTimeoutMS).GetAwaiter().GetResult()
             ' Worked example: a 120 ms ping gives 1200, which is then raised to the 2500
             ' floor. A failed ping (negative) also ends at 2500.
             lvLatencyMS *= 10

@@ -121,7 +121,7 @@ Public Class obj_MQTT
                 Using listener = New UdpClient()
                     listener.EnableBroadcast = True
                     Dim broadcastMessage As Byte() = System.Text.Encoding.ASCII.GetBytes("DISCOVER_MQTT_BROKER")
-                    Dim RemoteEP = New IPEndPoint(IPAddress.Broadcast, ivPort)
+                    Dim RemoteEP = New IPEndPoint(IPAddress.Parse(My.Settings.BroadcastAddress), ivPort)
                     listener.Send(broadcastMessage, broadcastMessage.Length, RemoteEP)
                     ' The timeout is in seconds and applies to each Receive separately. For
                     ' example, 3 becomes 3000 ms, and every reply restarts that wait.

@@ -158,7 +158,7 @@ Public Class obj_RuntimeVariableItem
             Return Me._Id
         End Get
         Set(value As Guid)
-            ''Disable SET => Id only can be automatically assigned!
+            Me._Id = value
         End Set
     End Property
 

@@ -260,7 +260,7 @@ Public Class obj_RuntimeVariableList
 
   Public Function RemoveAt(ByVal ivIndex As Integer) As Boolean
     Try
-      If ivIndex < 0 OrElse ivIndex > _objlist.Count Then Throw New ArgumentOutOfRangeException
+      If ivIndex < 0 OrElse ivIndex >= _objlist.Count Then Throw New ArgumentOutOfRangeException
 
       _objlist.RemoveAt(ivIndex)
 
@@ -580,7 +580,7 @@ NextFunction:
 
 #Region "Shared"
 
-  Friend Shared Function ParseXML(ByVal ivNode As XElement, ByRef item As obj_RuntimeVariableList) As Boolean
+  Public Shared Function ParseXML(ByVal ivNode As XElement, ByRef item As obj_RuntimeVariableList) As Boolean
     Try
       Try
         If ivNode Is Nothing Then Throw New ArgumentNullException

@@ -30,7 +30,7 @@ Public Class obj_Zip
             ' The extension is cut off by length. For example, "report.txt" gives "report.zip",
             ' and a name without an extension just gets ".zip" appended.
             Dim lvZipFileName As String = ivInputFile.Name.Substring(0, ivInputFile.Name.Length - ivInputFile.Extension.Length) & ".zip"
-            Dim lvOZipInfo As New IO.FileInfo(ivOutputDirectory.FullName & "\" & lvZipFileName)
+            Dim lvOZipInfo As New IO.FileInfo(ivOutputDirectory.FullName & IO.Path.DirectorySeparatorChar & lvZipFileName)
             ' An existing archive of the same name is replaced, not extended.
             If lvOZipInfo.Exists Then
                 lvOZipInfo.Delete()
@@ -119,8 +119,8 @@ Public Class obj_Zip
                     Dim lvFileStream As IO.FileStream = IO.File.OpenRead(filename)
                     Try
                         ' Strips the folder prefix, so "C:\in\a.txt" becomes the entry "a.txt".
-                        If filename.StartsWith(ivInputDirectory.FullName & "\") Then
-                            filename = filename.Substring((ivInputDirectory.FullName & "\").Length, filename.Length - (ivInputDirectory.FullName & "\").Length)
+                        If filename.StartsWith(ivInputDirectory.FullName & IO.Path.DirectorySeparatorChar) Then
+                            filename = filename.Substring((ivInputDirectory.FullName & IO.Path.DirectorySeparatorChar).Length, filename.Length - (ivInputDirectory.FullName & IO.Path.DirectorySeparatorChar).Length)
                         End If
 
                         Dim lvZipEntry As New ZipEntry(filename)
@@ -137,6 +137,7 @@ Public Class obj_Zip
             Finally
                 lvOZipStream.Close()
             End Try
+            If ivDeleteInput Then ivInputDirectory.Delete(True)
 
             lvOZipInfo.Refresh()
             If lvOZipInfo.Exists Then

@@ -53,9 +53,9 @@ Friend Class wf_LicenseTools
             numProperties_MajorVersion.Maximum = Integer.MaxValue
             numProperties_MajorVersion.DecimalPlaces = 0
             dtpProperties_LastUsageDate.MinDate = Date_MinValue
-            dtpProperties_LastUsageDate.MaxDate = Date.MaxValue
+            dtpProperties_LastUsageDate.MaxDate = DateTimePicker.MaximumDateTime
             dtpProperties_ExpirationDate.MinDate = Date_MinValue
-            dtpProperties_ExpirationDate.MaxDate = Date.MaxValue
+            dtpProperties_ExpirationDate.MaxDate = DateTimePicker.MaximumDateTime
             tsProperties_ExpirationDate.ImageScalingSize = PictureBox1.Size
 
             'App
@@ -180,7 +180,7 @@ Friend Class wf_LicenseTools
                 lbApp_Name.ForeColor = Color.Red
                 Errors += 1
             End If
-            Dim VersionText As String = $"{numApp_MajorVersion.Value}.{_AppInfo.AppVersion.Minor}.{_AppInfo.AppVersion.Build}.{_AppInfo.AppVersion.Revision}"
+            Dim VersionText As String = $"{numApp_MajorVersion.Value}.{_AppInfo.AppVersion.Minor}.{_AppInfo.AppVersion.Build}.{_AppInfo.AppVersion.Revision}".Replace(".-1", "")
             If lib_Parse.VersionTryParse(VersionText, _AppInfo.AppVersion) Then
                 lbApp_MajorVersion.ForeColor = SystemColors.ControlText
             Else

@@ -156,7 +156,7 @@ Public Class wf_UserRegistration
 
             tbContact_Name.Text = _Contact.Name
             tbContact_Organization.Text = _Contact.Organization
-            tbContact_Email.Text = _Contact.eMail?.DisplayName
+            tbContact_Email.Text = _Contact.eMail?.Address
 
         Catch ex As Exception
 

@@ -60,6 +60,51 @@ Namespace My
                 Return CType(Me("UpdateServer"),String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("8.8.8.8")>  _
+        Public ReadOnly Property LatencyProbeServer() As String
+            Get
+                Return CType(Me("LatencyProbeServer"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.ipify.org")>  _
+        Public ReadOnly Property PublicIPServer() As String
+            Get
+                Return CType(Me("PublicIPServer"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("pool.ntp.org;time.google.com;time.windows.com")>  _
+        Public ReadOnly Property NtpServers() As String
+            Get
+                Return CType(Me("NtpServers"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("123")>  _
+        Public ReadOnly Property NtpPort() As Integer
+            Get
+                Return CType(Me("NtpPort"),Integer)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")>  _
+        Public ReadOnly Property BroadcastAddress() As String
+            Get
+                Return CType(Me("BroadcastAddress"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
