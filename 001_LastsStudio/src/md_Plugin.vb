@@ -1,6 +1,7 @@
 Imports Rhino
 Imports Rhino.Commands
 Imports Rhino.FileIO
+Imports Rhino.Geometry
 Imports Rhino.PlugIns
 Imports [lib].net
 Imports [lib].rhino.net
@@ -82,6 +83,7 @@ Namespace Global.ls.Core
                 ' Without a dictionary file the English texts are used.
                 Dim vError As String = Nothing
                 _Dictionary = If(obj_Dictionary.Load(vError, _AppInfo.Location), obj_Dictionary.DefaultProperties)
+                _Dictionary.SetActiveLanguage(Lasts_Studio.My.Settings.Language)
 
                 If Not Lasts_Studio.My.Settings.UserAgreementAccepted Then
                     Using vForm As New wf_UserAgreement(_AppInfo, _Dictionary, IO.File.ReadAllLines(IO.Path.Combine(_AppInfo.Location.FullName, "UserAgreement.txt")))
@@ -163,10 +165,16 @@ Namespace Global.ls.Core
         ''' Opens the help page of a command and prints its address.
         ''' </summary>
         Public Sub OnHelp(ivEnglishName As String, ivType As Type)
+            OpenAddress(New Uri($"{_AppInfo.ProductHelp.AbsoluteUri}/{ivEnglishName.ToLower}"))
+        End Sub
+
+        ''' <summary>
+        ''' Prints an address and opens it in the browser, where there is one.
+        ''' </summary>
+        Friend Sub OpenAddress(ivUri As Uri)
+            RhinoApp.WriteLine(ivUri.AbsoluteUri)
             Try
-                Dim vUri As New Uri($"{_AppInfo.ProductHelp.AbsoluteUri}/{ivEnglishName.ToLower}")
-                RhinoApp.WriteLine(vUri.AbsoluteUri)
-                Process.Start(vUri.AbsoluteUri)
+                Process.Start(ivUri.AbsoluteUri)
             Catch ex As Exception
             End Try
         End Sub
@@ -199,10 +207,156 @@ Namespace Global.ls.Core
         ''' </summary>
         Friend Function Dispatch(ivEnglishName As String, doc As RhinoDoc, mode As RunMode) As Result
             Select Case ivEnglishName
+                Case "lsAbout" : Return md_Information.About(doc, mode)
+                Case "lsHelp" : Return md_Information.Help()
+                Case "lsOptions" : Return md_Information.Options()
+                Case "lsCreateLast" : Return md_LastGeometry.CreateLast(doc)
+                Case "lsOrientByBottom" : Return md_LastGeometry.OrientByBottom(doc)
+                Case "lsBottomUnroll" : Return md_LastGeometry.BottomUnroll(doc)
+                Case "lsBottomFlow" : Return md_LastGeometry.BottomFlow(doc)
+                Case "lsSurfaceFromBottom" : Return md_LastGeometry.SurfaceFromBottom(doc)
+                Case "lsCurveMorph" : Return md_LastGeometry.CurveMorph(doc)
+                Case "lsProjectMorph" : Return md_LastGeometry.ProjectMorph(doc)
+                Case "lsWrapConeTop" : Return md_LastGeometry.WrapConeTop(doc)
+                Case "lsGrading" : Return md_Grading.Grading(doc)
+                Case "lsLastTemplate" : Return md_Grading.LastTemplate(doc)
+                Case "lsLastTemplateContinue" : Return md_Grading.LastTemplateContinue(doc)
+                Case "lsImportTemplate" : Return md_Grading.ImportTemplate(doc)
+                Case "lsExportTemplate" : Return md_Grading.ExportTemplate(doc)
+                Case "lsProductionHub" : Return md_Production.ProductionHub(doc)
+                Case "lsMOpsTools" : Return md_Production.MOpsTools(doc)
+                Case "lsMOpsWorkPlane" : Return md_Production.MOpsWorkPlane(doc)
+                Case "lsAssignStock" : Return md_Production.AssignStock(doc)
+                Case "lsOptimizeStock" : Return md_Production.OptimizeStock(doc)
+                Case "lsAddStation" : Return md_Production.AddStation(doc)
+                Case "lsRegenerate" : Return md_Production.Regenerate(doc)
+                Case "lsRegenerateAll" : Return md_Production.RegenerateAll(doc)
+                Case "lsPost" : Return md_Production.Post(doc)
+                Case "lsROpsFusion" : Return md_ROperations.ROpsFusion(doc)
+                Case "lsROpsInsertHelicoids" : Return md_ROperations.ROpsInsertHelicoids(doc)
+                Case "lsROpsLaserEngraving" : Return md_ROperations.ROpsLaserEngraving(doc)
+                Case "lsROpsResurface" : Return md_ROperations.ROpsResurface(doc)
+                Case "lsROpsSawConeTop" : Return md_ROperations.ROpsSawConeTop(doc)
+                Case "lsROpsScrewPlate" : Return md_ROperations.ROpsScrewPlate(doc)
+                Case "lsIOpsInspect" : Return md_ROperations.IOpsInspect(doc)
+                Case "lsMOps2xProfiling" : Return md_Machining.MOps2xProfiling(doc)
+                Case "lsMOps2xPocketing" : Return md_Machining.MOps2xPocketing(doc)
+                Case "lsMOps2xFacing" : Return md_Machining.MOps2xFacing(doc)
+                Case "lsMOps2xFaceTop" : Return md_Machining.MOps2xFaceTop(doc)
+                Case "lsMOps2xEngraving" : Return md_Machining.MOps2xEngraving(doc)
+                Case "lsMOps2xHolePocketing" : Return md_Machining.MOps2xHolePocketing(doc)
+                Case "lsMOps2xHoleProfiling" : Return md_Machining.MOps2xHoleProfiling(doc)
+                Case "lsMOps2xKnifeCutting" : Return md_Machining.MOps2xKnifeCutting(doc)
+                Case "lsMOps2xSawing" : Return md_Machining.MOps2xSawing(doc)
+                Case "lsMOps3xHorizontalRoughing" : Return md_Machining.MOps3xHorizontalRoughing(doc)
+                Case "lsMOps3xParallelFinishing" : Return md_Machining.MOps3xParallelFinishing(doc)
+                Case "lsMOps3xProjectionPocketing" : Return md_Machining.MOps3xProjectionPocketing(doc)
+                Case "lsMOps3xSpiralMachining" : Return md_Machining.MOps3xSpiralMachining(doc)
+                Case "lsMOpsHolesDrill" : Return md_Machining.MOpsHolesDrill(doc)
+                Case "lsMOpsHolesTap" : Return md_Machining.MOpsHolesTap(doc)
                 Case Else
                     RhinoApp.WriteLine($"{ivEnglishName}: {_Dictionary.Get("not available yet.")}")
                     Return Result.Failure
             End Select
+        End Function
+#End Region
+
+#Region "Command helpers"
+        ''' <summary>
+        ''' A text for the user, in the active language.
+        ''' </summary>
+        Friend Function T(ivEnglish As String) As String
+            Return _Dictionary.Get(ivEnglish)
+        End Function
+
+        ''' <summary>
+        ''' Asks for objects of the given types; Nothing when the user cancels.
+        ''' </summary>
+        Friend Function PickObjects(ivPrompt As String, ivFilter As DocObjects.ObjectType, Optional optMultiple As Boolean = False) As List(Of DocObjects.RhinoObject)
+            Using vGet As New Input.Custom.GetObject()
+                vGet.SetCommandPrompt(T(ivPrompt))
+                vGet.GeometryFilter = ivFilter
+                Dim vResult = vGet.GetMultiple(1, If(optMultiple, 0, 1))
+                ' Picked objects are not preselected for the next prompt.
+                RhinoDoc.ActiveDoc.Objects.UnselectAll()
+                If vResult <> Input.GetResult.Object Then Return Nothing
+                Return vGet.Objects.Select(Function(r) r.Object).ToList
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Asks for one curve and hands back a copy. Cancel when the user cancels, Failure when a
+        ''' closed curve is asked for and the picked one is open.
+        ''' </summary>
+        Friend Function PickCurve(ivPrompt As String, ByRef iovCurve As Curve, Optional optClosed As Boolean = False) As Result
+            Dim vPicked = PickObjects(ivPrompt, DocObjects.ObjectType.Curve)
+            If vPicked Is Nothing Then Return Result.Cancel
+            iovCurve = CType(vPicked(0).Geometry, Curve).DuplicateCurve
+            If optClosed AndAlso Not iovCurve.IsClosed Then RhinoApp.WriteLine(T("The curve must be closed.")) : Return Result.Failure
+            Return Result.Success
+        End Function
+
+        ''' <summary>
+        ''' Asks for a number; Enter takes the value given. False when the user cancels.
+        ''' </summary>
+        Friend Function AskNumber(ivPrompt As String, ByRef iovValue As Double) As Boolean
+            Using vGet As New Input.Custom.GetNumber()
+                vGet.SetCommandPrompt(T(ivPrompt))
+                vGet.SetDefaultNumber(iovValue)
+                If vGet.Get() <> Input.GetResult.Number Then Return False
+                iovValue = vGet.Number
+                Return True
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Asks for a text; Enter takes the value given. False when the user cancels.
+        ''' </summary>
+        Friend Function AskString(ivPrompt As String, ByRef iovValue As String) As Boolean
+            Using vGet As New Input.Custom.GetString()
+                vGet.SetCommandPrompt(T(ivPrompt))
+                If iovValue IsNot Nothing Then vGet.SetDefaultString(iovValue)
+                If vGet.Get() <> Input.GetResult.String Then Return False
+                iovValue = vGet.StringResult
+                Return True
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Asks for one of the options and returns its index; -1 when the user cancels or presses
+        ''' Enter.
+        ''' </summary>
+        Friend Function AskOption(ivPrompt As String, ivOptions As String()) As Integer
+            Using vGet As New Input.Custom.GetOption()
+                vGet.SetCommandPrompt(T(ivPrompt))
+                For Each vOption In ivOptions
+                    vGet.AddOption(vOption)
+                Next
+                If vGet.Get() <> Input.GetResult.Option Then Return -1
+                Return vGet.OptionIndex - 1
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Adds geometry to the document on a layer below "Lasts Studio".
+        ''' </summary>
+        Friend Function AddToLayer(ivDoc As RhinoDoc, ivGeometry As GeometryBase, ivLayerPath As String, Optional optName As String = Nothing) As Guid
+            Dim vAttributes As New DocObjects.ObjectAttributes With {.LayerIndex = lib_Layers.IndexOf($"{cProductName}::{ivLayerPath}")}
+            If optName IsNot Nothing Then vAttributes.Name = optName
+            Return ivDoc.Objects.Add(ivGeometry, vAttributes)
+        End Function
+
+        ''' <summary>
+        ''' The element of the document's data store with this name, created when missing.
+        ''' </summary>
+        Friend Function StoreElement(ivDoc As RhinoDoc, ivName As String) As XElement
+            Dim vElement = Store(ivDoc).Element(ivName)
+            If vElement Is Nothing Then vElement = New XElement(ivName) : Store(ivDoc).Add(vElement)
+            Return vElement
+        End Function
+
+        Friend Function AngleTolerance(ivDoc As RhinoDoc) As Double
+            Return RhinoMath.ToDegrees(ivDoc.ModelAngleToleranceRadians)
         End Function
 #End Region
 

@@ -74,6 +74,8 @@ Module Program
             Console.WriteLine($"Error: {ex.Message}")
             Return False
         Finally
+            ' As in Rhino, objects picked by a command are not preselected for the next one.
+            RhinoDoc.ActiveDoc.Objects.UnselectAll()
             HostInput.Clear()
         End Try
     End Function

@@ -76,6 +76,30 @@ Namespace My
                 Me("UpdateCheckDays") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("1033")> _
+        Public Property Language() As Integer
+            Get
+                Return CType(Me("Language"), Integer)
+            End Get
+            Set(value As Integer)
+                Me("Language") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("")> _
+        Public Property GradingFolder() As String
+            Get
+                Return CType(Me("GradingFolder"), String)
+            End Get
+            Set(value As String)
+                Me("GradingFolder") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
