@@ -93,12 +93,12 @@ Namespace Global.ls.Core
             Dim vDirection = vAxis.Direction
             vDirection.Z = 0
             vTransform = Transform.Translation(Point3d.Origin - vAxis.From) * Transform.Rotation(vDirection, Vector3d.XAxis, vAxis.From) * vTransform
+            Dim vOriented = vBottomCurve.DuplicateCurve
+            vOriented.Transform(vTransform)
             For Each vId In vObjects.Select(Function(o) o.Id).Union({vBottom(0).Id}).ToList
                 ivDoc.Objects.Transform(vId, vTransform, True)
             Next
-            vBottomCurve = vBottomCurve.DuplicateCurve
-            vBottomCurve.Transform(vTransform)
-            RhinoApp.WriteLine($"{T(lib_BottomCurve.Foot(vBottomCurve, vTolerance).ToString)}, {T(CType(vAxisType, eAxisType).ToString)} {vAxis.Length:0.0}")
+            RhinoApp.WriteLine($"{T(lib_BottomCurve.Foot(vOriented, vTolerance).ToString)}, {T(CType(vAxisType, eAxisType).ToString)} {vAxis.Length:0.0}")
             Return Result.Success
         End Function
 

@@ -84,7 +84,7 @@ Namespace Global.ls.Core
         ''' of an 11 x 11 sample of the old one).
         ''' </summary>
         Friend Function ROpsResurface(ivDoc As RhinoDoc) As Result
-            Dim vPicked = PickObjects("Select the surface to rebuild", ObjectType.Surface)
+            Dim vPicked = PickObjects("Select the surface to rebuild", ObjectType.Surface Or ObjectType.Brep)
             If vPicked Is Nothing Then Return Result.Cancel
             Dim vSurface = If(TryCast(vPicked(0).Geometry, Surface), TryCast(vPicked(0).Geometry, Brep)?.Faces(0))
             Dim vPoints As Double = 8
