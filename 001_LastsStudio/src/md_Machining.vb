@@ -318,14 +318,7 @@ Namespace Global.ls.Core
             Dim vBox = vMesh.GetBoundingBox(Transform.PlaneToPlane(ivPlane, Plane.WorldXY))
             Dim vPaths As New List(Of Polyline)
             For Each vLevel In Levels(ivParameters)
-                Dim vZ = vBox.Max.Z - vLevel
-                ' The section shape: a square in the level's plane around the last.
-                Dim vShape As New Mesh
-                For Each vCorner In {New Point2d(vBox.Min.X - 1, vBox.Min.Y - 1), New Point2d(vBox.Max.X + 1, vBox.Min.Y - 1), New Point2d(vBox.Max.X + 1, vBox.Max.Y + 1), New Point2d(vBox.Min.X - 1, vBox.Max.Y + 1)}
-                    vShape.Vertices.Add(ivPlane.PointAt(vCorner.X, vCorner.Y, vZ))
-                Next
-                vShape.Faces.AddFace(0, 1, 2, 3)
-                Dim vSection = lib_3d.ExtractSection(vMesh, vShape, ivDoc.ModelAbsoluteTolerance)
+                Dim vSection = LevelSection(ivDoc, vMesh, ivPlane, vBox, vBox.Max.Z - vLevel)
                 If vSection Is Nothing Then Continue For
                 If Not vSection.IsClosed Then vSection.Add(vSection(0))
                 Dim vPath = OffsetClosed(New PolylineCurve(vSection), ivPlane, Value(ivTool, "Diameter") / 2)
@@ -526,15 +519,34 @@ Namespace Global.ls.Core
         ''' The last among the sources as one mesh; Nothing when there is none.
         ''' </summary>
         Private Function LastMesh(ivSources As List(Of GeometryBase)) As Mesh
-            Dim vMesh = ivSources.OfType(Of Mesh).FirstOrDefault
-            If vMesh IsNot Nothing Then Return vMesh
-            Dim vBrep = ivSources.OfType(Of Brep).FirstOrDefault
-            If vBrep Is Nothing Then Return Nothing
-            vMesh = New Mesh
-            For Each vPart In Mesh.CreateFromBrep(vBrep)
+            Dim vBody As GeometryBase = ivSources.OfType(Of Mesh).FirstOrDefault
+            If vBody Is Nothing Then vBody = ivSources.OfType(Of Brep).FirstOrDefault
+            Return If(vBody Is Nothing, Nothing, BodyMesh(vBody))
+        End Function
+
+        ''' <summary>
+        ''' A mesh body as it is, a brep as one mesh of its faces.
+        ''' </summary>
+        Friend Function BodyMesh(ivGeometry As GeometryBase) As Mesh
+            If TypeOf ivGeometry Is Mesh Then Return CType(ivGeometry, Mesh)
+            Dim vMesh As New Mesh
+            For Each vPart In Mesh.CreateFromBrep(CType(ivGeometry, Brep))
                 vMesh.Append(vPart)
             Next
             Return vMesh
+        End Function
+
+        ''' <summary>
+        ''' The section of the last at a height over the plane (lib_3d.ExtractSection, cut with a
+        ''' square in that height's plane around the box); Nothing where the last has none.
+        ''' </summary>
+        Friend Function LevelSection(ivDoc As RhinoDoc, ivMesh As Mesh, ivPlane As Plane, ivBox As BoundingBox, ivZ As Double) As Polyline
+            Dim vShape As New Mesh
+            For Each vCorner In {New Point2d(ivBox.Min.X - 1, ivBox.Min.Y - 1), New Point2d(ivBox.Max.X + 1, ivBox.Min.Y - 1), New Point2d(ivBox.Max.X + 1, ivBox.Max.Y + 1), New Point2d(ivBox.Min.X - 1, ivBox.Max.Y + 1)}
+                vShape.Vertices.Add(ivPlane.PointAt(vCorner.X, vCorner.Y, ivZ))
+            Next
+            vShape.Faces.AddFace(0, 1, 2, 3)
+            Return lib_3d.ExtractSection(ivMesh, vShape, ivDoc.ModelAbsoluteTolerance)
         End Function
 
         ''' <summary>

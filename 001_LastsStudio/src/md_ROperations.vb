@@ -25,7 +25,7 @@ Namespace Global.ls.Core
             If vBodies.All(Function(o) TypeOf o.Geometry Is Brep) Then
                 vFused = Brep.CreateBooleanUnion(vBodies.Select(Function(o) CType(o.Geometry, Brep)), ivDoc.ModelAbsoluteTolerance)
             Else
-                vFused = Mesh.CreateBooleanUnion(vBodies.Select(Function(o) BodyMesh(o.Geometry)))
+                vFused = Mesh.CreateBooleanUnion(vBodies.Select(Function(o) md_Machining.BodyMesh(o.Geometry)))
             End If
             If vFused Is Nothing OrElse vFused.Length <> 1 OrElse Not ivDoc.Objects.Replace(vBodies(0).Id, vFused(0)) Then RhinoApp.WriteLine(T("The bodies could not be joined into one.")) : Return Result.Failure
             For Each vBody In vBodies.Skip(1)
@@ -119,13 +119,7 @@ Namespace Global.ls.Core
             Dim vHeight = vBox.Max.Z - 10, vTool As Double = 1
             If Not AskNumber("Height of the cut", vHeight) OrElse Not AskNumber("Tool number", vTool) Then Return Result.Cancel
 
-            ' The section shape: a square in the cut's plane around the last.
-            Dim vShape As New Mesh
-            For Each vCorner In {New Point2d(vBox.Min.X - 1, vBox.Min.Y - 1), New Point2d(vBox.Max.X + 1, vBox.Min.Y - 1), New Point2d(vBox.Max.X + 1, vBox.Max.Y + 1), New Point2d(vBox.Min.X - 1, vBox.Max.Y + 1)}
-                vShape.Vertices.Add(vPlane.PointAt(vCorner.X, vCorner.Y, vHeight))
-            Next
-            vShape.Faces.AddFace(0, 1, 2, 3)
-            Dim vSection = lib_3d.ExtractSection(BodyMesh(vLast(0).Geometry), vShape, ivDoc.ModelAbsoluteTolerance)
+            Dim vSection = md_Machining.LevelSection(ivDoc, md_Machining.BodyMesh(vLast(0).Geometry), vPlane, vBox, vHeight)
             If vSection Is Nothing Then RhinoApp.WriteLine(T("The last has no section at that height.")) : Return Result.Failure
 
             Dim vSectionBox = New PolylineCurve(vSection).GetBoundingBox(vToPlane)
@@ -179,23 +173,11 @@ Namespace Global.ls.Core
             If vLast Is Nothing Then Return Result.Cancel
             Dim vReference = PickObjects("Select the reference", ObjectType.Mesh Or ObjectType.Brep)
             If vReference Is Nothing Then Return Result.Cancel
-            Dim vLine = lib_Geometry.FarthestPoint(BodyMesh(vReference(0).Geometry), BodyMesh(vLast(0).Geometry))
+            Dim vLine = lib_Geometry.FarthestPoint(md_Machining.BodyMesh(vReference(0).Geometry), md_Machining.BodyMesh(vLast(0).Geometry))
             If Not vLine.IsValid Then RhinoApp.WriteLine(T("The last could not be compared with the reference.")) : Return Result.Failure
             AddToLayer(ivDoc, New LineCurve(vLine), "Inspect")
             RhinoApp.WriteLine($"{T("Largest deviation")}: {vLine.Length:0.###} {T("at")} {vLine.To.X:0.###}, {vLine.To.Y:0.###}, {vLine.To.Z:0.###}")
             Return Result.Success
-        End Function
-
-        ''' <summary>
-        ''' A body as one mesh: a mesh itself, a brep meshed.
-        ''' </summary>
-        Private Function BodyMesh(ivGeometry As GeometryBase) As Mesh
-            If TypeOf ivGeometry Is Mesh Then Return CType(ivGeometry, Mesh)
-            Dim vMesh As New Mesh
-            For Each vPart In Mesh.CreateFromBrep(CType(ivGeometry, Brep))
-                vMesh.Append(vPart)
-            Next
-            Return vMesh
         End Function
 
     End Module
