@@ -15,7 +15,7 @@ Namespace Global.ls.Core
         ''' Prints the product, licence and update state; the LicenseTools option opens the licence
         ''' tools window.
         ''' </summary>
-        Friend Function About(ivDoc As RhinoDoc, ivMode As RunMode) As Result
+        Friend Function About() As Result
             RhinoApp.WriteLine($"{AppInfo.Name} {AppInfo.AppVersion}")
             RhinoApp.WriteLine(AppInfo.Copyright)
             RhinoApp.WriteLine(AppInfo.ProductHome.AbsoluteUri)

@@ -207,7 +207,7 @@ Namespace Global.ls.Core
         ''' </summary>
         Friend Function Dispatch(ivEnglishName As String, doc As RhinoDoc, mode As RunMode) As Result
             Select Case ivEnglishName
-                Case "lsAbout" : Return md_Information.About(doc, mode)
+                Case "lsAbout" : Return md_Information.About()
                 Case "lsHelp" : Return md_Information.Help()
                 Case "lsOptions" : Return md_Information.Options()
                 Case "lsCreateLast" : Return md_LastGeometry.CreateLast(doc)
