@@ -250,9 +250,6 @@ Public NotInheritable Class lib_BottomCurve
             points = GetXQuadrants(footCrvNew, ivToleranceMillimeters)
             If IsNothing(points) = True OrElse
                points.Count <> 2 Then
-                ' On failure the turned working curve is added to the active document in coral,
-                ' leaving a visible object behind.
-                Global.Rhino.RhinoDoc.ActiveDoc.Objects.AddCurve(footCrvNew, axisAttributes)
                 Exit Try
             End If
 
