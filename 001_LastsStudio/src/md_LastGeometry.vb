@@ -243,8 +243,7 @@ Namespace Global.ls.Core
         Friend Function WorkPlane(ivDoc As RhinoDoc) As Plane
             Dim vElement = Store(ivDoc).Element("WorkPlane")
             If vElement Is Nothing Then Return Plane.WorldXY
-            Dim vValues = vElement.Value.Split(","c).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray
-            Return New Plane(New Point3d(vValues(0), vValues(1), vValues(2)), New Vector3d(vValues(3), vValues(4), vValues(5)), New Vector3d(vValues(6), vValues(7), vValues(8)))
+            Return md_Production.ParsePlane(vElement.Value)
         End Function
 
         ''' <summary>
