@@ -153,6 +153,7 @@ Namespace Global.ls.Core
         Public Function ReadDocument(doc As RhinoDoc, archive As BinaryArchiveReader, options As FileReadOptions) As String
             Try
                 _Stores(doc) = XElement.Parse(archive.ReadString())
+                Lasts_Studio.uc_ProductionHub.ShowStore(doc)
                 Return Nothing
             Catch ex As Exception
                 Return ex.Message

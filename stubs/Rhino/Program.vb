@@ -2,8 +2,10 @@
 ' creates its PlugIn and every Command class as Rhino does, loads the plug-in, raises
 ' RhinoApp.Initialized and then reads command lines from standard input: a command name followed
 ' by the answers to its prompts, as a Rhino macro does. A leading "-" runs a command scripted, as
-' in Rhino; a leading "_" is ignored. Host commands make geometry to work on and save and open the
-' document file, whose plug-in data section is written and read by the plug-in.
+' in Rhino; a leading "_" is ignored. As in Rhino, the main thread runs the windows (panels,
+' dialogs): a second thread reads the lines and hands each to the main thread to run. Host
+' commands make geometry to work on and save and open the document file, whose plug-in data
+' section is written and read by the plug-in.
 Imports System.Reflection
 Imports Rhino
 Imports Rhino.Commands
@@ -33,18 +35,30 @@ Module Program
         Console.WriteLine($"Plug-in {_PlugIn.Name} {_PlugIn.Version}: {vLoad}{If(String.IsNullOrEmpty(vError), "", " - " & vError)}")
         Console.WriteLine($"{HostUtils.Commands.Count} commands")
         If vLoad <> PlugIns.LoadReturnCode.Success Then Return 1
-        HostUtils.RaiseInitialized()
 
+        ' A control with a handle on the main thread, to hand the typed lines to that thread.
+        Dim vMain As New Windows.Forms.Control
+        Dim vHandle = vMain.Handle
+        Dim vReader As New Threading.Thread(Sub() ReadLines(vMain)) With {.IsBackground = True}
+        vMain.BeginInvoke(New Windows.Forms.MethodInvoker(Sub()
+                                                              HostUtils.RaiseInitialized()
+                                                              vReader.Start()
+                                                          End Sub))
+        Windows.Forms.Application.Run()
+        HostUtils.ShutdownPlugIn(_PlugIn)
+        Return 0
+    End Function
+
+    Private Sub ReadLines(ivMain As Windows.Forms.Control)
         Do
             Console.Write("Command: ")
             Dim vLine = Console.ReadLine()
             If vLine Is Nothing Then Exit Do
             Console.WriteLine(vLine)
-            If Not RunLine(vLine) AndAlso IsExit(vLine) Then Exit Do
+            If CBool(ivMain.Invoke(New Func(Of Boolean)(Function() Not RunLine(vLine) AndAlso IsExit(vLine)))) Then Exit Do
         Loop
-        HostUtils.ShutdownPlugIn(_PlugIn)
-        Return 0
-    End Function
+        ivMain.BeginInvoke(New Windows.Forms.MethodInvoker(AddressOf Windows.Forms.Application.ExitThread))
+    End Sub
 
     Private Function IsExit(ivLine As String) As Boolean
         Return String.Equals(ivLine.Trim.TrimStart("_"c, "-"c), "Exit", StringComparison.OrdinalIgnoreCase)
@@ -100,6 +114,12 @@ Module Program
                 vId = vDoc.Objects.AddCurve(NurbsCurve.Create(ivArgs.Any(Function(a) a.Equals("periodic", StringComparison.OrdinalIgnoreCase)), 3, vPoints), vAttributes)
             Case "box"
                 vId = vDoc.Objects.AddMesh(Mesh.CreateFromBox(New BoundingBox(vPoints(0), vPoints(1)), 1, 1, 1), vAttributes)
+            Case "help"
+                ' A command's help, as F1 gives it in Rhino.
+                Dim vCommand = HostUtils.FindCommand(If(ivArgs.FirstOrDefault, ""))
+                If vCommand Is Nothing Then Console.WriteLine($"Unknown command: {ivArgs.FirstOrDefault}") : Return False
+                HostUtils.CommandHelp(vCommand)
+                Return True
             Case "import"
                 ' A text geometry file: one host command per line, "#" starts a comment.
                 For Each vLine In File.ReadAllLines(ivArgs(0)).Where(Function(l) l.Trim <> "" AndAlso Not l.TrimStart.StartsWith("#"))

@@ -286,12 +286,17 @@ Namespace Rhino.UI
         Public Shared ReadOnly Property Texture As New Guid("8e6f2cfd-e301-43fd-868d-0f7a2bc8c045")
     End Class
 
-    ''' <summary>Panel registry: a panel's id is its type's Guid attribute. Panels are tracked, not drawn.</summary>
+    ''' <summary>
+    ''' Panel registry: a panel's id is its type's Guid attribute. Where the host runs a message loop,
+    ''' an opened plug-in panel is created once and shown in a window of its own; elsewhere panels
+    ''' are tracked, not drawn.
+    ''' </summary>
     Public NotInheritable Class Panels
         Private Shared ReadOnly _types As New Dictionary(Of Guid, Type)
         Private Shared ReadOnly _captions As New Dictionary(Of Guid, String)
         Private Shared ReadOnly _open As New HashSet(Of Guid)
         Private Shared ReadOnly _builtIn As New HashSet(Of Guid) From {PanelIds.Layers, PanelIds.ObjectProperties}
+        Private Shared ReadOnly _windows As New Dictionary(Of Guid, Windows.Forms.Form)
 
         Public Shared Sub RegisterPanel(plugin As PlugIns.PlugIn, type As Type, caption As String, icon As Drawing.Icon)
             If type Is Nothing Then Throw New ArgumentNullException(NameOf(type))
@@ -302,16 +307,31 @@ Namespace Rhino.UI
             Return _open.Contains(panelId)
         End Function
         Public Shared Sub OpenPanel(panelId As Guid)
-            If _types.ContainsKey(panelId) OrElse _builtIn.Contains(panelId) Then _open.Add(panelId)
+            If _types.ContainsKey(panelId) OrElse _builtIn.Contains(panelId) Then _open.Add(panelId) : Show(panelId)
         End Sub
         ''' <summary>Opens the panel as a tab beside an open sibling; False when the sibling isn't open.</summary>
         Public Shared Function OpenPanelAsSibling(panelId As Guid, siblingPanelId As Guid) As Boolean
             If Not _types.ContainsKey(panelId) OrElse Not _open.Contains(siblingPanelId) Then Return False
-            _open.Add(panelId)
+            _open.Add(panelId) : Show(panelId)
             Return True
         End Function
         Public Shared Sub ClosePanel(panelId As Guid)
             _open.Remove(panelId)
+            If _windows.ContainsKey(panelId) Then _windows(panelId).Hide()
+        End Sub
+        Private Shared Sub Show(panelId As Guid)
+            If Not Windows.Forms.Application.MessageLoop OrElse Not _types.ContainsKey(panelId) Then Return
+            Dim w As Windows.Forms.Form = Nothing
+            If Not _windows.TryGetValue(panelId, w) Then
+                w = New Windows.Forms.Form With {.Text = _captions(panelId), .Width = 480, .Height = 600}
+                Dim c = CType(Activator.CreateInstance(_types(panelId)), Windows.Forms.Control)
+                c.Dock = Windows.Forms.DockStyle.Fill
+                w.Controls.Add(c)
+                ' Closing the window hides the panel, as ClosePanel does.
+                AddHandler w.FormClosing, Sub(s, e) If e.CloseReason = Windows.Forms.CloseReason.UserClosing Then e.Cancel = True : ClosePanel(panelId)
+                _windows(panelId) = w
+            End If
+            w.Show()
         End Sub
         ''' <summary>Type registered for a panel id (for the host stand-in), or Nothing.</summary>
         Public Shared Function GetPanelType(panelId As Guid) As Type
