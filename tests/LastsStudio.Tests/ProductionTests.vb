@@ -173,10 +173,12 @@ Public Class ProductionTests
         Assert.Equal(Result.Success, PlugInFixture.Run("lsAssignStock", "Last body 5"))
         Assert.Equal(Result.Success, Engrave(vDoc, 1, 0.5, "square"))
         Dim vOpened As New RhinoDoc
-        Using vStream As New MemoryStream
+        HostUtils.SetActiveDoc(vOpened)
+        Using vHub As New Lasts_Studio.uc_ProductionHub, vStream As New MemoryStream
             Assert.Null(md_Plugin.WriteDocument(vDoc, New BinaryArchiveWriter(vStream), New FileWriteOptions))
             vStream.Position = 0
             Assert.Null(md_Plugin.ReadDocument(vOpened, New BinaryArchiveReader(vStream), New FileReadOptions))
+            Assert.Equal("Mill A (Fanuc)", vHub.Controls.OfType(Of System.Windows.Forms.TreeView).Single.Nodes(0).Text)
         End Using
         Assert.Equal("engraver", md_Production.Tool(vOpened, 1).@Type)
         Assert.Equal("-5,-55,-5", md_Plugin.Store(vOpened).Element("Stock").@Min)
