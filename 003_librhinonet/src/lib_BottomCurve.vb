@@ -430,9 +430,9 @@ Public NotInheritable Class lib_BottomCurve
 
     ''' <summary>
     ''' Returns the plane through the two crossings of the cut near the maximum X and the midpoint
-    ''' of the two crossings near the minimum X, so it follows the outline's tilt. The outline is
-    ''' not turned by Direction, so it has to lie lengthwise along world X already. Failures return
-    ''' Plane.Unset.
+    ''' of the two crossings near the minimum X, so it follows the outline's tilt; its normal
+    ''' points up (+Z) whichever way the outline runs. The outline is not turned by Direction, so
+    ''' it has to lie lengthwise along world X already. Failures return Plane.Unset.
     ''' </summary>
     Public Shared Function TiltOrient(ByVal ivBottomCurve As Curve, ByVal ivToleranceMillimeters As Double) As Plane
         Dim orientPlane As Plane
@@ -494,6 +494,8 @@ Public NotInheritable Class lib_BottomCurve
             footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, forefootHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
 
             If footCrvInt.Count <> 2 Then Return Plane.Unset
+            ' Crossings by rising Y, whatever way the curve runs, so the normal points up (+Z).
+            If footCrvInt(0).Y > footCrvInt(1).Y Then footCrvInt.Reverse()
 
             heelCrvIntLine = New Line(footCrvInt(0), footCrvInt(1))
 

@@ -83,6 +83,22 @@ Public Class InformationAndLastTests
     End Sub
 
     <Fact>
+    Public Sub OrientByBottom_KeepsTheBodyUpWhenTheOutlineRunsTheOtherWay()
+        ' The fixture's outline turned half round: toe toward -X, so the curve runs the other way.
+        Dim vDoc As New RhinoDoc
+        HostUtils.SetActiveDoc(vDoc)
+        Dim xy = {0, 0, -15, 28, -60, 32, -120, 35, -180, 48, -235, 38, -262, 5, -250, -25, -200, -45, -140, -35, -80, -30, -20, -25}
+        vDoc.Objects.AddCurve(NurbsCurve.Create(True, 3, Enumerable.Range(0, 12).Select(Function(i) New Point3d(xy(2 * i), xy(2 * i + 1), 0))), New DocObjects.ObjectAttributes With {.Name = "r180"})
+        vDoc.Objects.AddMesh(Mesh.CreateFromBox(New BoundingBox(New Point3d(-265, -50, 0), New Point3d(0, 50, 120)), 1, 1, 1), New DocObjects.ObjectAttributes With {.Name = "body"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsOrientByBottom", "r180 body _Enter HeelAxis"))
+        Dim vBox = PlugInFixture.Named(vDoc, "r180").Geometry.GetBoundingBox(True)
+        Assert.Equal(0, vBox.Min.DistanceTo(New Point3d(-0.002, -45.33, 0)), 2)
+        Assert.Equal(0, vBox.Max.DistanceTo(New Point3d(250.488, 39.272, 0)), 2)
+        Dim vBody = PlugInFixture.Named(vDoc, "body").Geometry.GetBoundingBox(True)
+        Assert.Equal({0.0, 120.0}, {Math.Round(vBody.Min.Z, 6), Math.Round(vBody.Max.Z, 6)})
+    End Sub
+
+    <Fact>
     Public Sub BottomUnroll_AddsAFlatOutlineAsLongAsTheSideView()
         Dim vDoc = PlugInFixture.NewLastDocument()
         Assert.Equal(Result.Success, PlugInFixture.Run("lsBottomUnroll", "bottom side"))
