@@ -106,6 +106,10 @@ Public Class InformationAndLastTests
         Dim vBottom = PlugInFixture.Named(vDoc, "bottom").Geometry.GetBoundingBox(True)
         Assert.True(vFlat.Max.X - vFlat.Min.X > vBottom.Max.X - vBottom.Min.X)
         Assert.Equal(vBottom.Max.Y - vBottom.Min.Y, vFlat.Max.Y - vFlat.Min.Y, 0)
+        ' The flat outline is closed, so a bottom surface can be made of it.
+        Dim vPrinted As String = Nothing
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", PlugInFixture.OnLayer(vDoc, "Lasts Studio::Unroll").Single.Id.ToString, vPrinted))
+        Assert.Contains("Bottom surface added", vPrinted)
     End Sub
 
     <Fact>

@@ -156,7 +156,7 @@ Namespace Rhino.Geometry.Intersect
             Return CurveCurve(curve, New LineCurve(line), tolerance, overlapTolerance)
         End Function
 
-        ''' <summary>Crossings of the curve samples with the surface tessellation.</summary>
+        ''' <summary>Crossings of the curve samples with the surface tessellation, refined by bisection on the exact curve and surface.</summary>
         Public Shared Function CurveSurface(curve As Curve, surface As Surface, tolerance As Double, overlapTolerance As Double) As CurveIntersections
             If curve Is Nothing OrElse surface Is Nothing Then Return Nothing
             Dim res As New CurveIntersections()
@@ -165,7 +165,7 @@ Namespace Rhino.Geometry.Intersect
             Dim tol = Math.Max(tolerance, 0.000000001)
             For i = 0 To s.Pts.Length - 2
                 For Each h In m.Tree.SegmentHits(s.Pts(i), s.Pts(i + 1))
-                    Dim t = s.ParamOf(i, h.Item1)
+                    Dim t = RefineOnSurface(curve, surface, s.Ts(i), s.Ts(i + 1), s.ParamOf(i, h.Item1))
                     Dim p = curve.PointAt(t)
                     If res.Any(Function(e) e.PointA.DistanceTo(p) <= tol) Then Continue For
                     Dim u, v As Double
@@ -179,6 +179,22 @@ Namespace Rhino.Geometry.Intersect
                 r2.Add(e)
             Next
             Return r2
+        End Function
+        ''' <summary>Bisection on [a, b] of the curve's signed distance to the surface (along the normal at its closest point); t when it keeps its sign there.</summary>
+        Private Shared Function RefineOnSurface(curve As Curve, surface As Surface, a As Double, b As Double, t As Double) As Double
+            Dim f = Function(x As Double) As Double
+                        Dim p = curve.PointAt(x), u, v As Double
+                        surface.ClosestPoint(p, u, v)
+                        Return (p - surface.PointAt(u, v)) * surface.NormalAt(u, v)
+                    End Function
+            Dim fa = f(a), fb = f(b)
+            If (fa > 0 AndAlso fb > 0) OrElse (fa < 0 AndAlso fb < 0) Then Return t
+            If fa = 0 OrElse fb = 0 Then Return If(fa = 0, a, b)
+            For k = 1 To 60
+                Dim mid = 0.5 * (a + b), fm = f(mid)
+                If (fa <= 0 AndAlso fm <= 0) OrElse (fa >= 0 AndAlso fm >= 0) Then a = mid : fa = fm Else b = mid
+            Next
+            Return 0.5 * (a + b)
         End Function
         Public Shared Function CurveBrep(curve As Curve, brep As Brep, tolerance As Double, ByRef overlapCurves As Curve(), ByRef intersectionPoints As Point3d()) As Boolean
             overlapCurves = New Curve() {}
