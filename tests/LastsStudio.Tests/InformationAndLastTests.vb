@@ -134,6 +134,12 @@ Public Class InformationAndLastTests
         Dim vBottom = PlugInFixture.Named(vDoc, "bottom").Geometry.GetBoundingBox(True)
         Assert.Equal(vBottom.Min.X, vSurface.Min.X, 0)
         Assert.Equal(vBottom.Max.Y, vSurface.Max.Y, 0)
+        ' A polyline outline too (the README's rectangle).
+        vDoc.Objects.AddPolyline({New Point3d(0, 0, 0), New Point3d(250, 0, 0), New Point3d(250, 90, 0), New Point3d(0, 90, 0), New Point3d(0, 0, 0)}, New DocObjects.ObjectAttributes With {.Name = "rectangle"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", "rectangle"))
+        Dim vRectangle = PlugInFixture.OnLayer(vDoc, "Lasts Studio::Bottom")(1).Geometry.GetBoundingBox(True)
+        Assert.Equal(0, vRectangle.Min.DistanceTo(New Point3d(0, 0, 0)), 6)
+        Assert.Equal(0, vRectangle.Max.DistanceTo(New Point3d(250, 90, 0)), 6)
     End Sub
 
     <Fact>

@@ -528,7 +528,8 @@ Namespace Rhino.Geometry
             Return TryGetEllipse(ellipse, RhinoMath.ZeroTolerance)
         End Function
         Public Function TryGetEllipse(ByRef ellipse As Ellipse, tolerance As Double) As Boolean
-            If Not IsClosed Then Return False
+            ' A polygon's corners may lie on an ellipse; it is no ellipse.
+            If Not IsClosed OrElse IsPolyline() Then Return False
             Dim pl As Plane
             If Not TryGetPlane(pl, Math.Max(tolerance, 0.000001)) Then Return False
             Dim e As Ellipse
@@ -905,7 +906,7 @@ Namespace Rhino.Geometry
             For i = 1 To pa._pts.Count - 1
                 np.Add(pa._pts(i)) : nt.Add(pa._ts(i) + shift)
             Next
-            _pts = np : _ts = nt
+            _pts = np : _ts = nt : Changed()
             Return True
         End Function
         Public Overrides Function IsPolyline() As Boolean
