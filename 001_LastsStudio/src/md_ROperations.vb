@@ -166,7 +166,7 @@ Namespace Global.ls.Core
 
         ''' <summary>
         ''' Compares the last with a reference: the largest distance of a vertex of the last from
-        ''' the reference, drawn as a line from the reference to that vertex.
+        ''' the reference, drawn as a line from the reference to that vertex (none when it is 0).
         ''' </summary>
         Friend Function IOpsInspect(ivDoc As RhinoDoc) As Result
             Dim vLast = PickObjects("Select the last", ObjectType.Mesh Or ObjectType.Brep)
@@ -174,8 +174,9 @@ Namespace Global.ls.Core
             Dim vReference = PickObjects("Select the reference", ObjectType.Mesh Or ObjectType.Brep)
             If vReference Is Nothing Then Return Result.Cancel
             Dim vLine = lib_Geometry.FarthestPoint(md_Machining.BodyMesh(vReference(0).Geometry), md_Machining.BodyMesh(vLast(0).Geometry))
-            If Not vLine.IsValid Then RhinoApp.WriteLine(T("The last could not be compared with the reference.")) : Return Result.Failure
-            AddToLayer(ivDoc, New LineCurve(vLine), "Inspect")
+            If Not vLine.From.IsValid Then RhinoApp.WriteLine(T("The last could not be compared with the reference.")) : Return Result.Failure
+            ' An identical reference gives a zero-long line: deviation 0, nothing to mark.
+            If vLine.IsValid Then AddToLayer(ivDoc, New LineCurve(vLine), "Inspect")
             RhinoApp.WriteLine($"{T("Largest deviation")}: {vLine.Length:0.###} {T("at")} {vLine.To.X:0.###}, {vLine.To.Y:0.###}, {vLine.To.Z:0.###}")
             Return Result.Success
         End Function

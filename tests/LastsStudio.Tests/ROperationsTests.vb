@@ -146,6 +146,11 @@ Public Class ROperationsTests
         Dim vMark = CType(PlugInFixture.OnLayer(vDoc, "Lasts Studio::Inspect").Single.Geometry, Curve)
         Assert.Equal(118, vMark.PointAtStart.Z, 6)
         Assert.Equal(120, vMark.PointAtEnd.Z, 6)
+        ' An identical reference: no deviation, no mark.
+        vDoc.Objects.AddMesh(Mesh.CreateFromBox(New BoundingBox(New Point3d(0, -50, 0), New Point3d(265, 50, 120)), 1, 1, 1), New DocObjects.ObjectAttributes With {.Name = "same"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsIOpsInspect", "body same", vPrinted))
+        Assert.Contains("Largest deviation: 0 at", vPrinted)
+        Assert.Single(PlugInFixture.OnLayer(vDoc, "Lasts Studio::Inspect"))
     End Sub
 
     <Fact>
