@@ -79,28 +79,33 @@ Namespace Global.ls.Core
         End Function
 
         ''' <summary>
-        ''' Rebuilds the selected surface in place as a cubic surface with the given number of
-        ''' control points (fewer make it smoother), and prints how far it moved (largest distance
-        ''' of an 11 x 11 sample of the old one).
+        ''' Rebuilds the selected surface (or every face of the brep) in place as a cubic surface
+        ''' with the given number of control points (fewer make it smoother), and prints how far it
+        ''' moved (largest distance of an 11 x 11 sample of each old one).
         ''' </summary>
         Friend Function ROpsResurface(ivDoc As RhinoDoc) As Result
             Dim vPicked = PickObjects("Select the surface to rebuild", ObjectType.Surface Or ObjectType.Brep)
             If vPicked Is Nothing Then Return Result.Cancel
-            Dim vSurface = If(TryCast(vPicked(0).Geometry, Surface), TryCast(vPicked(0).Geometry, Brep)?.Faces(0))
+            Dim vBrep = TryCast(vPicked(0).Geometry, Brep)
+            Dim vSurfaces = If(vBrep?.Faces.Cast(Of Surface).ToList, New List(Of Surface) From {CType(vPicked(0).Geometry, Surface)})
             Dim vPoints As Double = 8
             If Not AskNumber("Control points in each direction", vPoints) Then Return Result.Cancel
-            Dim vRebuilt = vSurface.Rebuild(3, 3, CInt(vPoints), CInt(vPoints))
-            If vRebuilt Is Nothing Then RhinoApp.WriteLine(T("The surface could not be rebuilt.")) : Return Result.Failure
+            Dim vRebuilt = vSurfaces.Select(Function(s) s.Rebuild(3, 3, CInt(vPoints), CInt(vPoints))).ToList
+            If vRebuilt.Contains(Nothing) Then RhinoApp.WriteLine(T("The surface could not be rebuilt.")) : Return Result.Failure
 
             Dim vDeviation As Double = 0
-            For i = 0 To 10
-                For j = 0 To 10
-                    Dim vPoint = vSurface.PointAt(vSurface.Domain(0).ParameterAt(i / 10), vSurface.Domain(1).ParameterAt(j / 10))
-                    Dim u, v As Double
-                    If vRebuilt.ClosestPoint(vPoint, u, v) Then vDeviation = Math.Max(vDeviation, vPoint.DistanceTo(vRebuilt.PointAt(u, v)))
+            For k = 0 To vSurfaces.Count - 1
+                Dim vSurface = vSurfaces(k)
+                For i = 0 To 10
+                    For j = 0 To 10
+                        Dim vPoint = vSurface.PointAt(vSurface.Domain(0).ParameterAt(i / 10), vSurface.Domain(1).ParameterAt(j / 10))
+                        Dim u, v As Double
+                        If vRebuilt(k).ClosestPoint(vPoint, u, v) Then vDeviation = Math.Max(vDeviation, vPoint.DistanceTo(vRebuilt(k).PointAt(u, v)))
+                    Next
                 Next
             Next
-            ivDoc.Objects.Replace(vPicked(0).Id, vRebuilt)
+            ' A brep keeps every face, each rebuilt; a surface becomes the rebuilt surface.
+            ivDoc.Objects.Replace(vPicked(0).Id, If(vBrep Is Nothing, CType(vRebuilt(0), GeometryBase), lib_Cast.Brep(vRebuilt.Cast(Of Surface).ToList, ivDoc.ModelAbsoluteTolerance)))
             RhinoApp.WriteLine($"{T("Surface rebuilt with")} {CInt(vPoints)} x {CInt(vPoints)} {T("control points, largest deviation")} {vDeviation:0.###}")
             Return Result.Success
         End Function

@@ -84,6 +84,27 @@ Public Class ROperationsTests
         Assert.True(Roughness(vRebuilt) < vBefore / 3, $"{Roughness(vRebuilt)} / {vBefore}")
     End Sub
 
+    <Fact>
+    Public Sub ROpsResurface_RebuildsEveryFaceOfABrep()
+        ' Bottom surfaces of the outline at Z 0 and Z 130, joined into one brep of two faces.
+        Dim vDoc = PlugInFixture.NewLastDocument()
+        Dim vTop = CType(PlugInFixture.Named(vDoc, "bottom").Geometry.Duplicate, Curve)
+        vTop.Transform(Transform.Translation(0, 0, 130))
+        vDoc.Objects.AddCurve(vTop, New DocObjects.ObjectAttributes With {.Name = "top"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", "bottom"))
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", "top"))
+        For Each vName In {"bottom", "top", "body", "side"}
+            vDoc.Objects.Delete(PlugInFixture.Named(vDoc, vName), True)
+        Next
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsROpsFusion", "all"))
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsROpsResurface", "all 12"))
+        Dim vBrep = CType(vDoc.Objects.Single.Geometry, Brep)
+        Assert.Equal(2, vBrep.Faces.Count)
+        Assert.All(vBrep.Faces, Sub(f) Assert.Equal(12, f.ToNurbsSurface.PointCount(0)))
+        Dim vBox = vBrep.GetBoundingBox(True)
+        Assert.Equal({0.0, 130.0}, {Math.Round(vBox.Min.Z, 3), Math.Round(vBox.Max.Z, 3)})
+    End Sub
+
     ''' <summary>
     ''' The mean size of the second differences of Z along both directions of a 41 x 41 grid.
     ''' </summary>
