@@ -86,8 +86,8 @@ Public NotInheritable Class gp_GetLine
                                                           lnOnviewplane,
                                                           ptIntersectionNewPlane,
                                                           ptIntersectionBasePlane) Then
-          ' Only the point on the base line is used, so the end stays on the vector.
-          _ThisLine = New Geometry.Line(_StartPt, ptIntersectionBasePlane)
+          ' Only the point on the base line (the first, of lnBase) is used, so the end stays on the vector.
+          _ThisLine = New Geometry.Line(_StartPt, ptIntersectionNewPlane)
         Else
           ' With no closest points, nothing is drawn and IsValid returns False.
           _ThisLine = Geometry.Line.Unset

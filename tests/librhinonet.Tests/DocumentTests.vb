@@ -96,6 +96,12 @@ Public Class DocumentTests
             gp.Get()
             Assert.False(gp.IsValid())
         End Using
+        ' Constrained: the end is the point on the base line (the view looks down -Z).
+        Rhino.Input.HostInput.Push("10,0,0")
+        Using gp As New gp_GetLine(Point3d.Origin, New Vector3d(1, 1, 0), 0.1)
+            Assert.Equal(Rhino.Input.GetResult.Point, gp.Get())
+            Near(New Point3d(5, 5, 0), gp.Line().To)
+        End Using
     End Sub
 
     <System.Runtime.InteropServices.Guid("5d2c1a9e-3f47-4b8e-9a61-0c7e2b4f8d13")>
