@@ -238,10 +238,8 @@ Public Class obj_GradingIO
         Try
 
 
-            ' The Version row always uses ";" whatever optSeparator is. ParseCSV takes its
-            ' separator from this row, so the other rows are found only when optSeparator is also
-            ' ";".
-            Dim lvResult As String = $"Version;{Assembly.GetExecutingAssembly.GetName().Version.ToString()}{Environment.NewLine}"
+            ' ParseCSV takes its separator from the Version row, so it uses optSeparator too.
+            Dim lvResult As String = $"Version{optSeparator}{Assembly.GetExecutingAssembly.GetName().Version.ToString()}{Environment.NewLine}"
 
             lvResult &= $"GradingType{optSeparator}{GradingType.ToString}{Environment.NewLine}"
 

@@ -58,6 +58,9 @@ Public Class GradingTests
         Assert.True(io.IsEqual(back, 0.0001))
         Assert.False(back.SizeList(1).Enabled)
         Assert.Equal(obj_GradingIO.eGradingType.LengthBall, back.GradingType)
+        ' The default separator "," reads back too (its Version row used to be written with ";").
+        Assert.True(obj_GradingIO.ParseCSV(io.ToCSV(3), back), io.ToCSV(3))
+        Assert.True(io.IsEqual(back, 0.0001))
         Dim xml = io.ToXML(3)
         Assert.True(obj_GradingIO.ParseXML(xml, back), xml)
         Assert.True(io.IsEqual(back, 0.0001))
