@@ -84,6 +84,27 @@ Public Class ROperationsTests
         Assert.True(Roughness(vRebuilt) < vBefore / 3, $"{Roughness(vRebuilt)} / {vBefore}")
     End Sub
 
+    <Fact>
+    Public Sub ROpsResurface_RebuildsEveryFaceOfABrep()
+        ' Bottom surfaces of the outline at Z 0 and Z 130, joined into one brep of two faces.
+        Dim vDoc = PlugInFixture.NewLastDocument()
+        Dim vTop = CType(PlugInFixture.Named(vDoc, "bottom").Geometry.Duplicate, Curve)
+        vTop.Transform(Transform.Translation(0, 0, 130))
+        vDoc.Objects.AddCurve(vTop, New DocObjects.ObjectAttributes With {.Name = "top"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", "bottom"))
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsSurfaceFromBottom", "top"))
+        For Each vName In {"bottom", "top", "body", "side"}
+            vDoc.Objects.Delete(PlugInFixture.Named(vDoc, vName), True)
+        Next
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsROpsFusion", "all"))
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsROpsResurface", "all 12"))
+        Dim vBrep = CType(vDoc.Objects.Single.Geometry, Brep)
+        Assert.Equal(2, vBrep.Faces.Count)
+        Assert.All(vBrep.Faces, Sub(f) Assert.Equal(12, f.ToNurbsSurface.PointCount(0)))
+        Dim vBox = vBrep.GetBoundingBox(True)
+        Assert.Equal({0.0, 130.0}, {Math.Round(vBox.Min.Z, 3), Math.Round(vBox.Max.Z, 3)})
+    End Sub
+
     ''' <summary>
     ''' The mean size of the second differences of Z along both directions of a 41 x 41 grid.
     ''' </summary>
@@ -146,6 +167,11 @@ Public Class ROperationsTests
         Dim vMark = CType(PlugInFixture.OnLayer(vDoc, "Lasts Studio::Inspect").Single.Geometry, Curve)
         Assert.Equal(118, vMark.PointAtStart.Z, 6)
         Assert.Equal(120, vMark.PointAtEnd.Z, 6)
+        ' An identical reference: no deviation, no mark.
+        vDoc.Objects.AddMesh(Mesh.CreateFromBox(New BoundingBox(New Point3d(0, -50, 0), New Point3d(265, 50, 120)), 1, 1, 1), New DocObjects.ObjectAttributes With {.Name = "same"})
+        Assert.Equal(Result.Success, PlugInFixture.Run("lsIOpsInspect", "body same", vPrinted))
+        Assert.Contains("Largest deviation: 0 at", vPrinted)
+        Assert.Single(PlugInFixture.OnLayer(vDoc, "Lasts Studio::Inspect"))
     End Sub
 
     <Fact>
