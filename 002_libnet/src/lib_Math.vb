@@ -674,11 +674,12 @@ Public NotInheritable Class lib_Math
 
                 For i As Integer = 1 To lExpression.Length - 1
 
-                    If lExpression.Substring(i, 1) = "+" OrElse
+                    ' A sign right after an operator belongs to the number, e.g. "3*-2".
+                    If lValue <> Nothing AndAlso (lExpression.Substring(i, 1) = "+" OrElse
                        lExpression.Substring(i, 1) = "-" OrElse
                        lExpression.Substring(i, 1) = "*" OrElse
                        lExpression.Substring(i, 1) = "/" OrElse
-                       lExpression.Substring(i, 1) = "^" Then
+                       lExpression.Substring(i, 1) = "^") Then
                         lValuesAndArithmeticChars.Add(lValue)
                         lValuesAndArithmeticChars.Add(lExpression.Substring(i, 1))
                         lValue = Nothing
@@ -715,9 +716,9 @@ Public NotInheritable Class lib_Math
                             lNumnerValue = lValue1 ^ lValue2
                         End If
 
-                        ' The exact operand-operator-operand text is replaced, and the token
-                        ' list is then rebuilt from the rewritten text.
-                        lExpression = lExpression.Replace(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1), lib_Utils.FormatNumber(lNumnerValue, 9, False, True))
+                        ' The first copy of the operand-operator-operand text, the one computed,
+                        ' is replaced, and the token list is then rebuilt from the rewritten text.
+                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumnerValue, 9, False, True), 1)
 
                         Continue While
 
@@ -744,7 +745,7 @@ Public NotInheritable Class lib_Math
                             lNumnerValue = lValue1 - lValue2
                         End If
 
-                        lExpression = lExpression.Replace(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1), lib_Utils.FormatNumber(lNumnerValue, 9, False, True))
+                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumnerValue, 9, False, True), 1)
 
                         Continue While
 

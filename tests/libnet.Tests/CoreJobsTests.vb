@@ -55,10 +55,13 @@ Public Class CoreJobsTests
         list.AddOrUpdate("half", "{MATH:[length]/2}", False)
         list.AddOrUpdate("size", "{IF:[half]>100,big;ELSE,small}", False)
         list.AddOrUpdate("label", "L[half]-[size]-[missing]", False)
+        list.AddOrUpdate("neg", "-3", True)
+        list.AddOrUpdate("twice", "{MATH:2*[neg]}", False)
         list.UpdateRuntimeValues()
         Assert.Equal("125", list(list.IndexOf("half")).RuntimeValue)
         Assert.Equal("big", list(list.IndexOf("size")).RuntimeValue)
         Assert.Equal("L125-big-", list(list.IndexOf("[label]")).RuntimeValue)
+        Assert.Equal("-6", list(list.IndexOf("twice")).RuntimeValue)
     End Sub
 
     <Fact>
@@ -66,6 +69,8 @@ Public Class CoreJobsTests
         Assert.Equal(14.0, lib_Math.ComputeExpression("2+3*4"), 6)
         Assert.Equal(20.0, lib_Math.ComputeExpression("(2 + 3) * 4"), 6)
         Assert.Equal(-1.5, lib_Math.ComputeExpression("1.5-3"), 6)
+        Assert.Equal(42.0, lib_Math.ComputeExpression("2*3+12*3"), 6)
+        Assert.Equal(-6.0, lib_Math.ComputeExpression("3*-2"), 6)
     End Sub
 
     <Fact>
