@@ -368,7 +368,7 @@ Failed:
         End Try : Return Nothing
     End Function
 
-    Public Shared Function StringToLCID(ivName As Integer) As Integer
+    Public Shared Function StringToLCID(ivName As String) As Integer
         Try
             Dim tmpNewCultureInfo As New Globalization.CultureInfo(ivName)
             Return tmpNewCultureInfo.LCID

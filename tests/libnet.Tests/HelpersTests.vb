@@ -25,6 +25,7 @@ Public Class HelpersTests
             Assert.Equal("Absatzhöhe", dictionary.Get("heel HEIGHT"))
             Assert.Equal("Heel height", dictionary.ToEnglish("Absatzhöhe"))
             Assert.Equal("de", dictionary.ActiveISO)
+            Assert.Equal(1031, obj_Dictionary.StringToLCID("de-DE"))
             Assert.Null(dictionary.SetActiveLanguage("fr-FR"))
             Assert.Equal({"Hauteur du talon", "Toe spring"}, dictionary.Get({"Heel height", "Toe spring"}))
             Assert.StartsWith("Dictionary for Japanese", dictionary.SetActiveLanguage(1041))
