@@ -483,9 +483,9 @@ Public NotInheritable Class lib_Convert
             Dim genstring As String = Nothing
             For i As Integer = 0 To input.Length - 1
                 ' Convert.ToByte throws for character codes above 255, which turns the whole
-                ' result into Nothing. Hex adds no leading zero: code 10 gives "A" and "A" (65)
-                ' gives "41".
-                Dim R As String = Conversion.Hex(Convert.ToByte(Char.Parse(input.Chars(i))))
+                ' result into Nothing. Two digits a byte, as hex2bin reads them: code 10 gives
+                ' "0A" and "A" (65) gives "41".
+                Dim R As String = Conversion.Hex(Convert.ToByte(Char.Parse(input.Chars(i)))).PadLeft(2, "0"c)
                 genstring += R
             Next
             Return genstring

@@ -84,7 +84,7 @@ Public Class HelpersTests
         Assert.Equal(ids, lib_Convert.ToGuidList(lib_Convert.ToText(ids)))
         Assert.Equal({"a", "", "b"}, lib_Convert.ToStringList("a" & vbCr & vbCr & "b"))
         Assert.Equal("a" & Environment.NewLine & "b" & Environment.NewLine, lib_Convert.ToText(New List(Of String) From {"a", vbCrLf, "b"}))
-        Assert.Equal("Lasts", lib_Convert.hex2bin(lib_Convert.Bin2Hex("Lasts")))
+        Assert.Equal("La" & vbTab & "sts", lib_Convert.hex2bin(lib_Convert.Bin2Hex("La" & vbTab & "sts")))
     End Sub
 
     <Fact>
