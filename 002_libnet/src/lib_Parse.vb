@@ -403,7 +403,7 @@ Public NotInheritable Class lib_Parse
 
 			Try
 				result = Color.FromName(input)
-				If result <> Color.Empty Then Return True
+				If result.IsKnownColor Then Return True
 			Catch exkc As Exception
 			End Try
 

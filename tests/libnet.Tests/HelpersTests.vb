@@ -69,6 +69,7 @@ Public Class HelpersTests
         Assert.True(lib_Parse.ColorTryParse("-16777216", c))
         Assert.Equal(Color.Black.ToArgb, c.ToArgb)
         Assert.Equal(Color.Red, lib_Parse.ColorParse("Red"))
+        Assert.False(lib_Parse.ColorTryParse("notacolor", c))
     End Sub
 
     <Fact>
