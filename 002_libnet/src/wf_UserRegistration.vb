@@ -259,6 +259,8 @@ Public Class wf_UserRegistration
             If (tbCode_Code.Text <> vTextOk) Then
                 tbCode_Code.Text = vTextOk
                 tbCode_Code.SelectionStart = tbCode_Code.Text.Length
+                ' The pass raised by setting Text has checked the code already.
+                Exit Try
             End If
 
             ' Exactly six digits starts activation by itself. MaxLength is 62, so a seventh digit

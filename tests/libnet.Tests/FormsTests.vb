@@ -90,7 +90,7 @@ Public Class FormsTests
                             form.btContact_GetCode.PerformClick()
                         ElseIf form.pnCode.Enabled AndAlso codeStep Is Nothing Then
                             codeStep = form.lbTop_Label.Text
-                            form.tbCode_Code.Text = "123456"
+                            form.tbCode_Code.Text = "123 456"
                         End If
                     End Sub, boxes)
                 Assert.Equal({"Invalid or expired code."}, boxes)
