@@ -17,7 +17,7 @@ Public Class HelpersTests
             Assert.NotNull(obj_Dictionary.Load(err, work))
             Assert.StartsWith("Dictionary not found", err)
             File.WriteAllText(Path.Combine(work.FullName, "dictionary.csv"), String.Join(vbCrLf, {
-                "// Lasts Studio", "", "1033;de-DE;fr-FR", "Heel height;Absatzh&#246;he;Hauteur du talon", "", "Toe spring;Spitzenhub;"}), System.Text.Encoding.Unicode)
+                "// Lasts Studio", "", "1033;de-DE;fr-FR", "Heel height;Absatzh&#246;he;Hauteur du talon", "Heel&#59; toe;Ferse&#59; Spitze", "", "Toe spring;Spitzenhub;"}), System.Text.Encoding.Unicode)
             Dim dictionary = obj_Dictionary.Load(err, work, {"dictionary.tsv", "dictionary.csv"})
             Assert.Null(err)
             Assert.Null(dictionary.SetActiveLanguage(1031))
@@ -25,6 +25,8 @@ Public Class HelpersTests
             Assert.Equal("Absatzhöhe", dictionary.Get("heel HEIGHT"))
             Assert.Equal("Heel height", dictionary.ToEnglish("Absatzhöhe"))
             Assert.Equal("de", dictionary.ActiveISO)
+            Assert.Equal("Ferse; Spitze", dictionary.Get("Heel; toe"))
+            Assert.Equal(1031, obj_Dictionary.StringToLCID("de-DE"))
             Assert.Null(dictionary.SetActiveLanguage("fr-FR"))
             Assert.Equal({"Hauteur du talon", "Toe spring"}, dictionary.Get({"Heel height", "Toe spring"}))
             Assert.StartsWith("Dictionary for Japanese", dictionary.SetActiveLanguage(1041))
@@ -68,6 +70,7 @@ Public Class HelpersTests
         Assert.True(lib_Parse.ColorTryParse("-16777216", c))
         Assert.Equal(Color.Black.ToArgb, c.ToArgb)
         Assert.Equal(Color.Red, lib_Parse.ColorParse("Red"))
+        Assert.False(lib_Parse.ColorTryParse("notacolor", c))
     End Sub
 
     <Fact>
@@ -83,7 +86,7 @@ Public Class HelpersTests
         Assert.Equal(ids, lib_Convert.ToGuidList(lib_Convert.ToText(ids)))
         Assert.Equal({"a", "", "b"}, lib_Convert.ToStringList("a" & vbCr & vbCr & "b"))
         Assert.Equal("a" & Environment.NewLine & "b" & Environment.NewLine, lib_Convert.ToText(New List(Of String) From {"a", vbCrLf, "b"}))
-        Assert.Equal("Lasts", lib_Convert.hex2bin(lib_Convert.Bin2Hex("Lasts")))
+        Assert.Equal("La" & vbTab & "sts", lib_Convert.hex2bin(lib_Convert.Bin2Hex("La" & vbTab & "sts")))
     End Sub
 
     <Fact>
