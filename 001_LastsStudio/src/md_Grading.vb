@@ -256,9 +256,9 @@ Namespace Global.ls.Core
                 vRecord.Add(vLWH.ToXElement(3))
                 RhinoApp.WriteLine($"{vRecord.@Name}: {T("Size")} {Num(vMeasures(0))}, LWH {vLWH.Length:0.0} x {vLWH.Width:0.0} x {vLWH.Height:0.0}")
             ElseIf vNext < cMeasures.Length Then
-                RhinoApp.WriteLine($"{T("Template stored; lsLastTemplateContinue asks from")} [{cMeasures(vNext)}]")
+                RhinoApp.WriteLine($"{T("Template stored: lsLastTemplateContinue asks from")} [{cMeasures(vNext)}]")
             Else
-                RhinoApp.WriteLine(T("Template stored; lsLastTemplateContinue applies it."))
+                RhinoApp.WriteLine(T("Template stored: lsLastTemplateContinue applies it."))
             End If
 
             StoreTemplate(ivDoc, ivList, ivLastId, vNext)
@@ -403,7 +403,7 @@ Namespace Global.ls.Core
                 If Not ReferencesValid(vList, vList(i).Name, vList(i).Value) Then Return Result.Failure
             Next
             StoreTemplate(ivDoc, vList, vBody.Id, 0)
-            RhinoApp.WriteLine($"{vList.Count} {T("variables imported; lsLastTemplateContinue asks their values.")}")
+            RhinoApp.WriteLine($"{vList.Count} {T("variables imported: lsLastTemplateContinue asks their values.")}")
             Return Result.Success
         End Function
 #End Region

@@ -132,10 +132,9 @@ Failed:
                     Throw New Exception("Dictionary file invalid header.")
                 End If
                 ' Lines are trimmed before the comment and header checks, so indented comment
-                ' markers still count. HTML numbers are read in each cell, and the ";" that ends
-                ' one does not split a row, so "&#59;" writes a ";".
+                ' markers still count.
                 For Thr As Integer = 0 To _Lines.Length - 1
-                    _Lines(Thr) = _Lines(Thr).Trim
+                    _Lines(Thr) = lib_HTML.HTMLNumberToSymbol(_Lines(Thr).Trim)
                 Next
                 _AvailableLCIDs = New List(Of Integer) : Dim _c() As String = Nothing
                 ' The header is the first line that is not a comment, and the loop always exits
@@ -185,13 +184,13 @@ Failed:
                     For Thr As Integer = headerIDX + 1 To _Lines.Length - 1
                         If String.IsNullOrWhiteSpace(_Lines(Thr)) Then Continue For
                         If _Lines(Thr).StartsWith("//") Or _Lines(Thr).StartsWith("'") Then Continue For
-                        _tmp = System.Text.RegularExpressions.Regex.Split(_Lines(Thr), "(?<!&#[0-9]+)" & _ColumnSeparator)
+                        _tmp = _Lines(Thr).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
                         If Not _tmp Is Nothing Then
                             ' Rows shorter than the active column, or with an empty English or
                             ' local cell, are dropped, so both lists stay parallel by index.
                             If _tmp.Length - 1 >= _ActiveLCIDIndex AndAlso (_tmp(0).Length > 0 And _tmp(_ActiveLCIDIndex).Length > 0) Then
-                                _Dictionary_EN.Add(lib_HTML.HTMLNumberToSymbol(_tmp(0)))
-                                _Dictionary_Local.Add(lib_HTML.HTMLNumberToSymbol(_tmp(_ActiveLCIDIndex)))
+                                _Dictionary_EN.Add(_tmp(0))
+                                _Dictionary_Local.Add(_tmp(_ActiveLCIDIndex))
                             End If
                         End If
                     Next

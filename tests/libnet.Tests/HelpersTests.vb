@@ -17,7 +17,7 @@ Public Class HelpersTests
             Assert.NotNull(obj_Dictionary.Load(err, work))
             Assert.StartsWith("Dictionary not found", err)
             File.WriteAllText(Path.Combine(work.FullName, "dictionary.csv"), String.Join(vbCrLf, {
-                "// Lasts Studio", "", "1033;de-DE;fr-FR", "Heel height;Absatzh&#246;he;Hauteur du talon", "Heel&#59; toe;Ferse&#59; Spitze", "", "Toe spring;Spitzenhub;"}), System.Text.Encoding.Unicode)
+                "// Lasts Studio", "", "1033;de-DE;fr-FR", "Heel height;Absatzh&#246;he;Hauteur du talon", "", "Toe spring;Spitzenhub;"}), System.Text.Encoding.Unicode)
             Dim dictionary = obj_Dictionary.Load(err, work, {"dictionary.tsv", "dictionary.csv"})
             Assert.Null(err)
             Assert.Null(dictionary.SetActiveLanguage(1031))
@@ -25,7 +25,6 @@ Public Class HelpersTests
             Assert.Equal("Absatzhöhe", dictionary.Get("heel HEIGHT"))
             Assert.Equal("Heel height", dictionary.ToEnglish("Absatzhöhe"))
             Assert.Equal("de", dictionary.ActiveISO)
-            Assert.Equal("Ferse; Spitze", dictionary.Get("Heel; toe"))
             Assert.Equal(1031, obj_Dictionary.StringToLCID("de-DE"))
             Assert.Null(dictionary.SetActiveLanguage("fr-FR"))
             Assert.Equal({"Hauteur du talon", "Toe spring"}, dictionary.Get({"Heel height", "Toe spring"}))
