@@ -36,6 +36,7 @@ Public Class InformationAndLastTests
             Assert.Equal(Result.Success, PlugInFixture.Run("lsOptions", "Language de-DE UpdateCheckDays 3 _Enter", vPrinted))
             Assert.Equal(1031, md_Plugin.Dictionary.ActiveLCID)
             Assert.Equal("Größe", md_Plugin.T("Size"))
+            Assert.Equal("Gradiersystem", md_Plugin.T("Grading system"))
             Assert.Equal(3, Lasts_Studio.My.Settings.UpdateCheckDays)
             Assert.Equal(Result.Failure, PlugInFixture.Run("lsOptions", "Language xx-XX", vPrinted))
             Assert.Contains("Unbekannte Sprache: xx-XX", vPrinted)
