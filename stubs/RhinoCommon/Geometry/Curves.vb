@@ -329,18 +329,7 @@ Namespace Rhino.Geometry
         Private Function RefineClosest(p As Point3d, seg As Integer, frac As Double) As Double
             Dim t0 = S.ParamOf(seg, frac)
             If TypeOf Me Is LineCurve OrElse TypeOf Me Is PolylineCurve Then Return t0
-            Dim a = S.Ts(Math.Max(0, seg - 1)), b = S.Ts(Math.Min(S.Ts.Length - 1, seg + 2))
-            Dim g = (Math.Sqrt(5) - 1) / 2
-            Dim c = b - g * (b - a), d = a + g * (b - a)
-            Dim fc = PointAt(c).DistanceToSquared(p), fd = PointAt(d).DistanceToSquared(p)
-            For k = 1 To 60
-                If fc < fd Then
-                    b = d : d = c : fd = fc : c = b - g * (b - a) : fc = PointAt(c).DistanceToSquared(p)
-                Else
-                    a = c : c = d : fc = fd : d = a + g * (b - a) : fd = PointAt(d).DistanceToSquared(p)
-                End If
-            Next
-            Dim tr = 0.5 * (a + b)
+            Dim tr = GeoAlgo.GoldenMin(Function(x) PointAt(x).DistanceToSquared(p), S.Ts(Math.Max(0, seg - 1)), S.Ts(Math.Min(S.Ts.Length - 1, seg + 2)))
             Return If(PointAt(tr).DistanceToSquared(p) <= PointAt(t0).DistanceToSquared(p), tr, t0)
         End Function
         Public Function ClosestPoints(otherCurve As Curve, ByRef pointOnThisCurve As Point3d, ByRef pointOnOtherCurve As Point3d) As Boolean
@@ -396,17 +385,8 @@ Namespace Rhino.Geometry
         Private Function RefineGap(target As Func(Of Point3d, Point3d), t As Double) As Double
             Dim gap = Function(x As Double) PointAt(x).DistanceTo(target(PointAt(x)))
             Dim i = S.Segment(t)
-            Dim a = S.Ts(Math.Max(0, i - 1)), b = S.Ts(Math.Min(S.Ts.Length - 1, i + 2))
-            Dim g = (Math.Sqrt(5) - 1) / 2
-            Dim c = b - g * (b - a), e = a + g * (b - a), fc = gap(c), fe = gap(e)
-            For k = 1 To 60
-                If fc < fe Then
-                    b = e : e = c : fe = fc : c = b - g * (b - a) : fc = gap(c)
-                Else
-                    a = c : c = e : fc = fe : e = a + g * (b - a) : fe = gap(e)
-                End If
-            Next
-            Return If(gap(0.5 * (a + b)) < gap(t), 0.5 * (a + b), t)
+            Dim tr = GeoAlgo.GoldenMin(gap, S.Ts(Math.Max(0, i - 1)), S.Ts(Math.Min(S.Ts.Length - 1, i + 2)))
+            Return If(gap(tr) < gap(t), tr, t)
         End Function
         Public Shared Function GetDistancesBetweenCurves(curveA As Curve, curveB As Curve, tolerance As Double, ByRef maxDistance As Double, ByRef maxDistanceParameterA As Double, ByRef maxDistanceParameterB As Double, ByRef minDistance As Double, ByRef minDistanceParameterA As Double, ByRef minDistanceParameterB As Double) As Boolean
             If curveA Is Nothing OrElse curveB Is Nothing Then Return False

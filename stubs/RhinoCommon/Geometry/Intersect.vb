@@ -92,12 +92,7 @@ Namespace Rhino.Geometry.Intersect
                 Dim d0 = plane.DistanceTo(s.Pts(i)), d1 = plane.DistanceTo(s.Pts(i + 1))
                 If (d0 > 0 AndAlso d1 > 0) OrElse (d0 < 0 AndAlso d1 < 0) Then Continue For
                 If d0 = 0 AndAlso d1 = 0 Then Continue For
-                Dim a = s.Ts(i), b = s.Ts(i + 1), fa = d0
-                For k = 1 To 60
-                    Dim m = 0.5 * (a + b), fm = plane.DistanceTo(curve.PointAt(m))
-                    If (fa <= 0 AndAlso fm <= 0) OrElse (fa >= 0 AndAlso fm >= 0) Then a = m : fa = fm Else b = m
-                Next
-                Dim t = 0.5 * (a + b)
+                Dim t = GeoAlgo.Bisect(Function(x) plane.DistanceTo(curve.PointAt(x)), s.Ts(i), s.Ts(i + 1), d0)
                 Dim p = curve.PointAt(t)
                 If Not Double.IsNaN(lastT) AndAlso curve.PointAt(lastT).DistanceTo(p) <= Math.Max(tolerance, 0.000000001) Then Continue For
                 If curve.IsClosed AndAlso res.Count > 0 AndAlso res(0).PointA.DistanceTo(p) <= Math.Max(tolerance, 0.000000001) Then Continue For
@@ -190,11 +185,7 @@ Namespace Rhino.Geometry.Intersect
             Dim fa = f(a), fb = f(b)
             If (fa > 0 AndAlso fb > 0) OrElse (fa < 0 AndAlso fb < 0) Then Return t
             If fa = 0 OrElse fb = 0 Then Return If(fa = 0, a, b)
-            For k = 1 To 60
-                Dim mid = 0.5 * (a + b), fm = f(mid)
-                If (fa <= 0 AndAlso fm <= 0) OrElse (fa >= 0 AndAlso fm >= 0) Then a = mid : fa = fm Else b = mid
-            Next
-            Return 0.5 * (a + b)
+            Return GeoAlgo.Bisect(f, a, b, fa)
         End Function
         Public Shared Function CurveBrep(curve As Curve, brep As Brep, tolerance As Double, ByRef overlapCurves As Curve(), ByRef intersectionPoints As Point3d()) As Boolean
             overlapCurves = New Curve() {}
@@ -397,6 +388,27 @@ Namespace Rhino.Geometry
     End Class
 
     Friend NotInheritable Class GeoAlgo
+        ''' <summary>Sixty halvings of [a, b], each keeping the half where f changes sign (fa = f(a)); the middle of what is left.</summary>
+        Friend Shared Function Bisect(f As Func(Of Double, Double), a As Double, b As Double, fa As Double) As Double
+            For k = 1 To 60
+                Dim m = 0.5 * (a + b), fm = f(m)
+                If (fa <= 0 AndAlso fm <= 0) OrElse (fa >= 0 AndAlso fm >= 0) Then a = m : fa = fm Else b = m
+            Next
+            Return 0.5 * (a + b)
+        End Function
+        ''' <summary>Golden-section search of [a, b] for the least f in sixty steps; the middle of what is left.</summary>
+        Friend Shared Function GoldenMin(f As Func(Of Double, Double), a As Double, b As Double) As Double
+            Dim g = (Math.Sqrt(5) - 1) / 2
+            Dim c = b - g * (b - a), d = a + g * (b - a), fc = f(c), fd = f(d)
+            For k = 1 To 60
+                If fc < fd Then
+                    b = d : d = c : fd = fc : c = b - g * (b - a) : fc = f(c)
+                Else
+                    a = c : c = d : fc = fd : d = a + g * (b - a) : fd = f(d)
+                End If
+            Next
+            Return 0.5 * (a + b)
+        End Function
         ''' <summary>Affine and no longer along any axis: rotations, translations, projections.</summary>
         Friend Shared Function NoStretch(x As Transform) As Boolean
             If x(3, 0) <> 0 OrElse x(3, 1) <> 0 OrElse x(3, 2) <> 0 OrElse x(3, 3) <> 1 Then Return False
