@@ -756,6 +756,7 @@ Public Class obj_Database
             _Setup.Table = ivTableName
             'Write the query
             Dim vSqlQueryTable As String = "SELECT * FROM " & QuoteName(ivTableName)
+            vConnection.Close()
             vConnection = New SqlConnection(vDatabaseConnection)
             vAdapter = New SqlDataAdapter(vSqlQueryTable, vConnection)
             vReturnValue = New DataTable
@@ -1071,6 +1072,7 @@ Public Class obj_Database
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
             _Setup.Database = ivDatabaseName
             _Setup.Table = ivTableName
+            vConnection.Close()
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
@@ -1231,6 +1233,7 @@ Public Class obj_Database
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
             _Setup.Database = ivDatabaseName
             _Setup.Table = ivTableName
+            vConnection.Close()
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
@@ -1247,10 +1250,10 @@ Public Class obj_Database
                 Dim vLineCounter As Integer = 0
                 For n As Integer = vProgress To ivData.Count - 1
                     For i As Integer = 0 To ivData(n).Count - 1
-                        ' Each value goes in as a quoted string literal with apostrophes doubled,
-                        ' so O'Brien becomes 'O''Brien'. A missing value ends up as '' and not
-                        ' NULL, and the server converts the text to each column's type.
-                        vSqlInsertQuery &= "'" & Replace(CStr(ivData(n)(i).Value), "'", "''") & "', "
+                        ' Each value goes in as a quoted Unicode string literal with apostrophes
+                        ' doubled, so O'Brien becomes N'O''Brien'. A missing value ends up as N''
+                        ' and not NULL, and the server converts the text to each column's type.
+                        vSqlInsertQuery &= "N'" & Replace(CStr(ivData(n)(i).Value), "'", "''") & "', "
                     Next
                     ' Every row ends with "), (" to open the next one, and the extra ", (" is cut
                     ' once the batch is full.
@@ -1265,8 +1268,8 @@ Public Class obj_Database
                         Exit For
                     End If
                 Next
-                ' Dropping the last three characters turns "... ('a', 'b'), (" into "... ('a',
-                ' 'b')".
+                ' Dropping the last three characters turns "... (N'a', N'b'), (" into "... (N'a',
+                ' N'b')".
                 vSqlInsertQuery = vSqlInsertQuery.Substring(0, vSqlInsertQuery.Length - 3)
                 vCommand = New SqlCommand With {
                     .Connection = vConnection,
@@ -1305,6 +1308,7 @@ Public Class obj_Database
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
             _Setup.Database = ivDatabaseName
             _Setup.Table = ivTableName
+            vConnection.Close()
             vConnection = New SqlConnection(vDatabaseConnection)
             vConnection.Open()
             If _Setup.ConnectionType = obj_DatabaseSetup.eDBConnectionType.Server Then vConnection.ChangeDatabase(ivDatabaseName)
@@ -1783,15 +1787,15 @@ Public Class obj_Database
         Try
             Dim vTypeReturn As String = ""
             ' Types are matched by DataType.Name without the namespace, so System.String and
-            ' SqlString both map to nvarchar. Byte maps to binary, while SqlByte maps to tinyint.
+            ' SqlString both map to nvarchar. Byte maps to varbinary, while SqlByte maps to tinyint.
             If ivColumn.DataType.Name = "SqlBinary" Or ivColumn.DataType.Name = "SqlBytes" Or ivColumn.DataType.Name = "Byte" Then
                 vTypeReturn = "binary"
                 ' Lengths from 1 to 8000 are written out. The DataColumn default of -1, zero and
-                ' larger values fall back to (MAX).
+                ' larger values fall back to varbinary(MAX), as binary takes no (MAX).
                 If ivColumn.MaxLength > 0 And ivColumn.MaxLength <= 8000 Then
                     vTypeReturn &= "(" & ivColumn.MaxLength.ToString & ")"
                 Else
-                    vTypeReturn &= "(MAX)"
+                    vTypeReturn = "varbinary(MAX)"
                 End If
             ElseIf ivColumn.DataType.Name = "SqlBoolean" Or ivColumn.DataType.Name = "Boolean" Then
                 vTypeReturn = "bit"
@@ -1802,12 +1806,12 @@ Public Class obj_Database
                 If ivColumn.MaxLength > 0 And ivColumn.MaxLength <= 8000 Then
                     vTypeReturn &= "(" & ivColumn.MaxLength.ToString & ")"
                 Else
-                    vTypeReturn &= "(MAX)"
+                    vTypeReturn = "varchar(MAX)"
                 End If
             ElseIf ivColumn.DataType.Name = "SqlDateTime" Or ivColumn.DataType.Name = "DateTime" Then
                 vTypeReturn = "datetime"
             ElseIf ivColumn.DataType.Name = "SqlDecimal" Or ivColumn.DataType.Name = "Decimal" Then
-                vTypeReturn = "numeric"
+                vTypeReturn = "numeric(38,18)"
             ElseIf ivColumn.DataType.Name = "SqlDouble" Or ivColumn.DataType.Name = "Double" Then
                 vTypeReturn = "float"
             ElseIf ivColumn.DataType.Name = "SqlFileStream" Then
@@ -2088,7 +2092,7 @@ Public Class obj_Database
             If Double.IsNaN(value) OrElse Double.IsInfinity(value) Then Exit Try
             'Get the canonic representation of a floating point number
             'NOTE: "F99" could lead to numeric rounding but it is required here in order to avoid exponential presentation
-            Dim num_str As String = value.ToString("F99").TrimEnd("0"c).TrimEnd("."c)
+            Dim num_str As String = value.ToString("F99", Globalization.CultureInfo.InvariantCulture).TrimEnd("0"c).TrimEnd("."c)
             'Parse number
             Dim int_part As String, frac_part As String = ""
             If num_str.Contains("."c) Then
@@ -2126,9 +2130,10 @@ Public Class obj_Database
         Try
             If String.IsNullOrWhiteSpace(ivServer) Then Exit Try
             Dim vObjPing As Ping = New Ping
-            ' Send waits up to 1000 ms. A timeout, an unknown host or any exception all return
-            ' False.
-            If vObjPing.Send(ivServer, 1000).Status = IPStatus.Success Then Return True
+            ' Only the host is pinged, without a named instance (host\instance) or a port
+            ' (host,port). Send waits up to 1000 ms. A timeout, an unknown host or any exception
+            ' all return False.
+            If vObjPing.Send(ivServer.Split("\"c, ","c)(0), 1000).Status = IPStatus.Success Then Return True
         Catch ex As Exception
         End Try
         Return False

@@ -54,6 +54,10 @@ Public Class DatabaseTests
             Assert.Equal({"Shop"}, db.DatabaseQuery(err))
             Assert.Null(err)
         End Using
+        ' A named instance is reached through its host.
+        Using db As New obj_Database("localhost\SQLEXPRESS")
+            Assert.True(db.IsConnected(err), err)
+        End Using
     End Sub
 
     <Fact>
@@ -76,6 +80,10 @@ Public Class DatabaseTests
             Assert.Equal(1, db.TableDelete(err, "Shop", "Boots"))
             Assert.Equal({"Shoes"}, db.TablesQuery(err, "Shop"))
         End Using
+        ' Byte and Char columns get a valid T-SQL type, Decimal columns keep their fractions.
+        Assert.Equal("varbinary(MAX)", obj_Database.SqlTypesToString(New DataColumn("Sole", GetType(Byte))))
+        Assert.Equal("varchar(MAX)", obj_Database.SqlTypesToString(New DataColumn("Size", GetType(Char))))
+        Assert.Equal("numeric(38,18)", obj_Database.SqlTypesToString(New DataColumn("Price", GetType(Decimal))))
     End Sub
 
     <Fact>
@@ -116,6 +124,14 @@ Public Class DatabaseTests
             Assert.Equal(0, db.RowsCounterQuery(err, "Shop", "Nowhere", Row(1, "Brogue")))
             Assert.NotNull(err)
         End Using
+        ' A Double's text keeps the period under a culture with a decimal comma.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("42.500000000", obj_Database.ToDbQuery(GetType(TimeSpan).GetProperty("TotalDays"), 42.5).Value)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
