@@ -165,23 +165,30 @@ Public Class IconFactory
 
 
             ' Variants apply in a fixed order: grayscale, then blur, then opacity. Each step draws
-            ' into a new bitmap.
+            ' into a new bitmap and frees the one before.
             If (optVariant And eIconVariant.GrayScale) = eIconVariant.GrayScale Then
-                lovResult = ApplyGrayScale(lovResult)
+                Using lovPrevious As Bitmap = lovResult
+                    lovResult = ApplyGrayScale(lovPrevious)
+                End Using
             End If
 
             If (optVariant And eIconVariant.Blurred) = eIconVariant.Blurred Then
-                lovResult = ApplyBlur(lovResult, 3)
+                Using lovPrevious As Bitmap = lovResult
+                    lovResult = ApplyBlur(lovPrevious, 3)
+                End Using
             End If
 
             If (optVariant And eIconVariant.SemiTransparent) = eIconVariant.SemiTransparent Then
-                lovResult = ApplyOpacity(lovResult, 0.4F)
+                Using lovPrevious As Bitmap = lovResult
+                    lovResult = ApplyOpacity(lovPrevious, 0.4F)
+                End Using
             End If
 
-            ' If another thread stored this key first, this result is returned but not cached.
-            cache.TryAdd(iovKey, lovResult)
+            ' If another thread stored this key first, its bitmap is returned and this one freed.
+            Dim lovCached As Bitmap = cache.GetOrAdd(iovKey, lovResult)
+            If lovCached IsNot lovResult Then lovResult.Dispose()
 
-            Return lovResult
+            Return lovCached
         Catch ex As Exception
         End Try
         Return Nothing

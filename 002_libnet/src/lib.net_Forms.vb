@@ -71,11 +71,11 @@ Public Class lib_Forms
       ' Use All screen Rectangle
       If aFormLocation.X < SystemBounds.Location.X Then aFormLocation.X = SystemBounds.Location.X
       If aFormLocation.Y < SystemBounds.Location.Y Then aFormLocation.Y = SystemBounds.Location.Y
-      ' The right and bottom limits use the union's Width and Height. With one 1920x1080 screen at
+      ' The right and bottom limits use the union's Right and Bottom. With one 1920x1080 screen at
       ' 0,0, a location of (1800,50) with size (300,200) becomes (1620,50). Because these checks
       ' run after the left and top checks, a form 2000 wide ends at X = -80.
-      If aFormLocation.X + ivSize.Width > SystemBounds.Width Then aFormLocation.X = SystemBounds.Width - ivSize.Width
-      If aFormLocation.Y + ivSize.Height > SystemBounds.Height Then aFormLocation.Y = SystemBounds.Height - ivSize.Height
+      If aFormLocation.X + ivSize.Width > SystemBounds.Right Then aFormLocation.X = SystemBounds.Right - ivSize.Width
+      If aFormLocation.Y + ivSize.Height > SystemBounds.Bottom Then aFormLocation.Y = SystemBounds.Bottom - ivSize.Height
 
       Return aFormLocation
 
@@ -112,8 +112,8 @@ Public Class lib_Forms
       ' Use All screen Rectangle
       If aFormLocation.X < SystemBounds.Location.X Then aFormLocation.X = SystemBounds.Location.X
       If aFormLocation.Y < SystemBounds.Location.Y Then aFormLocation.Y = SystemBounds.Location.Y
-      If aFormLocation.X + ivSize.Width > SystemBounds.Width Then aFormLocation.X = SystemBounds.Width - ivSize.Width
-      If aFormLocation.Y + ivSize.Height > SystemBounds.Height Then aFormLocation.Y = SystemBounds.Height - ivSize.Height
+      If aFormLocation.X + ivSize.Width > SystemBounds.Right Then aFormLocation.X = SystemBounds.Right - ivSize.Width
+      If aFormLocation.Y + ivSize.Height > SystemBounds.Bottom Then aFormLocation.Y = SystemBounds.Bottom - ivSize.Height
 
       Return aFormLocation
 
@@ -264,9 +264,10 @@ Public Class lib_Forms
     Public Function Compare(ByVal ivX As Object, ByVal ivY As Object) As Integer Implements IComparer.Compare
 
       ' Forces the calling thread's culture to en-US so that number-to-string conversion,
-      ' IsNumeric, IsDate, DateTime.Parse and String.Compare all follow the same rules. The change
-      ' stays on the thread after sorting ends.
-      If Not System.Threading.Thread.CurrentThread.CurrentCulture.Name = "en-US" Then
+      ' IsNumeric, IsDate, DateTime.Parse and String.Compare all follow the same rules. The
+      ' thread's own culture is put back once the comparison ends.
+      Dim aCulture As Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+      If Not aCulture.Name = "en-US" Then
         System.Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
       End If
 
@@ -329,6 +330,8 @@ Public Class lib_Forms
 
       Catch ex As Exception
 
+      Finally
+        System.Threading.Thread.CurrentThread.CurrentCulture = aCulture
       End Try
 
       ' Any exception while comparing, such as a failed cast, makes X sort before Y.
@@ -611,7 +614,7 @@ TheError:
       ' The list's height is extended by 1.5 item heights. For example, a height of 200 with
       ' 20-pixel items becomes 230, so an item just below the visible area still counts.
       Dim aSize As New Size(ioListView.Size.Width, CType(ioListView.Size.Height + (ioListView.Items(ivItemIndex).Bounds.Height * 1.5), Integer))
-      Dim aBounds As New Rectangle(ioListView.Location, aSize)
+      Dim aBounds As New Rectangle(ioListView.ClientRectangle.Location, aSize)
       Dim aIntersect As Rectangle = Rectangle.Intersect(ioListView.Items(ivItemIndex).Bounds, aBounds)
       Return Not aIntersect.IsEmpty
 
@@ -991,6 +994,12 @@ TheError:
       Dim aTargetPointClient As Point = ivTreeView.PointToClient(New Point(ivE.X, ivE.Y))
       Dim aTargetNode As TreeNode = ivTreeView.GetNodeAt(aTargetPointClient)
       Dim aDraggedNode As TreeNode = CType(ivE.Data.GetData("System.Windows.Forms.TreeNode"), TreeNode)
+      ' A drop onto the dragged node itself or onto one of its descendants is ignored.
+      Dim aParentNode As TreeNode = aTargetNode
+      While aParentNode IsNot Nothing
+        If aParentNode Is aDraggedNode Then Return
+        aParentNode = aParentNode.Parent
+      End While
       Dim aClonedNode As TreeNode = CType(aDraggedNode.Clone, TreeNode)
       ' The clone becomes the last child of the target node before the dragged original is
       ' removed.

@@ -297,18 +297,20 @@ Public Class lib_FileIO
                     ' A lone variable segment returns its value without a trailing separator,
                     ' or Nothing if the variable is undefined.
                     If pfad.Length = 1 Then Return _path
+                ElseIf i = pfad.Length - 1 Then
+                    ' The last segment is the file name, so a bare file name gives "".
+                    Exit For
                 Else
                     _path = _path & pfad(i)
                 End If
-                ' Every segment, the last included, gets a separator appended, so the result
-                ' always ends with one.
+                ' Every folder segment gets a separator appended, so the result ends with one.
                 _path = _path & sp
             Next
             ' Collapses doubled separators, such as those produced when a variable's value
             ' already ends in one. Replace makes a single pass, so three backslashes become
-            ' two, and a leading "\\" is reduced to "\".
+            ' two. A leading "\\" of a network share is kept.
             _path = _path.Replace("//", "/")
-            _path = _path.Replace("\\", "\")
+            _path = If(_path.StartsWith("\\"), "\", "") & _path.Replace("\\", "\")
 
             Return _path
 
@@ -458,7 +460,7 @@ Public Class lib_FileIO
             'create security information object
             Dim tvFileSecurity As FileSecurity = ivFileInfo.GetAccessControl()
             'create access rule object
-            Dim tvFileSystemAccessRule As FileSystemAccessRule = New FileSystemAccessRule(ivAccount, ivRights, InheritanceFlags.ObjectInherit Or InheritanceFlags.ContainerInherit, PropagationFlags.None, ivControlType)
+            Dim tvFileSystemAccessRule As FileSystemAccessRule = New FileSystemAccessRule(ivAccount, ivRights, ivControlType)
             'set access rule in security information
             tvFileSecurity.AddAccessRule(tvFileSystemAccessRule)
             'add security information to file
@@ -493,7 +495,7 @@ Public Class lib_FileIO
             'create security information object
             Dim tvFileSecurity As FileSecurity = ivFileInfo.GetAccessControl()
             'create access rule object
-            Dim tvFileSystemAccessRule As FileSystemAccessRule = New FileSystemAccessRule(ivAccount, ivRights, InheritanceFlags.ObjectInherit Or InheritanceFlags.ContainerInherit, PropagationFlags.None, ivControlType)
+            Dim tvFileSystemAccessRule As FileSystemAccessRule = New FileSystemAccessRule(ivAccount, ivRights, ivControlType)
             'remove access rule in security information
             tvFileSecurity.RemoveAccessRule(tvFileSystemAccessRule)
             'set security information back to file

@@ -278,7 +278,13 @@ Public Class lib_Graphics
 
     Public Shared Function RandomColor() As Color
         Try
-            Randomize(Now.Millisecond)
+            ' Seeded on the first call only: reseeding with the same millisecond on each call
+            ' would repeat the same colors.
+            Static aSeeded As Boolean = False
+            If aSeeded = False Then
+                Randomize(Now.Millisecond)
+                aSeeded = True
+            End If
             Dim R = CByte(255 * Rnd())
             Dim G = CByte(255 * Rnd())
             Dim B = CByte(255 * Rnd())
@@ -618,7 +624,9 @@ Public Class lib_Graphics
     Public Shared Function CreateColorGradient(ivBaseColor As Color, ivSteps As Integer) As List(Of Color)
         Dim colors As List(Of Color) = New List(Of Color)()
         Dim minBrightness As Single = 0.3F
-        Dim brightnessStart As Single = ivBaseColor.GetBrightness()
+        ' AdjustBrightness sets the HSB brightness, so the start is the base color's own HSB
+        ' brightness, not its HSL lightness.
+        Dim brightnessStart As Single = Math.Max(ivBaseColor.R, Math.Max(ivBaseColor.G, ivBaseColor.B)) / 255F
         ' ivSteps needs at least 2, since 1 divides by zero here. Example: start 0.8 with 6 steps
         ' gives a step of 0.1, producing brightnesses 0.8, 0.7 … 0.3.
         Dim stepSize As Single = (brightnessStart - minBrightness) / (ivSteps - 1)

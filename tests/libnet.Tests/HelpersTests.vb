@@ -119,6 +119,9 @@ Public Class HelpersTests
             Assert.NotNull(err)
             Assert.Equal(New FileInfo(file).Length, lib_FileIO.GetDirectorySize(work.FullName))
             Assert.Equal("last.txt", lib_FileIO.GetFileName(file))
+            Assert.Equal("C:\dir\", lib_FileIO.GetPath("C:\dir\last.txt"))
+            Assert.Equal("", lib_FileIO.GetPath("last.txt"))
+            Assert.Equal("\\server\share\", lib_FileIO.GetPath("\\server\share\last.txt"))
             Assert.Equal("a,b", lib_FileIO.ToCSV(New List(Of String) From {"a", "b"}))
             lib_FileIO.ClearDirectory(work.FullName)
             Assert.True(work.Exists)
@@ -158,6 +161,8 @@ Public Class HelpersTests
         Assert.Equal(Color.Black, lib_Graphics.ContrastColor(Color.Yellow))
         Assert.Equal(Color.White, lib_Graphics.ContrastColor(Color.Navy))
         Assert.Equal(Color.FromArgb(255, 0, 10, 255).ToArgb, lib_Graphics.ColorAddArgb(Color.FromArgb(200, 20, 0, 250), 100, -30, 10, 10).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, lib_Graphics.CreateColorGradient(Color.Blue, 2)(0).ToArgb)
+        Assert.InRange(Enumerable.Range(0, 1000).Select(Function(i) lib_Graphics.RandomColor.ToArgb).Distinct.Count, 990, 1000)
     End Sub
 
     <Fact>
@@ -191,6 +196,24 @@ Public Class HelpersTests
             Assert.Equal({"100", "10", "9"}, list.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
             lib_Forms.TextBox_FilterChars(box, "0123456789")
             Assert.Equal("12", box.Text)
+            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                lib_Forms.ListView_SortByColumn(list, 0)
+                Assert.Equal("de-DE", Threading.Thread.CurrentThread.CurrentCulture.Name)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            list.Location = New Point(0, 500)
+            Assert.True(lib_Forms.ListView_ItemVisibleOrNext(0, list))
+        End Using
+        Using tree As New TreeView
+            Dim root = tree.Nodes.Add("root"), child = root.Nodes.Add("child")
+            tree.CreateControl()
+            root.Expand()
+            Dim at = tree.PointToScreen(New Point(child.Bounds.X + 2, child.Bounds.Y + 2))
+            lib_Forms.DragDrop_DragDrop(tree, New DragEventArgs(New DataObject(root), 0, at.X, at.Y, DragDropEffects.Move, DragDropEffects.Move))
+            Assert.Equal(2, tree.GetNodeCount(True))
         End Using
     End Sub
 
