@@ -749,7 +749,7 @@ Public NotInheritable Class lib_BottomCurve
             intersectPoints = GetIntersectPoints(Intersection.CurveCurve(basicLine.ToNurbsCurve, circleBaseLine.ToNurbsCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
             If intersectPoints.Count <> 1 Then Return Nothing
             Dim heelLine1Param2 As Double
-            heelLine.ToNurbsCurve.ClosestPoint(intersectPoints(0), heelLine1Param2)
+            basicLine.ToNurbsCurve.ClosestPoint(intersectPoints(0), heelLine1Param2)
             filletRadius = basicLine.Length / 2
             Dim heelFillet As Arc
             ' The radius starts at half of basicLine's length plus a tenth of it per pass, e.g.

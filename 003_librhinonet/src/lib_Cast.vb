@@ -295,9 +295,9 @@ Public NotInheritable Class lib_Cast
                     Dim iDfs As InstanceDefinitionTable = RhinoDoc.ActiveDoc.InstanceDefinitions
 
                     For Each iU As InstanceDefinition In iDfs
-                        ' Matches on equal Ids and returns the table's own definition object,
-                        ' not a copy. The first match wins.
-                        If ivRhObj.Id = iU.Id Then Return iU
+                        ' Matches the definition whose geometry holds an object of equal Id and
+                        ' returns the table's own definition object, not a copy. The first match wins.
+                        If iU.GetObjects().Any(Function(iO) iO.Id = ivRhObj.Id) Then Return iU
 
                     Next
                 End If

@@ -183,6 +183,7 @@ Public NotInheritable Class lib_Curve
             Dim returnCurve As Global.Rhino.Geometry.Curve = ivCrv.DuplicateCurve() 'Set to go, already the bestCurve
             Dim tryPoints As Integer = maxPoints
             Dim tryDeviation As Double = Double.MaxValue
+            Dim bestDeviation As Double = Double.MaxValue
 
             For attempt As Integer = 0 To 14
 
@@ -211,6 +212,7 @@ Public NotInheritable Class lib_Curve
                     ' one raises the lower bound. A Nothing rebuild moves neither bound.
                     If tryDeviation <= ivToleranceMillimeters Then
                         returnCurve = rebuildCrv
+                        bestDeviation = tryDeviation
                         maxPoints = tryPoints
                     Else
                         'accuracy failed
@@ -236,11 +238,10 @@ Public NotInheritable Class lib_Curve
             Next
 
             'return best fit curve
-            If tryDeviation > ivToleranceMillimeters Then
+            If bestDeviation > ivToleranceMillimeters Then
 
-                ' This test reads the deviation of the last rebuild tried. When that deviation is
-                ' over tolerance, a non-Nothing Simplify result replaces whatever returnCurve
-                ' holds.
+                ' Only when no rebuild passed the tolerance does a non-Nothing Simplify result
+                ' replace the unrebuilt duplicate.
                 Dim simplifyCrv As Global.Rhino.Geometry.Curve = ivCrv.Simplify(CurveSimplifyOptions.All, ivToleranceMillimeters, 0.1)
                 If simplifyCrv IsNot Nothing Then
                     'This time rebuilding is better after simplify.

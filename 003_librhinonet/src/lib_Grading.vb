@@ -20,9 +20,9 @@ Public Class lib_Grading
 
       Try
 
-         ' A zero step would never move the size past either limit, so both loops below would
-         ' never end.
-         If ivStep = 0 Then Exit Try
+         ' A zero step would never move the size past either limit, and a negative one would move
+         ' it away from both, so both loops below would never end.
+         If ivStep <= 0 Then Exit Try
          If ivDimensions Is Nothing OrElse Not ivDimensions.IsValid Then Exit Try
          If ivIncrements Is Nothing OrElse Not ivIncrements.IsValid Then Exit Try
          ' The tolerance must be positive. Dimensions at or below it are treated as absent further

@@ -131,11 +131,11 @@ Public Class obj_GradingRange
     Try
       If iovOtherObj Is Nothing Then Throw New Exception
       ' The tolerance is absolute and inclusive, and the same value applies to Step. For example,
-      ' 37 and 37.008 are equal at the default 0.01.
-      If Math.Abs(_Reference - iovOtherObj.Reference) > optToleranceMillimeters Then Throw New Exception
-      If Math.Abs(_Start - iovOtherObj.Start) > optToleranceMillimeters Then Throw New Exception
-      If Math.Abs(_End - iovOtherObj.End) > optToleranceMillimeters Then Throw New Exception
-      If Math.Abs(_Step - iovOtherObj.Step) > optToleranceMillimeters Then Throw New Exception
+      ' 37 and 37.008 are equal at the default 0.01. A NaN field is never equal.
+      If Not Math.Abs(_Reference - iovOtherObj.Reference) <= optToleranceMillimeters Then Throw New Exception
+      If Not Math.Abs(_Start - iovOtherObj.Start) <= optToleranceMillimeters Then Throw New Exception
+      If Not Math.Abs(_End - iovOtherObj.End) <= optToleranceMillimeters Then Throw New Exception
+      If Not Math.Abs(_Step - iovOtherObj.Step) <= optToleranceMillimeters Then Throw New Exception
       Return True
     Catch ex As Exception
       Return False

@@ -270,11 +270,11 @@ Public NotInheritable Class obj_GradingSystemItem
             If _Units = Global.Rhino.UnitSystem.Unset Then : Throw New ArgumentNullException : End If
 
             If Not lib_Math.DoubleIsValid(_Minimum) Then : Throw New ArgumentNullException : End If
-            ' Minimum and Maximum must each be above zero. The two are checked separately, not
-            ' against each other.
+            ' Minimum and Maximum must each be above zero, and Minimum may not exceed Maximum.
             If _Minimum <= 0 Then : Throw New ArgumentOutOfRangeException : End If
             If Not lib_Math.DoubleIsValid(_Maximum) Then : Throw New ArgumentNullException : End If
             If _Maximum <= 0 Then : Throw New ArgumentOutOfRangeException : End If
+            If _Minimum > _Maximum Then : Throw New ArgumentOutOfRangeException : End If
 
             ' Increments must be valid for both types. Variable items therefore rely on the
             ' default LWH from ToDefault staying in place.

@@ -298,7 +298,7 @@ Rename:
                     item.Add(_operationItem)
                   End If
                 Next
-                If item.IsValid = False Then Return False
+                If item.IsValid = False Then Exit Try
                 Return True
               End If
             End If

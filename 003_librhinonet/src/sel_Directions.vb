@@ -389,7 +389,8 @@ Public NotInheritable Class sel_Directions
   End Function
   ''' <summary>
   ''' Returns Direction when a valid line is picked, and Cancel for other results. Enter with
-  ''' nothing or an error gives Nothing with the line reset to Unset.
+  ''' nothing, no line (the start picked again) or an error gives NoResult with the line reset to
+  ''' Unset, as GetPoint does.
   ''' </summary>
   Private Shared Function GetVector(ivStartPoint As Geometry.Point3d,
                                     ByRef ioLine As Geometry.Line,
@@ -420,7 +421,7 @@ Public NotInheritable Class sel_Directions
     Catch
     End Try
     ioLine = Geometry.Line.Unset
-    Return Input.GetResult.Nothing
+    Return Input.GetResult.NoResult
   End Function
 #End Region
 

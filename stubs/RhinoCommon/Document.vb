@@ -12,12 +12,13 @@ Namespace Rhino
         Private ReadOnly _objects As ObjectTable
         Private ReadOnly _layers As LayerTable
         Private ReadOnly _views As New ViewTable()
-        Private ReadOnly _idefs As New InstanceDefinitionTable()
+        Private ReadOnly _idefs As InstanceDefinitionTable
 
         ''' <summary>A new empty document with one default layer (used by the host stand-in).</summary>
         Public Sub New()
             _layers = New LayerTable(Me)
             _objects = New ObjectTable(Me)
+            _idefs = New InstanceDefinitionTable(Me)
             _layers.Add(New Layer() With {.Name = "Default"})
         End Sub
         ''' <summary>The active document; created on first use when the host has set none.</summary>
@@ -194,6 +195,11 @@ Namespace Rhino.DocObjects
 
     Public Class InstanceDefinition
         Inherits ModelComponent
+        Friend _objects As RhinoObject() = {}
+        ''' <summary>The objects of the definition's geometry (kept out of the document's object table).</summary>
+        Public Function GetObjects() As RhinoObject()
+            Return _objects
+        End Function
     End Class
 
     Public Class ObjectAttributes
@@ -214,6 +220,7 @@ Namespace Rhino.DocObjects
         Friend _selected As Boolean
         Friend _hidden As Boolean
         Friend _locked As Boolean
+        Friend _idefGeometry As Boolean
         Friend Sub New(doc As RhinoDoc, geometry As GeometryBase, attributes As ObjectAttributes)
             _doc = doc : _geometry = geometry
             Me.Attributes = If(attributes, New ObjectAttributes() With {.LayerIndex = doc.Layers.CurrentLayerIndex})
@@ -250,7 +257,7 @@ Namespace Rhino.DocObjects
         End Property
         Public ReadOnly Property IsInstanceDefinitionGeometry As Boolean
             Get
-                Return False
+                Return _idefGeometry
             End Get
         End Property
         Public ReadOnly Property IsSelectable As Boolean
@@ -405,12 +412,23 @@ Namespace Rhino.DocObjects.Tables
 
     Public Class InstanceDefinitionTable
         Implements IEnumerable(Of InstanceDefinition)
+        Private ReadOnly _doc As RhinoDoc
         Private ReadOnly _list As New List(Of InstanceDefinition)
+        Friend Sub New(doc As RhinoDoc)
+            _doc = doc
+        End Sub
         Public ReadOnly Property Count As Integer
             Get
                 Return _list.Count
             End Get
         End Property
+        ''' <summary>Adds a definition holding copies of the geometry; returns its index.</summary>
+        Public Function Add(name As String, description As String, basePoint As Point3d, geometry As IEnumerable(Of GeometryBase)) As Integer
+            Dim d As New InstanceDefinition() With {.Name = name, .Index = _list.Count}
+            d._objects = geometry.Select(Function(g) New RhinoObject(_doc, g.Duplicate(), Nothing) With {._idefGeometry = True}).ToArray()
+            _list.Add(d)
+            Return d.Index
+        End Function
         Public Function GetEnumerator() As IEnumerator(Of InstanceDefinition) Implements IEnumerable(Of InstanceDefinition).GetEnumerator
             Return _list.GetEnumerator()
         End Function

@@ -78,6 +78,9 @@ Public Class DocumentTests
         Near(New Point3d(1, 2, 3), pln.Origin)
         Near(New Point3d(1, 0, 0), New Point3d(pln.XAxis))
         Near(New Point3d(0, 0, 1), New Point3d(pln.ZAxis))
+        ' The origin picked again as the Z direction gives no line: the options are asked again.
+        Rhino.Input.HostInput.Push("3Point 1,2,3 1,2,3 Front")
+        Near(New Point3d(0, -1, 0), New Point3d(sel_Directions.CPlane_Select(dict, 0.1).ZAxis))
         Rhino.Input.HostInput.Push("2Point 1,1,0 1,4,0")
         Near(New Point3d(0, 3, 0), New Point3d(sel_Directions.Vector_Select(dict, 0.1)))
         Rhino.Input.HostInput.Push("_Cancel")

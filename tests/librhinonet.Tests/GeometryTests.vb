@@ -206,6 +206,9 @@ Public Class GeometryTests
         Dim rebuilt = lib_Curve.RebuildWithTolerance(wave.DuplicateCurve(), Tol, 3)
         Assert.InRange(rebuilt.ToNurbsCurve().Points.Count, 4, 40)
         Assert.InRange(Enumerable.Range(0, 101).Max(Function(i) Dist(rebuilt, wave.PointAt(i))), 0, Tol)
+        ' Flat, then bending: a rebuild within tolerance is kept though the last one tried is not.
+        Dim bend As New PolylineCurve(Enumerable.Range(0, 101).Select(Function(i) New Point3d(i, If(i < 50, 0, 5 - 5 * Math.Cos((i - 50) / 10.0)), 0)))
+        Assert.Equal(3, lib_Curve.RebuildWithTolerance(bend, Tol, 3).ToNurbsCurve().Degree)
     End Sub
 #End Region
 
@@ -224,6 +227,10 @@ Public Class GeometryTests
         Assert.Equal(New Point3d(5, 5, 0), lib_Cast.Curve(New Polyline({New Point3d(0, 0, 0), New Point3d(5, 0, 0), New Point3d(5, 5, 0)})).PointAtEnd)
         Dim s1 = Surface.CreateExtrusion(CType(ln.Geometry, Curve), New Vector3d(0, 0, 3)), s2 = Surface.CreateExtrusion(CType(bent.Geometry, Curve), New Vector3d(0, 0, 1))
         Assert.Equal(2, lib_Cast.Brep(New List(Of Surface) From {s1, s2}, Tol).Faces.Count)
+        ' An object of a block's geometry gives the block's definition.
+        doc.InstanceDefinitions.Add("Heel", "", Point3d.Origin, {New LineCurve(New Point3d(0, 0, 0), New Point3d(5, 0, 0))})
+        Dim def = doc.InstanceDefinitions.Single()
+        Assert.Same(def, lib_Cast.InstanceDefinition(def.GetObjects()(0)))
     End Sub
 
     <Fact>

@@ -28,6 +28,10 @@ Public Class GradingTests
         Dim s43 = fromTable(2).Dimensions
         Assert.Equal({276.5, 101, 60.5}, {s43.Length, s43.Width, s43.Height})
         Assert.Null(lib_Grading.Grading_Compute(New obj_GradingRange(45, 38, 44, 1), New LWH(270, 100, 60), table, 0.1))
+        ' A negative step is refused, as IsValid refuses it, instead of walking away from both ends.
+        Dim job = Threading.Tasks.Task.Run(Function() lib_Grading.Grading_Compute(New obj_GradingRange(42, 38, 44, -1), New LWH(270, 100, 60), New LWH(6.5, 2, 1), 0.1))
+        Assert.True(job.Wait(5000), "a negative step ends")
+        Assert.Null(job.Result)
     End Sub
 
     <Fact>
