@@ -174,6 +174,9 @@ Public Class GeometryTests
         Dim far As Double
         Assert.Equal(New Point3d(10, 20, 30), lib_Geometry.FarthestPoint(New Point3d(1, 2, 3), box, far))
         Assert.Equal(New Point3d(9, 18, 27).DistanceTo(Point3d.Origin), far, 9)
+        ' Mesh to mesh: the longest gap from a vertex of the second mesh to the first.
+        Dim gap = lib_Geometry.FarthestPoint(box, Mesh.CreateFromBox(New BoundingBox(New Point3d(8, 18, 28), New Point3d(12, 22, 32)), 1, 1, 1))
+        Assert.InRange(gap.From.DistanceTo(New Point3d(10, 20, 30)) + gap.To.DistanceTo(New Point3d(12, 22, 32)), 0, 0.000001)
         Dim avg = lib_Geometry.LineAverage(New List(Of Line) From {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Line(New Point3d(0, 2, 4), New Point3d(10, 2, 0))})
         Assert.Equal(New Line(New Point3d(0, 1, 2), New Point3d(10, 1, 0)), avg)
     End Sub
