@@ -174,6 +174,9 @@ Public Class GeometryTests
         Dim far As Double
         Assert.Equal(New Point3d(10, 20, 30), lib_Geometry.FarthestPoint(New Point3d(1, 2, 3), box, far))
         Assert.Equal(New Point3d(9, 18, 27).DistanceTo(Point3d.Origin), far, 9)
+        ' Mesh to mesh: the longest gap from a vertex of the second mesh to the first.
+        Dim gap = lib_Geometry.FarthestPoint(box, Mesh.CreateFromBox(New BoundingBox(New Point3d(8, 18, 28), New Point3d(12, 22, 32)), 1, 1, 1))
+        Assert.InRange(gap.From.DistanceTo(New Point3d(10, 20, 30)) + gap.To.DistanceTo(New Point3d(12, 22, 32)), 0, 0.000001)
         Dim avg = lib_Geometry.LineAverage(New List(Of Line) From {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), New Line(New Point3d(0, 2, 4), New Point3d(10, 2, 0))})
         Assert.Equal(New Line(New Point3d(0, 1, 2), New Point3d(10, 1, 0)), avg)
     End Sub
@@ -206,6 +209,9 @@ Public Class GeometryTests
         Dim rebuilt = lib_Curve.RebuildWithTolerance(wave.DuplicateCurve(), Tol, 3)
         Assert.InRange(rebuilt.ToNurbsCurve().Points.Count, 4, 40)
         Assert.InRange(Enumerable.Range(0, 101).Max(Function(i) Dist(rebuilt, wave.PointAt(i))), 0, Tol)
+        ' Flat, then bending: a rebuild within tolerance is kept though the last one tried is not.
+        Dim bend As New PolylineCurve(Enumerable.Range(0, 101).Select(Function(i) New Point3d(i, If(i < 50, 0, 5 - 5 * Math.Cos((i - 50) / 10.0)), 0)))
+        Assert.Equal(3, lib_Curve.RebuildWithTolerance(bend, Tol, 3).ToNurbsCurve().Degree)
     End Sub
 #End Region
 
@@ -224,6 +230,10 @@ Public Class GeometryTests
         Assert.Equal(New Point3d(5, 5, 0), lib_Cast.Curve(New Polyline({New Point3d(0, 0, 0), New Point3d(5, 0, 0), New Point3d(5, 5, 0)})).PointAtEnd)
         Dim s1 = Surface.CreateExtrusion(CType(ln.Geometry, Curve), New Vector3d(0, 0, 3)), s2 = Surface.CreateExtrusion(CType(bent.Geometry, Curve), New Vector3d(0, 0, 1))
         Assert.Equal(2, lib_Cast.Brep(New List(Of Surface) From {s1, s2}, Tol).Faces.Count)
+        ' An object of a block's geometry gives the block's definition.
+        doc.InstanceDefinitions.Add("Heel", "", Point3d.Origin, {New LineCurve(New Point3d(0, 0, 0), New Point3d(5, 0, 0))})
+        Dim def = doc.InstanceDefinitions.Single()
+        Assert.Same(def, lib_Cast.InstanceDefinition(def.GetObjects()(0)))
     End Sub
 
     <Fact>
