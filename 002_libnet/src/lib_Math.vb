@@ -409,11 +409,12 @@ Public NotInheritable Class lib_Math
                     lSteps.Clear()
                     Continue While
                 End If
-                ' The first fitting list that misses ivMaximum is kept as a fallback, and
-                ' wider steps replace it while they give the same count. When ivMinimum
-                ' exceeds ivMaximum the list is empty, this index throws, and the method
-                ' returns Nothing.
-                If lBestSteps Is Nothing AndAlso lSteps(lSteps.Count - 1) <> ivMaximum Then
+                ' The first fitting list of two or more values that misses ivMaximum is kept
+                ' as a fallback, and wider steps replace it while they give the same count. A
+                ' step wider than the range leaves ivMinimum alone, as every wider step would,
+                ' so that list is returned. When ivMinimum exceeds ivMaximum the list is empty,
+                ' this index throws, and the method returns Nothing.
+                If lBestSteps Is Nothing AndAlso lSteps(lSteps.Count - 1) <> ivMaximum AndAlso lSteps.Count > 1 Then
                     lBestSteps = New List(Of Double)
                     lBestSteps.AddRange(lSteps)
                     lSteps.Clear()
@@ -603,11 +604,11 @@ Public NotInheritable Class lib_Math
                             ' An argument that is not a plain number is evaluated recursively,
                             ' and a failure there makes the whole result NaN.
                             If Not lib_Parse.DoubleTryParse(lBracketInBracketsValue, lBracketValue) Then
-                                lBracketValue = lib_Math.ComputeExpression(lExpressionInBrackets)
+                                lBracketValue = lib_Math.ComputeExpression(lBracketInBracketsValue)
                                 If Not lib_Math.DoubleIsValid(lBracketValue) Then Exit Try
                                 lBracketInBracketsValue = FormatNumber(lBracketValue, 9)
                             End If
-                            Dim lWinkelWert As Double = Convert.ToDouble(lBracketInBracketsValue)
+                            Dim lWinkelWert As Double = Convert.ToDouble(lBracketInBracketsValue, Globalization.CultureInfo.InvariantCulture)
                             If lIsDegrees Then lWinkelWert = (lWinkelWert * Math.PI) / 180
                             Dim lFunctionValue As Double
                             ' Replace rewrites every identical call at once, and they all
@@ -642,14 +643,15 @@ Public NotInheritable Class lib_Math
                             If lib_Parse.DoubleTryParse(lExpressionInBrackets, lBracketValue) Then
                                 ' A plain number in brackets loses its brackets, e.g. "(5)*2"
                                 ' becomes "5*2".
-                                lExpression = lExpression.Replace("(" & lExpressionInBrackets & ")", lib_Utils.FormatNumber(CDbl(lExpressionInBrackets), 9, False, True))
+                                lExpression = lExpression.Replace("(" & lExpressionInBrackets & ")", lib_Utils.FormatNumber(lBracketValue, 9, False, True))
                                 Continue While
                             Else
                                 lBracketValue = lib_Math.ComputeExpression(lExpressionInBrackets)
                                 If Not lib_Math.DoubleIsValid(lBracketValue) Then Exit Try
-                                ' Only the inner text is replaced here. The brackets stay, and
-                                ' the next round removes them through the plain-number branch.
-                                lExpression = lExpression.Replace(lExpressionInBrackets, lib_Utils.FormatNumber(lBracketValue, 9, False, True))
+                                ' Only the inner text of this bracket is replaced here. The
+                                ' brackets stay, and the next round removes them through the
+                                ' plain-number branch.
+                                lExpression = lExpression.Replace("(" & lExpressionInBrackets & ")", "(" & lib_Utils.FormatNumber(lBracketValue, 9, False, True) & ")")
                                 Continue While
                             End If
                         End If
@@ -698,12 +700,13 @@ Public NotInheritable Class lib_Math
                     Dim lValue1 As Double
                     Dim lValue2 As Double
 
-                    ' Only the leftmost *, / or ^ is applied per round, so these three share
-                    ' one level and run left to right, e.g. "8/2*2" gives 8. + and - are
-                    ' handled only once none of them is left.
-                    If lValuesAndArithmeticChars(i) = "*" OrElse
-                       lValuesAndArithmeticChars(i) = "/" OrElse
-                       lValuesAndArithmeticChars(i) = "^" Then
+                    ' Only the leftmost ^ is applied per round, and once none is left the
+                    ' leftmost * or /, so "2*3^2" gives 18 and * and / share one level and run
+                    ' left to right, e.g. "8/2*2" gives 8. + and - are handled only once none
+                    ' of them is left.
+                    If lValuesAndArithmeticChars(i) = "^" OrElse
+                       (Not lValuesAndArithmeticChars.Contains("^") AndAlso
+                       (lValuesAndArithmeticChars(i) = "*" OrElse lValuesAndArithmeticChars(i) = "/")) Then
 
                         If Not lib_Parse.DoubleTryParse(lValuesAndArithmeticChars(i - 1), lValue1) Then Exit Try
                         If Not lib_Parse.DoubleTryParse(lValuesAndArithmeticChars(i + 1), lValue2) Then Exit Try

@@ -71,6 +71,17 @@ Public Class CoreJobsTests
         Assert.Equal(-1.5, lib_Math.ComputeExpression("1.5-3"), 6)
         Assert.Equal(42.0, lib_Math.ComputeExpression("2*3+12*3"), 6)
         Assert.Equal(-6.0, lib_Math.ComputeExpression("3*-2"), 6)
+        Assert.Equal(35.0, lib_Math.ComputeExpression("(1+2)*11+2"), 6)
+        Assert.Equal(1.0, lib_Math.ComputeExpression("sin(45+45d)"), 6)
+        Assert.Equal(18.0, lib_Math.ComputeExpression("2*3^2"), 6)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(3.0, lib_Math.ComputeExpression("2*(0.5+1)"), 6)
+            Assert.Equal(Math.Sin(0.5), lib_Math.ComputeExpression("sin(0.5)"), 6)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -76,6 +76,9 @@ Public Class HelpersTests
     Public Sub Math_ComputeDaysChecksBothValues()
         Assert.Equal(730.5, lib_Math.ComputeDays(10, 100, 121), 6)
         Assert.True(Double.IsNaN(lib_Math.ComputeDays(10, 100, Double.NaN)))
+        Dim steps = Threading.Tasks.Task.Run(Function() lib_Math.GetSteps(0, 10, 20, 5))
+        Assert.True(steps.Wait(10000))
+        Assert.Equal({0.0}, steps.Result)
     End Sub
 
     <Fact>
