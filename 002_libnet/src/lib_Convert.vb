@@ -504,9 +504,8 @@ Public NotInheritable Class lib_Convert
             ' Input is read as fixed two-digit pairs, so "414243" gives "ABC". An odd length makes
             ' the last Substring throw, and the call returns Nothing.
             For i As Integer = 0 To input.Length - 1 Step 2
-                ' Chr maps values 128 to 255 through the system ANSI code page, not directly to
-                ' Unicode.
-                Dim r As Char = Chr(Int32.Parse(input.Substring(i, 2), Globalization.NumberStyles.HexNumber))
+                ' ChrW maps values 128 to 255 directly to Unicode, as Bin2Hex wrote them.
+                Dim r As Char = ChrW(Int32.Parse(input.Substring(i, 2), Globalization.NumberStyles.HexNumber))
                 genString += r
             Next
             Return genString

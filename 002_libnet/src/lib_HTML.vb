@@ -79,9 +79,10 @@ Public Class lib_HTML
             Dim tvSourceCode As String = iovHTMLCode.Substring(tvTagIndex + tvSearchTag.Length)
 
             'remove space in tag-name
-            Dim tvSpaceIndex As Integer = tvSourceCode.IndexOf(" ")
-            ' The value ends at the first space, and all quotes left in that piece are
-            ' removed, so in <a href="x" id=y> the value of href is x.
+            Dim tvSpaceIndex As Integer = tvSourceCode.IndexOfAny({" "c, ">"c})
+            ' The value ends at the first space or ">", and all quotes left in that piece are
+            ' removed, so in <a href="x" id=y> the value of href is x, and so is the value of
+            ' id in <a id="x">.
             If (tvSpaceIndex >= 0) Then
                 tvSourceCode = tvSourceCode.Substring(0, tvSpaceIndex)
             End If
@@ -163,13 +164,16 @@ Public Class lib_HTML
                 End If
             Next
             ' Codes 32-255 match only without leading zeros: "&#65;" becomes "A", "&#065;"
-            ' stays. Hex forms and codes above 255 are never replaced.
+            ' stays. Hex forms and codes above 255 are never replaced. "&#38;" goes last, so
+            ' "&#38;#65;" gives "&#65;" and not "A".
             For i As Integer = 32 To 255
+                If i = 38 Then Continue For
                 tvChar = "&#" & i.ToString & ";"
                 If (ivText.IndexOf(tvChar) >= 0) Then
-                    ivText = ivText.Replace(tvChar, Chr(i).ToString)
+                    ivText = ivText.Replace(tvChar, ChrW(i).ToString)
                 End If
             Next
+            ivText = ivText.Replace("&#38;", "&")
 
 
             Return ivText

@@ -76,7 +76,7 @@ Public NotInheritable Class lib_Utils
                         If ivCharsToReplace.Length > I Then
                             sResult = sResult.Replace(ivCharsToBeReplaced.Substring(I, 1), ivCharsToReplace.Substring(I, 1))
                         Else
-                            System.Diagnostics.Debugger.Break()
+                            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
                         End If
                     End If
                 Next I
@@ -156,10 +156,10 @@ Public NotInheritable Class lib_Utils
                             sValor &= sTextoTrabalho.Substring(0, iIndex)
                             sTextoTrabalho = sTextoTrabalho.Substring(iIndex + 1)
                         Else
-                            Debugger.Break()
+                            If Debugger.IsAttached Then Debugger.Break()
                         End If
                     Else
-                        Debugger.Break()
+                        If Debugger.IsAttached Then Debugger.Break()
                     End If
                 End If
                 vResultado.Add(sValor)
@@ -271,8 +271,11 @@ Public NotInheritable Class lib_Utils
                 ' the value.ToString() is using scientific notation, and then the totalsegments.add
                 ' cause an exception
                 sAux = value.ToString()
-                ' Any value whose default text has an exponent is formatted as zero.
-                If sAux.IndexOf("E+") >= 0 OrElse sAux.IndexOf("E-") >= 0 Then
+                ' A value whose default text has a negative exponent is formatted as zero, and
+                ' one with a positive exponent is written out in whole digits.
+                If sAux.IndexOf("E+") >= 0 Then
+                    sAux = value.ToString("F0", Globalization.CultureInfo.InvariantCulture)
+                ElseIf sAux.IndexOf("E-") >= 0 Then
                     sAux = "0"
                 End If
 
@@ -324,7 +327,7 @@ Public NotInheritable Class lib_Utils
                 Return Nothing
             End If
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
         Return Nothing
     End Function

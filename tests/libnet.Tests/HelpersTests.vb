@@ -100,6 +100,7 @@ Public Class HelpersTests
         Assert.Equal("12", lib_Utils.FormatNumber(12.9, 0))
         Assert.Equal("0.00", lib_Utils.FormatNumber(0.0000000000001, 2))
         Assert.Null(lib_Utils.FormatNumber(Double.NaN, 2))
+        Assert.Equal("1000000000000000.00", lib_Utils.FormatNumber(1.0E+15, 2))
         Assert.Equal({"a", "'b;c'", "d"}, lib_Utils.Split_v2("a;'b;c';d", ";", "'"))
         Assert.Equal({"a", "b,c", "d", ""}, lib_Utils.Split("a,""b,c"",d,", ","))
         Assert.Equal("ALL items ready", lib_Utils.EnumToUserFriendlyReadable("ALL_Items_Ready"))
@@ -203,6 +204,7 @@ Public Class HelpersTests
         Dim links = lib_HTML.GetElements("a", html)
         Assert.Equal(2, links.Count)
         Assert.Equal("x.zip", lib_HTML.GetPropertyValue("href", links(0)))
+        Assert.Equal("z.zip", lib_HTML.GetPropertyValue("href", links(1)))
         Assert.Equal("more", lib_HTML.GetElementValue(links(1)))
         Assert.Equal("Größe & Weite", lib_HTML.HTMLNumberToSymbol("Gr&#246;&#223;e &#38; Weite"))
         Dim xml = "<r><a>1</a><A><a>2</a></A></r>"
