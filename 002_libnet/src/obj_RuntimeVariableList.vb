@@ -8,6 +8,8 @@ Public Class obj_RuntimeVariableList
 #Region "Members"
 
   Private _objlist As List(Of obj_RuntimeVariableItem)
+  ' The items UpdateRuntimeValue is resolving now, outermost first.
+  Private ReadOnly _Resolving As New List(Of obj_RuntimeVariableItem)
   Private _disposed As Boolean = False
   Private ReadOnly _handle As New SafeFileHandle(IntPtr.Zero, True)
 
@@ -325,17 +327,19 @@ Public Class obj_RuntimeVariableList
     Try
       ' Always restarts from Value, so repeated calls do not build on an earlier result.
       item.RuntimeValue = item.Value
+      _Resolving.Add(item)
 
       Dim vNextVar As String
       Dim vId As Integer
 
-      ' Each pass resolves one reference. Unknown names are replaced by an empty string, so
-      ' every pass removes a reference and the loop ends.
+      ' Each pass resolves one reference. Unknown names, and names still being resolved (a
+      ' variable that refers to itself, directly or through others), are replaced by an empty
+      ' string, so every pass removes a reference and the loop ends.
       While True
         vNextVar = obj_RuntimeVariableItem.ExtractVariable(item.RuntimeValue)
         If String.IsNullOrWhiteSpace(vNextVar) Then Exit While
         vId = IndexOf(vNextVar)
-        If vId >= 0 Then
+        If vId >= 0 AndAlso Not _Resolving.Contains(_objlist(vId)) Then
           ' A dependency whose RuntimeValue is blank has not been computed yet in this round, so
           ' it is resolved first, recursively.
           If String.IsNullOrWhiteSpace(_objlist(vId).RuntimeValue) Then UpdateRuntimeValue(_objlist(vId))
@@ -457,23 +461,24 @@ Public Class obj_RuntimeVariableList
               Else
                 Dim f0 As String = Nothing
                 ' Two-character operators are checked before single ones so ">=" is not split on
-                ' ">".
+                ' ">". An alternate spelling is rewritten to the one it stands for, which the split
+                ' below looks for.
                 If fParams(i).IndexOf("<>") >= 0 Then
                   f0 = "<>"
                 ElseIf fParams(i).IndexOf("><") >= 0 Then
-                  f0 = "<>"
+                  f0 = "<>" : fParams(i) = fParams(i).Replace("><", "<>")
                 ElseIf fParams(i).IndexOf("|=") >= 0 Then
-                  f0 = "<>"
+                  f0 = "<>" : fParams(i) = fParams(i).Replace("|=", "<>")
                 ElseIf fParams(i).IndexOf("=!") >= 0 Then
-                  f0 = "<>"
+                  f0 = "<>" : fParams(i) = fParams(i).Replace("=!", "<>")
                 ElseIf fParams(i).IndexOf(">=") >= 0 Then
                   f0 = ">="
                 ElseIf fParams(i).IndexOf("=>") >= 0 Then
-                  f0 = ">="
+                  f0 = ">=" : fParams(i) = fParams(i).Replace("=>", ">=")
                 ElseIf fParams(i).IndexOf("<=") >= 0 Then
                   f0 = "<="
                 ElseIf fParams(i).IndexOf("=<") >= 0 Then
-                  f0 = "<="
+                  f0 = "<=" : fParams(i) = fParams(i).Replace("=<", "<=")
                 ElseIf fParams(i).IndexOf(">") >= 0 Then
                   f0 = ">"
                 ElseIf fParams(i).IndexOf("<") >= 0 Then
@@ -550,6 +555,8 @@ NextFunction:
 
       Exit Sub
     Catch ex As Exception
+    Finally
+      _Resolving.Remove(item)
     End Try
   End Sub
 
@@ -557,13 +564,14 @@ NextFunction:
     Dim vCount As Integer = 0
     Try
       ' One name is replaced per pass and the scan restarts, so values that themselves contain
-      ' [name] are expanded too. The loop ends only when no [name] remains. The count is the
-      ' number of names replaced, not occurrences, and matching here is case-sensitive.
+      ' [name] are expanded too; a value's own [name] is dropped from it, as UpdateRuntimeValue
+      ' does. The loop ends only when no [name] remains. The count is the number of names
+      ' replaced, not occurrences, and matching here is case-sensitive.
       Do
         Dim vFound As Boolean = False
         For v As Integer = 0 To _objlist.Count - 1
           If ivText.IndexOf("[" & _objlist(v).Name & "]") >= 0 Then
-            ivText = ivText.Replace("[" & _objlist(v).Name & "]", _objlist(v).RuntimeValue)
+            ivText = ivText.Replace("[" & _objlist(v).Name & "]", If(_objlist(v).RuntimeValue, "").Replace("[" & _objlist(v).Name & "]", ""))
             vCount += 1
             vFound = True
             Exit For

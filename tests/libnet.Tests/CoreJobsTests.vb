@@ -57,11 +57,22 @@ Public Class CoreJobsTests
         list.AddOrUpdate("label", "L[half]-[size]-[missing]", False)
         list.AddOrUpdate("neg", "-3", True)
         list.AddOrUpdate("twice", "{MATH:2*[neg]}", False)
+        list.AddOrUpdate("alt", "{IF:[half]=>100,big;ELSE,small}", False)
+        list.AddOrUpdate("self", "x[self]y", False)
+        list.AddOrUpdate("ping", "a[pong]", False)
+        list.AddOrUpdate("pong", "b[ping]", False)
+        list.AddOrUpdate("fixed", "R[fixed]", True)
         list.UpdateRuntimeValues()
         Assert.Equal("125", list(list.IndexOf("half")).RuntimeValue)
         Assert.Equal("big", list(list.IndexOf("size")).RuntimeValue)
         Assert.Equal("L125-big-", list(list.IndexOf("[label]")).RuntimeValue)
         Assert.Equal("-6", list(list.IndexOf("twice")).RuntimeValue)
+        Assert.Equal("big", list(list.IndexOf("alt")).RuntimeValue)
+        Assert.Equal("xy", list(list.IndexOf("self")).RuntimeValue)
+        Assert.Equal("ab", list(list.IndexOf("ping")).RuntimeValue)
+        Dim text = "[fixed]/[half]"
+        Assert.True(Task.Run(Sub() list.ReplaceVariables(text)).Wait(5000))
+        Assert.Equal("R/125", text)
     End Sub
 
     <Fact>
