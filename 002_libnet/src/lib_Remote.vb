@@ -212,9 +212,10 @@ Public Class lib_Remote
             ' Cancellation-Token mit Timeout erstellen
             Using vCts As New Threading.CancellationTokenSource(TimeSpan.FromMilliseconds(ivTimeoutMs))
 
-                ' Task.Run starts PostAsync on the thread pool, so blocking on GetResult does
-                ' not wait for the caller's synchronization context to resume it.
-                Dim response As HttpResponseMessage = Task.Run(Function() _Client.PostAsync(ivUrl, vRequestContent, vCts.Token)).GetAwaiter.GetResult
+                ' Task.Run starts PostAsync on the thread pool, so blocking on Result does not
+                ' wait for the caller's synchronization context to resume it. Result wraps a
+                ' failure in the AggregateException the catch below reads.
+                Dim response As HttpResponseMessage = Task.Run(Function() _Client.PostAsync(ivUrl, vRequestContent, vCts.Token)).Result
 
                 Using response
                     ' A 404 returns before the body is read and leaves ovResponse unchanged.

@@ -22,8 +22,8 @@ Public NotInheritable Class obj_AppUpdates
         _EventsLog = New List(Of String)
         _EventsLog.Add("> " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
         Try
-            ' The exception is swallowed, so on invalid input the instance is still built with
-            ' _AppInfo, _YakServer and _Dictionary left Nothing.
+            ' The exception's text is kept as ErrorDescription, and on invalid input the instance
+            ' is still built with _AppInfo, _YakServer and _Dictionary left Nothing.
             If ivAppInfo Is Nothing OrElse ivDictionary Is Nothing OrElse Not ivDictionary.IsValid Then Throw New Exception("Invalid input parameter.")
             _AppInfo = ivAppInfo
             Dim name As String = _AppInfo.Name.Replace(" ", "-")
@@ -32,7 +32,7 @@ Public NotInheritable Class obj_AppUpdates
             ' Return skips the line below, so it only runs after a failed validation.
             Return
         Catch ex As Exception
-
+            _ErrorDescription = ex.Message
         End Try
         _LastSRVersion = Nothing
     End Sub
@@ -240,7 +240,7 @@ Public NotInheritable Class obj_AppUpdates
         Try
 
             ' Awaiting an unfinished delay hands control back to the caller before the blocking
-            ' file and network calls below.
+            ' file calls below.
             Await Task.Delay(10) ' 10 ms delay to start up thread.
 
             ' Check directory existence (should not happen)
@@ -281,7 +281,7 @@ Public NotInheritable Class obj_AppUpdates
 
             ' if tmpUpdates is nothing, query the server (the file doesn't exists or the time has passed or the xml file is wrong)
             If tmpUpdates Is Nothing Then
-                If Not lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer).GetAwaiter().GetResult() Then
+                If Not Await lib_Remote.IsInternetAvailableAsync(My.Settings.InternetProbeServer) Then
                     _CheckUpdatesResult = eCheckUpdatesResult.NoConnection
                     Return False
                 End If
@@ -289,7 +289,7 @@ Public NotInheritable Class obj_AppUpdates
                 Dim tmpContent As String = Nothing
                 Try
                     Using tmpHttpClient As New HttpClient
-                        tmpContent = tmpHttpClient.GetStringAsync(_YakServer.AbsoluteUri).GetAwaiter().GetResult()
+                        tmpContent = Await tmpHttpClient.GetStringAsync(_YakServer.AbsoluteUri)
                     End Using
                 Catch ex As Exception
                     _CheckUpdatesResult = eCheckUpdatesResult.ServerUnreachable
@@ -378,6 +378,7 @@ Public NotInheritable Class obj_AppUpdates
             Return True
         Catch ex As Exception
             _EventsLog.Add($"{vbTab}{System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name}:Exception - {ex.Message}")
+            _ErrorDescription = ex.Message
         End Try
 
         Return False

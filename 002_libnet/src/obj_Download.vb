@@ -62,20 +62,20 @@ Public Class obj_Download
             ' Get Server latency
             Dim lvTimeoutMS As Integer = 2500
 
-            Dim lvLatencyMS As Long = lib_Remote.GetServerLatency(My.Settings.LatencyProbeServer, lvTimeoutMS).GetAwaiter().GetResult()
+            Dim lvLatencyMS As Long = Await lib_Remote.GetServerLatency(My.Settings.LatencyProbeServer, lvTimeoutMS)
             ' Worked example: a 120 ms ping gives 1200, which is then raised to the 2500
             ' floor. A failed ping (negative) also ends at 2500.
             lvLatencyMS *= 10
             If lvLatencyMS < lvTimeoutMS Then lvLatencyMS = lvTimeoutMS
 
             ' Check Remote server online
-            If lib_Remote.GetServerLatency(_RemoteFile.Host, CInt(lvLatencyMS)).GetAwaiter().GetResult() < 0 Then
+            If Await lib_Remote.GetServerLatency(_RemoteFile.Host, CInt(lvLatencyMS)) < 0 Then
                 lvResult = lib_Remote.eDownloadResult.ServerUnreachable
                 Exit Try
             End If
 
             ' Check RemoteFile available
-            If lib_Remote.FileExists(_RemoteFile.AbsoluteUri, CInt(lvLatencyMS)).GetAwaiter().GetResult() = False Then
+            If Await lib_Remote.FileExists(_RemoteFile.AbsoluteUri, CInt(lvLatencyMS)) = False Then
                 lvResult = lib_Remote.eDownloadResult.FileUnreachable
                 Exit Try
             End If
@@ -149,7 +149,9 @@ Public Class obj_Download
                     End Using
                 End Using
                 lvResult = lib_Remote.eDownloadResult.Success
-            Catch ex As OperationCanceledException
+            Catch ex As OperationCanceledException When _cts.IsCancellationRequested
+                ' Only Cancel counts as a cancellation; the header time limit ends below as a
+                ' failure.
                 lvResult = lib_Remote.eDownloadResult.Cancel
                 _FilePath = Nothing
             Catch ex As Exception

@@ -19,6 +19,34 @@ Public Class ServersTests
         Return data
     End Function
 
+    ''' <summary>
+    ''' A context that runs what is posted to it on one thread, as a UI thread does.
+    ''' </summary>
+    Private NotInheritable Class OneThreadContext
+        Inherits Threading.SynchronizationContext
+        Public ReadOnly Posted As New Concurrent.BlockingCollection(Of Action)
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            Posted.Add(Sub() d(state))
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Starts ivJob on a thread with a OneThreadContext and runs what it posts; Nothing when the
+    ''' job has not ended within 20 s (the thread is blocked).
+    ''' </summary>
+    Private Shared Function OnUiThread(Of T)(ivJob As Func(Of Task(Of T))) As Task(Of T)
+        Dim job As Task(Of T) = Nothing
+        Dim ui As New Threading.Thread(Sub()
+                                           Dim context As New OneThreadContext
+                                           Threading.SynchronizationContext.SetSynchronizationContext(context)
+                                           job = ivJob()
+                                           job.ContinueWith(Sub(done) context.Posted.CompleteAdding())
+                                           For Each work In context.Posted.GetConsumingEnumerable() : work() : Next
+                                       End Sub) With {.IsBackground = True}
+        ui.Start()
+        Return If(ui.Join(20000), job, Nothing)
+    End Function
+
     <Fact>
     Public Async Function Download_ReportsProgressUpToTheWholeFile() As Task
         Dim data = ServedFile("template.zip", 100000)
@@ -34,6 +62,11 @@ Public Class ServersTests
             Assert.Equal(Tuple.Create(100000L, 100000L, 100.0), progress.Last)
             Using missing As New obj_Download(New Uri(_Servers.Url("missing.zip")), work)
                 Assert.Equal(lib_Remote.eDownloadResult.FileUnreachable, Await missing.StartDownloadAsync())
+            End Using
+            Using onUi As New obj_Download(New Uri(_Servers.Url("template.zip")), work)
+                Dim job = OnUiThread(Function() onUi.StartDownloadAsync())
+                Assert.True(job IsNot Nothing, "The download blocks the UI thread.")
+                Assert.Equal(lib_Remote.eDownloadResult.Success, job.Result)
             End Using
         Finally
             If work.Exists Then work.Delete(True)
@@ -65,6 +98,12 @@ Public Class ServersTests
         Assert.Equal(lib_Remote.eDownloadResult.Success, lib_Remote.PostRequest(_Servers.Url("echo"), New Dictionary(Of String, String) From {{"Size", "42"}, {"Name", "Ada L"}}, 5000, answer))
         Assert.Equal("Size=42" & vbLf & "Name=Ada L", answer)
         Assert.Equal(lib_Remote.eDownloadResult.FileUnreachable, lib_Remote.PostRequest(_Servers.Url("nowhere"), New Dictionary(Of String, String), 5000, answer))
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Dim silentUrl = $"http://127.0.0.1:{CType(silent.LocalEndpoint, IPEndPoint).Port}/"
+        Assert.Equal(lib_Remote.eDownloadResult.DownloadFailed, lib_Remote.PostRequest(silentUrl, New Dictionary(Of String, String), 500, answer))
+        silent.Stop()
+        Assert.Equal(lib_Remote.eDownloadResult.ServerUnreachable, lib_Remote.PostRequest(silentUrl, New Dictionary(Of String, String), 5000, answer))
         Assert.True(Await lib_Remote.ValidateUser(_Servers.Url("validate"), "ada", "s3cret"))
         Assert.False(Await lib_Remote.ValidateUser(_Servers.Url("validate"), "ada", "S3CRET"))
     End Function
@@ -87,6 +126,9 @@ Public Class ServersTests
                 File.WriteAllText(Path.Combine(yaks.FullName, name), "")
             Next
             Using updates As New obj_AppUpdates(info, obj_Dictionary.DefaultProperties)
+                Dim job = OnUiThread(Function() updates.CheckUpdates(0))
+                Assert.True(job IsNot Nothing, "The update check blocks the UI thread.")
+                Assert.True(job.Result, String.Join("; ", updates.EventsLog))
                 Assert.True(Await updates.CheckUpdates(0), String.Join("; ", updates.EventsLog))
                 Assert.Equal(obj_AppUpdates.eCheckUpdatesResult.VersionAvailable Or obj_AppUpdates.eCheckUpdatesResult.SRAvailable, updates.CheckResult)
                 Assert.Equal(New Version(6, 0, 0), updates.LastVersion)
