@@ -44,8 +44,8 @@ Public Class obj_FluentFTP
     End Sub
     Protected Sub Dispose(disposing As Boolean)
         If _disposed = False Then
-            ' Only the handle is released here, and only on an explicit Dispose.
-            If disposing Then _handle.Dispose()
+            ' The handle and the client connection are released here, only on an explicit Dispose.
+            If disposing Then _handle.Dispose() : _Connection?.Dispose()
             _disposed = True
         End If
     End Sub
@@ -90,6 +90,7 @@ Public Class obj_FluentFTP
             ' Reuses a live connection. Otherwise it builds a new client from the current Setup,
             ' so Setup changes take effect on the next reconnect.
             If _Connection Is Nothing OrElse _Connection.IsConnected = False Then
+                _Connection?.Dispose()
                 _Connection = New FtpClient(_Setup.Host, _Setup.User, _Setup.Password, _Setup.Port)
                 _Connection.Connect()
             End If

@@ -35,6 +35,8 @@ Public Class obj_MQTT
         If Not (_disposed) Then
             If (disposing) Then
                 _handle.Dispose()
+                ' Closes the connection without starting a reconnect.
+                _KeepAlive = False : _Client?.DisconnectAsync()
             End If
             _disposed = True
         End If
@@ -174,6 +176,8 @@ Public Class obj_MQTT
             _User = ivUser
             _Password = ivPassword
 
+            ' A client still connected from an earlier call is closed first, without a reconnect.
+            If IsConnected() Then _KeepAlive = False : Await _Client.DisconnectAsync().ConfigureAwait(False)
             _Client = _Factory.CreateMqttClient()
             _Client.UseApplicationMessageReceivedHandler(AddressOf MessageReceived)
             _Client.UseDisconnectedHandler(AddressOf ClientDisconnected)

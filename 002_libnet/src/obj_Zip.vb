@@ -38,27 +38,30 @@ Public Class obj_Zip
 
 
             Dim lvOZipStream As New ZipOutputStream(IO.File.Create(lvOZipInfo.FullName))
-            lvOZipStream.SetLevel(9)
-
-            Dim buffer As Byte() = New Byte(4096) {}
-
-            Dim lvFileStream As IO.FileStream = IO.File.OpenRead(ivInputFile.FullName)
             Try
-                ' The entry holds only the file name, so the archive has no folder structure.
-                Dim lvZipEntry As New ZipEntry(ivInputFile.Name)
-                ' The entry time is the packing time, not the file's last write time.
-                lvZipEntry.DateTime = DateTime.Now
-                lvZipEntry.Size = lvFileStream.Length
-                lvOZipStream.PutNextEntry(lvZipEntry)
-                StreamUtils.Copy(lvFileStream, lvOZipStream, buffer)
-            Finally
-                lvFileStream.Close()
-            End Try
+                lvOZipStream.SetLevel(9)
 
-            ' Finish writes the archive's central directory; without it the zip cannot be read.
-            lvOZipStream.Finish()
-            lvFileStream.Dispose()
-            lvOZipStream.Dispose()
+                Dim buffer As Byte() = New Byte(4096) {}
+
+                Dim lvFileStream As IO.FileStream = IO.File.OpenRead(ivInputFile.FullName)
+                Try
+                    ' The entry holds only the file name, so the archive has no folder structure.
+                    Dim lvZipEntry As New ZipEntry(ivInputFile.Name)
+                    ' The entry time is the packing time, not the file's last write time.
+                    lvZipEntry.DateTime = DateTime.Now
+                    lvZipEntry.Size = lvFileStream.Length
+                    lvOZipStream.PutNextEntry(lvZipEntry)
+                    StreamUtils.Copy(lvFileStream, lvOZipStream, buffer)
+                Finally
+                    lvFileStream.Close()
+                End Try
+
+                ' Finish writes the archive's central directory; without it the zip cannot be read.
+                lvOZipStream.Finish()
+                lvFileStream.Dispose()
+            Finally
+                lvOZipStream.Dispose()
+            End Try
 
             ' The input is deleted only after the archive is finished and disposed, so a failure
             ' while packing leaves the input in place.
