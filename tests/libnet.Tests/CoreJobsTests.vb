@@ -73,6 +73,10 @@ Public Class CoreJobsTests
         Dim text = "[fixed]/[half]"
         Assert.True(Task.Run(Sub() list.ReplaceVariables(text)).Wait(5000))
         Assert.Equal("R/125", text)
+        Dim parsed As obj_RuntimeVariableItem = Nothing
+        Assert.True(obj_RuntimeVariableItem.ParseXML(list(0).ToXElement, parsed))
+        Assert.Equal(list(0).Id, parsed.Id)
+        Assert.NotEqual(list(0).Id, list(0).Clone.Id)
     End Sub
 
     <Fact>
