@@ -398,8 +398,8 @@ Public Class obj_RuntimeVariableItem
     ''' </summary>
     ''' <returns>obj_RuntimeVariableItem</returns>
     Public Shared Function DefaultProperties() As obj_RuntimeVariableItem
-        ' The initialiser writes the private fields because Id ignores assignment and IsReadOnly
-        ' has no setter. Each call yields a new Id.
+        ' The initialiser writes the private fields, as IsReadOnly has no setter. Each call yields
+        ' a new Id.
         Return New obj_RuntimeVariableItem(False) With {._Id = Guid.NewGuid, .Name = "", .Value = "", .RuntimeValue = Nothing, ._IsReadOnly = False}
     End Function
 
