@@ -249,12 +249,14 @@ Public Class obj_FTPSetup
                     item.User = nodeItem.Element("User")?.Value.Trim
                     item.Password = nodeItem.Element("Password")?.Value.Trim
                 Else
+                    ' A blank user or password was not written, so a missing element is read as
+                    ' Nothing, as above, and not decrypted.
                     Dim iCryptoMessage As String = Nothing
                     sTmp = nodeItem.Element("User")?.Value.Trim
-                    Dim iTmpUser As String = iovCrypto.DecryptData(sTmp, iCryptoMessage) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
+                    Dim iTmpUser As String = If(sTmp Is Nothing, Nothing, iovCrypto.DecryptData(sTmp, iCryptoMessage)) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
                     item.User = iTmpUser
                     sTmp = nodeItem.Element("Password")?.Value.Trim
-                    Dim iTmpPasswordl As String = iovCrypto.DecryptData(sTmp, iCryptoMessage) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
+                    Dim iTmpPasswordl As String = If(sTmp Is Nothing, Nothing, iovCrypto.DecryptData(sTmp, iCryptoMessage)) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
                     item.Password = iTmpPasswordl
                 End If
                 Return True

@@ -9,6 +9,10 @@ Public Class FtpTests
         Dim work = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, "lsftp_" & Guid.NewGuid.ToString("N")))
         Dim folder = "/ls_" & Guid.NewGuid.ToString("N")
         Dim err As String = Nothing
+        Using crypto As New obj_CryptoService("password", "salt-of-the-app"), anonymous As New obj_FTPSetup("ftp://127.0.0.1", "", "")
+            Dim read As obj_FTPSetup = Nothing
+            Assert.True(obj_FTPSetup.ParseXML(anonymous.ToXElement(crypto), read, crypto))
+        End Using
         Using ftp As New obj_FluentFTP("ftp://127.0.0.1", "lasts", "lasts")
             ftp.Setup.Port = 2121
             Try
