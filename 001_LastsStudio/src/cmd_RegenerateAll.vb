@@ -12,18 +12,18 @@ Imports ls.Core
 ''' Rhino identifies this command by its Guid. Hidden keeps it off autocomplete, and ScriptRunner
 ''' lets it run scripted commands.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("9e44498a-357a-42d2-859c-015f0ecaaa1a")>
+<System.Runtime.InteropServices.Guid("ccd7f8d0-e5fe-4e76-8a7d-ae6d9b84bab4")>
 <CommandStyle(Style.Hidden Or Style.ScriptRunner)>
-Public Class cmg_Regenerate
+Public Class cmd_RegenerateAll
   Inherits Command
 
-  Private Shared _instance As cmg_Regenerate
+  Private Shared _instance As cmd_RegenerateAll
 
   Public Sub New()
     _instance = Me
   End Sub
 
-  Friend Shared ReadOnly Property Instance As cmg_Regenerate
+  Friend Shared ReadOnly Property Instance As cmd_RegenerateAll
     Get
       Return _instance
     End Get
@@ -31,7 +31,7 @@ Public Class cmg_Regenerate
 
   Public Overrides ReadOnly Property EnglishName As String
     Get
-      Return "lsRegenerate"
+      Return "lsRegenerateAll"
     End Get
   End Property
 

@@ -12,18 +12,18 @@ Imports ls.Core
 ''' Rhino identifies this command by its Guid. Hidden keeps it off autocomplete, and ScriptRunner
 ''' lets it run scripted commands.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("ccd7f8d0-e5fe-4e76-8a7d-ae6d9b84bab4")>
+<System.Runtime.InteropServices.Guid("9e44498a-357a-42d2-859c-015f0ecaaa1a")>
 <CommandStyle(Style.Hidden Or Style.ScriptRunner)>
-Public Class cmg_RegenerateAll
+Public Class cmd_Regenerate
   Inherits Command
 
-  Private Shared _instance As cmg_RegenerateAll
+  Private Shared _instance As cmd_Regenerate
 
   Public Sub New()
     _instance = Me
   End Sub
 
-  Friend Shared ReadOnly Property Instance As cmg_RegenerateAll
+  Friend Shared ReadOnly Property Instance As cmd_Regenerate
     Get
       Return _instance
     End Get
@@ -31,7 +31,7 @@ Public Class cmg_RegenerateAll
 
   Public Overrides ReadOnly Property EnglishName As String
     Get
-      Return "lsRegenerateAll"
+      Return "lsRegenerate"
     End Get
   End Property
 
