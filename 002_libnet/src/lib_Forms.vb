@@ -1079,7 +1079,7 @@ TheError:
   ''' Wraps a raw window handle so it can be passed where an IWin32Window owner is expected. The
   ''' handle is only stored and is never released.
   ''' </summary>
-  Public Class IntPrtToIWin32Window
+  Public Class IntPtrToIWin32Window
     Implements IWin32Window
 
     Private _hwnd As IntPtr
