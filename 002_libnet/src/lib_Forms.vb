@@ -1044,9 +1044,9 @@ TheError:
       If tabControl.TabPages.Contains(tabPage) Then
         ' The tab control must be on a form; otherwise FindForm returns Nothing and this line
         ' throws. Exceptions are not caught in this class.
-        Dim aFormName As String = CType(tabControl.FindForm, Control).Name
+        Dim aFormName As String = tabControl.FindForm.Name
         If hiddenTabs.ContainsKey(aFormName) = False Then hiddenTabs(aFormName) = New Dictionary(Of String, TabPage)()
-        hiddenTabs(aFormName)(CType(tabPage, Control).Name) = tabPage ' Store the TabPage for restoration
+        hiddenTabs(aFormName)(tabPage.Name) = tabPage ' Store the TabPage for restoration
         tabControl.TabPages.Remove(tabPage) ' Hide the TabPage
       End If
 
@@ -1054,20 +1054,20 @@ TheError:
 
     Public Sub ShowTab(tabControl As TabControl, tabPage As TabPage)
 
-      Dim aFormName As String = CType(tabControl.FindForm, Control).Name
+      Dim aFormName As String = tabControl.FindForm.Name
 
-      If hiddenTabs.ContainsKey(aFormName) AndAlso hiddenTabs(aFormName).ContainsKey(CType(tabPage, Control).Name) Then
+      If hiddenTabs.ContainsKey(aFormName) AndAlso hiddenTabs(aFormName).ContainsKey(tabPage.Name) Then
         ' A page restored here is added at the end, not at its former position. Only pages hidden
         ' through HideTab can be restored.
-        tabControl.TabPages.Add(hiddenTabs(aFormName)(CType(tabPage, Control).Name)) ' Restore the hidden TabPage
-        hiddenTabs(aFormName).Remove(CType(tabPage, Control).Name) ' Remove the stored TabPage from the dictionary
+        tabControl.TabPages.Add(hiddenTabs(aFormName)(tabPage.Name)) ' Restore the hidden TabPage
+        hiddenTabs(aFormName).Remove(tabPage.Name) ' Remove the stored TabPage from the dictionary
       End If
 
     End Sub
 
     Public Sub InitializeTabs(tabControl As TabControl)
       ' Initialize hiddenTabs dictionary for the given TabControl
-      Dim aFormName As String = CType(tabControl.FindForm, Control).Name
+      Dim aFormName As String = tabControl.FindForm.Name
       If hiddenTabs.ContainsKey(aFormName) = False Then hiddenTabs(aFormName) = New Dictionary(Of String, TabPage)()
     End Sub
 
