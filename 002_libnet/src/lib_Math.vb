@@ -563,9 +563,9 @@ Public NotInheritable Class lib_Math
                 Dim lOpen As Boolean = False
                 Dim lExpressionInBrackets As String = Nothing
 
-                Dim lNumnerValue As Double
+                Dim lNumberValue As Double
                 ' Plain numbers return here, both on entry and after each rewrite round.
-                If lib_Parse.DoubleTryParse(lExpression, lNumnerValue) Then Return lNumnerValue
+                If lib_Parse.DoubleTryParse(lExpression, lNumberValue) Then Return lNumberValue
 
                 For i As Integer = 0 To lExpression.Length - 1
 
@@ -661,7 +661,7 @@ Public NotInheritable Class lib_Math
 
                 Next
 
-                If lib_Parse.DoubleTryParse(lExpression, lNumnerValue) Then Return lNumnerValue
+                If lib_Parse.DoubleTryParse(lExpression, lNumberValue) Then Return lNumberValue
 
                 'Keine runden Klammern mehr vorhanden
                 lExpression = lExpression.Replace("++", "+")
@@ -712,16 +712,16 @@ Public NotInheritable Class lib_Math
                         If Not lib_Parse.DoubleTryParse(lValuesAndArithmeticChars(i + 1), lValue2) Then Exit Try
 
                         If lValuesAndArithmeticChars(i) = "*" Then
-                            lNumnerValue = lValue1 * lValue2
+                            lNumberValue = lValue1 * lValue2
                         ElseIf lValuesAndArithmeticChars(i) = "/" Then
-                            lNumnerValue = lValue1 / lValue2
+                            lNumberValue = lValue1 / lValue2
                         ElseIf lValuesAndArithmeticChars(i) = "^" Then
-                            lNumnerValue = lValue1 ^ lValue2
+                            lNumberValue = lValue1 ^ lValue2
                         End If
 
                         ' The first copy of the operand-operator-operand text, the one computed,
                         ' is replaced, and the token list is then rebuilt from the rewritten text.
-                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumnerValue, 9, False, True), 1)
+                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumberValue, 9, False, True), 1)
 
                         Continue While
 
@@ -743,12 +743,12 @@ Public NotInheritable Class lib_Math
                         If Not lib_Parse.DoubleTryParse(lValuesAndArithmeticChars(i + 1), lValue2) Then Exit Try
 
                         If lValuesAndArithmeticChars(i) = "+" Then
-                            lNumnerValue = lValue1 + lValue2
+                            lNumberValue = lValue1 + lValue2
                         ElseIf lValuesAndArithmeticChars(i) = "-" Then
-                            lNumnerValue = lValue1 - lValue2
+                            lNumberValue = lValue1 - lValue2
                         End If
 
-                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumnerValue, 9, False, True), 1)
+                        lExpression = New System.Text.RegularExpressions.Regex(System.Text.RegularExpressions.Regex.Escape(lValuesAndArithmeticChars(i - 1) & lValuesAndArithmeticChars(i) & lValuesAndArithmeticChars(i + 1))).Replace(lExpression, lib_Utils.FormatNumber(lNumberValue, 9, False, True), 1)
 
                         Continue While
 
