@@ -4,7 +4,7 @@ Public Class lib_XML
     ''' counting nested tags of the same name. On success it moves iovStartSearchIndex past the
     ''' closing tag, so repeated calls walk sibling elements.
     ''' </summary>
-    Public Shared Function GetElementXXX(ByRef iovStartSearchIndex As Integer, ByVal ivElement As String, ivXML As String) As String
+    Public Shared Function GetElement(ByRef iovStartSearchIndex As Integer, ByVal ivElement As String, ivXML As String) As String
         Try
             If (String.IsNullOrWhiteSpace(ivElement)) Then
                 Return Nothing

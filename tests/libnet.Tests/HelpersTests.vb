@@ -232,9 +232,9 @@ Public Class HelpersTests
         Assert.Equal("Größe & Weite", lib_HTML.HTMLNumberToSymbol("Gr&#246;&#223;e &#38; Weite"))
         Dim xml = "<r><a>1</a><A><a>2</a></A></r>"
         Dim index = 0
-        Assert.Equal("1", lib_XML.GetElementXXX(index, "a", xml))
-        Assert.Equal("<a>2</a>", lib_XML.GetElementXXX(index, "<a>", xml))
-        Assert.Null(lib_XML.GetElementXXX(index, "a", xml))
+        Assert.Equal("1", lib_XML.GetElement(index, "a", xml))
+        Assert.Equal("<a>2</a>", lib_XML.GetElement(index, "<a>", xml))
+        Assert.Null(lib_XML.GetElement(index, "a", xml))
     End Sub
 
 End Class
