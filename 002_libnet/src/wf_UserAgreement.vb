@@ -94,7 +94,7 @@ Public Class wf_UserAgreement
         End Try
     End Sub
 
-    Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles cbAccept.CheckedChanged
+    Private Sub cbAccept_CheckedChanged(sender As Object, e As EventArgs) Handles cbAccept.CheckedChanged
         Menu_CheckData()
     End Sub
 
