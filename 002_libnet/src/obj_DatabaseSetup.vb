@@ -12,7 +12,7 @@ Public NotInheritable Class obj_DatabaseSetup
 
 #Region "public methods"
     ''' <summary>
-    ''' Creates a database object with Dburrent property values.
+    ''' Creates a database object with current property values.
     ''' </summary>
     ''' <param name="optToDefault">To set default values after init.</param>
     Sub New(Optional optToDefault As Boolean = True)

@@ -256,8 +256,8 @@ Public Class obj_FTPSetup
                     Dim iTmpUser As String = If(sTmp Is Nothing, Nothing, iovCrypto.DecryptData(sTmp, iCryptoMessage)) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
                     item.User = iTmpUser
                     sTmp = nodeItem.Element("Password")?.Value.Trim
-                    Dim iTmpPasswordl As String = If(sTmp Is Nothing, Nothing, iovCrypto.DecryptData(sTmp, iCryptoMessage)) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
-                    item.Password = iTmpPasswordl
+                    Dim iTmpPassword As String = If(sTmp Is Nothing, Nothing, iovCrypto.DecryptData(sTmp, iCryptoMessage)) : If Not String.IsNullOrWhiteSpace(iCryptoMessage) Then Throw New Exception(iCryptoMessage)
+                    item.Password = iTmpPassword
                 End If
                 Return True
             Else
