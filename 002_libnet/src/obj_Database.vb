@@ -465,12 +465,12 @@ Public Class obj_Database
             'Get the default data location for the database
             Dim vDefaultDataLocation As String = ServerProperty(iovErrDescription, "InstanceDefaultDataPath")
             If Not String.IsNullOrWhiteSpace(vDefaultDataLocation) Then
-                Dim vdirdir As DirectoryInfo = New DirectoryInfo(vDefaultDataLocation)
-                If vdirdir.Exists Then
+                Dim vDataDirectory As DirectoryInfo = New DirectoryInfo(vDefaultDataLocation)
+                If vDataDirectory.Exists Then
                     'Delete the database files
-                    Dim vDbFile As FileInfo = New FileInfo(vdirdir.FullName & ivDatabaseName & ".mdf")
+                    Dim vDbFile As FileInfo = New FileInfo(vDataDirectory.FullName & ivDatabaseName & ".mdf")
                     If vDbFile.Exists Then vDbFile.Delete()
-                    Dim vDbLogFile As FileInfo = New FileInfo(vdirdir.FullName & ivDatabaseName & ".ldf")
+                    Dim vDbLogFile As FileInfo = New FileInfo(vDataDirectory.FullName & ivDatabaseName & ".ldf")
                     If vDbLogFile.Exists Then vDbLogFile.Delete()
                 End If
             End If
