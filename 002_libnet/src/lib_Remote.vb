@@ -49,12 +49,12 @@ Public Class lib_Remote
             If Not String.IsNullOrEmpty(vDomainCandidate) Then
 
                 If vDomainCandidate.Contains("@") Then ' Potentielle Email-Adresse
-                    Dim ex As Mail.MailAddress = Nothing
+                    Dim vMailAddress As Mail.MailAddress = Nothing
                     ' Parse und Vergleich der E-Mail-Domains
-                    If Not lib_Parse.EmailTryParse(vDomainCandidate, ex) Then
+                    If Not lib_Parse.EmailTryParse(vDomainCandidate, vMailAddress) Then
                         Return Nothing
                     Else
-                        Return ex.Host
+                        Return vMailAddress.Host
                     End If
                 Else ' Potentielle URL
                     Dim uriResult As Uri = Nothing
