@@ -121,23 +121,23 @@ Public NotInheritable Class obj_CryptoService
             ''PlainTextBytes = EncryptedBytes
             Dim ciphertextbytes As Byte() = New Byte(plaintextBytes.Length - 1) {}
             ''AntiTampering Tag
-            Dim tagSize As Byte() = New Byte(15) {}
+            Dim tag As Byte() = New Byte(15) {}
             ''Authenticated Data
             Dim aad As Byte() = Nothing
             ''Encrypt
             Using oAes = New AesGcm(Me._CryptoKey)
                 ''Constructor for Encryption
-                oAes.Encrypt(nonce, plaintextBytes, ciphertextbytes, tagSize, aad)
+                oAes.Encrypt(nonce, plaintextBytes, ciphertextbytes, tag, aad)
             End Using
 
             ''Concat [nonce + tag + cipherText] to create the return array
-            Dim returnvalue As Byte() = New Byte((nonce.Length) + (tagSize.Length) + (ciphertextbytes.Length) - 1) {}
+            Dim returnvalue As Byte() = New Byte((nonce.Length) + (tag.Length) + (ciphertextbytes.Length) - 1) {}
             ' Layout is [12-byte nonce][16-byte tag][ciphertext, same length as the plaintext],
             ' and DecryptData reads exactly this layout. A 5-byte plaintext gives 33 bytes, or 44
             ' Base64 characters. No associated data is used on either side.
             System.Array.Copy(nonce, 0, returnvalue, 0, nonce.Length)
-            System.Array.Copy(tagSize, 0, returnvalue, nonce.Length, tagSize.Length)
-            System.Array.Copy(ciphertextbytes, 0, returnvalue, nonce.Length + tagSize.Length, ciphertextbytes.Length)
+            System.Array.Copy(tag, 0, returnvalue, nonce.Length, tag.Length)
+            System.Array.Copy(ciphertextbytes, 0, returnvalue, nonce.Length + tag.Length, ciphertextbytes.Length)
 
             ''Return Chiper Text Bytes Converted to Base64String
             Return Convert.ToBase64String(returnvalue)
