@@ -432,7 +432,7 @@ Public NotInheritable Class lib_Convert
             If input.Length <> 1 Then Return -1
             ' Asc, not AscW, is used, so characters outside ASCII map through the system ANSI code
             ' page rather than to their Unicode value.
-            Return CInt(Convert.ToString(Asc(input)))
+            Return Asc(input)
         Catch ex As Exception
         End Try
         Return -1
@@ -444,7 +444,7 @@ Public NotInheritable Class lib_Convert
         Try
             ' ChrW throws outside -32768 to 65535. The caught case returns Nothing, which is the
             ' null character and looks the same as ChrW(0).
-            Return CChar(Convert.ToString(ChrW(int)))
+            Return ChrW(int)
         Catch ex As Exception
         End Try
         Return Nothing

@@ -359,10 +359,10 @@ Public Class lib_Graphics
         Dim blueIndex = intNumBytes - PIXEL_INFO_BYTE_COUNT
 
         For colorComponentIndex = 0 To blueIndex Step PIXEL_INFO_BYTE_COUNT
-            Dim B = CByte(arRGB(colorComponentIndex)) '0 blue value
-            Dim G = CByte(arRGB(colorComponentIndex + 1)) ' 1 green value
-            Dim R = CByte(arRGB(colorComponentIndex + 2)) ' 2 red value
-            Dim A = CByte(arRGB(colorComponentIndex + 3)) ' 3 alpha channel value
+            Dim B = arRGB(colorComponentIndex) '0 blue value
+            Dim G = arRGB(colorComponentIndex + 1) ' 1 green value
+            Dim R = arRGB(colorComponentIndex + 2) ' 2 red value
+            Dim A = arRGB(colorComponentIndex + 3) ' 3 alpha channel value
 
             If A = 0 Then
                 ' Transparent -> Original übernehmen

@@ -163,7 +163,7 @@ Public Class lib_Remote
                                 Dim fractPart As UInteger = SwapEndianness(BitConverter.ToUInt32(NTPData, 44))
 
                                 ' Die eigentliche Zeit berechnen (ms)
-                                Dim milliseconds As Long = (Long.Parse(intPart.ToString) * 1000) + ((Long.Parse(fractPart.ToString) * 1000) \ &H100000000L)
+                                Dim milliseconds As Long = (CLng(intPart) * 1000) + ((CLng(fractPart) * 1000) \ &H100000000L)
 
                                 ' Die NTP-Zeit ist die Anzahl der Sekunden seit 1.1.1900 UTC. Konvertiere nach DateTime und füge Zeitstempel hinzu.
                                 Return (New DateTime(1900, 1, 1, 0, 0, 0, DateTimeKind.Utc)).AddMilliseconds(milliseconds)

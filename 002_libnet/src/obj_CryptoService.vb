@@ -188,11 +188,9 @@ Public NotInheritable Class obj_CryptoService
         Catch ex As CryptographicException
             ' A tag mismatch, from a wrong password or salt or from altered bytes, lands here, and
             ' no plaintext is returned.
-            Dim msg As [String] = ex.Message
-            iovErrorDescription = msg
+            iovErrorDescription = ex.Message
         Catch ex As Exception
-            Dim msg As [String] = ex.Message
-            iovErrorDescription = msg
+            iovErrorDescription = ex.Message
         End Try
         Return Nothing
     End Function
