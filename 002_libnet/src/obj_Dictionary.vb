@@ -165,7 +165,7 @@ Failed:
                 Else
                     ' Column 0 is the English key for every row, so the first header cell must
                     ' resolve to LCID 1033, English (United States).
-                    If _AvailableLCIDs.Item(0) <> 1033 Then
+                    If _AvailableLCIDs.Item(0) <> DefaultLCID Then
                         Throw New Exception("Dictionary file invalid header.")
                     End If
                     ' Requesting 1033 gives index 0, and Get and ToEnglish then return their input
@@ -296,7 +296,7 @@ Failed:
         Dim newProperty As New obj_Dictionary(optToDefault:=False)
         With newProperty
             ._AvailableLCIDs = Nothing
-            ._ActiveLCID = 1033
+            ._ActiveLCID = DefaultLCID
             ._ActiveLCIDIndex = 0
             ._Dictionary_EN = Nothing
             ._Dictionary_Local = Nothing
