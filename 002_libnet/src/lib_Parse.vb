@@ -419,12 +419,12 @@ Public NotInheritable Class lib_Parse
 	''' </summary>
 	Public Shared Function ColorParse(ByVal input As String) As Color
 		Try
-			Dim tmpOut As Color
+			Dim parsed As Color
 			input = input?.Trim(lib_Utils.LineChars)
 			If String.IsNullOrWhiteSpace(input) Then Throw New ArgumentNullException(NameOf(input))
 
-			If ColorTryParse(input, tmpOut) = False Then Throw New FormatException
-			Return tmpOut
+			If ColorTryParse(input, parsed) = False Then Throw New FormatException
+			Return parsed
 		Catch ex As Exception
 		End Try
 		Return Color.Empty

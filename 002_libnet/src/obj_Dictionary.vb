@@ -124,10 +124,10 @@ Failed:
                 ' This reads as UTF-16 little-endian unless a byte order mark names another
                 ' encoding.
                 Dim sR As New IO.StreamReader(_DictionaryFile.FullName, System.Text.Encoding.Unicode)
-                Dim tmpD As String = sR.ReadToEnd : sR.Dispose()
+                Dim content As String = sR.ReadToEnd : sR.Dispose()
                 ' Lines are split on Environment.NewLine only, and a file with fewer than two
                 ' lines fails as an invalid header.
-                Dim _Lines() As String = tmpD.Split(Environment.NewLine, StringSplitOptions.None)
+                Dim _Lines() As String = content.Split(Environment.NewLine, StringSplitOptions.None)
                 If _Lines Is Nothing OrElse _Lines.Length < 2 Then
                     Throw New Exception("Dictionary file invalid header.")
                 End If
@@ -136,7 +136,7 @@ Failed:
                 For Thr As Integer = 0 To _Lines.Length - 1
                     _Lines(Thr) = lib_HTML.HTMLNumberToSymbol(_Lines(Thr).Trim)
                 Next
-                _AvailableLCIDs = New List(Of Integer) : Dim _c() As String = Nothing
+                _AvailableLCIDs = New List(Of Integer) : Dim _HeaderCells() As String = Nothing
                 ' The header is the first line that is not a comment, and the loop always exits
                 ' after it. Each cell is an LCID number or a culture name, e.g. "1033;de-DE" gives
                 ' 1033 and 1031.
@@ -144,17 +144,17 @@ Failed:
                     If String.IsNullOrWhiteSpace(_Lines(hR)) OrElse _Lines(hR).StartsWith("//") OrElse _Lines(hR).StartsWith("'") Then Continue For
                     ' Char.Parse needs a one-character string, which holds for the semicolon and
                     ' tab separators.
-                    _c = _Lines(hR).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
-                    If _c Is Nothing OrElse _c.Length <= 0 Then
+                    _HeaderCells = _Lines(hR).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
+                    If _HeaderCells Is Nothing OrElse _HeaderCells.Length <= 0 Then
                         Exit For
                     End If
-                    For hC As Integer = 0 To _c.Length - 1
-                        _c(hC) = _c(hC).Trim()
-                        If _c(hC).Length > 0 Then
-                            If lib_Math.IsInteger(_c(hC)) Then
-                                _CultureInfo = New Globalization.CultureInfo(CInt(_c(hC)))
+                    For hC As Integer = 0 To _HeaderCells.Length - 1
+                        _HeaderCells(hC) = _HeaderCells(hC).Trim()
+                        If _HeaderCells(hC).Length > 0 Then
+                            If lib_Math.IsInteger(_HeaderCells(hC)) Then
+                                _CultureInfo = New Globalization.CultureInfo(CInt(_HeaderCells(hC)))
                             Else
-                                _CultureInfo = New Globalization.CultureInfo(_c(hC))
+                                _CultureInfo = New Globalization.CultureInfo(_HeaderCells(hC))
                             End If
                             _AvailableLCIDs.Add(_CultureInfo.LCID)
                         End If
@@ -180,17 +180,17 @@ Failed:
                         Throw New Exception("Dictionary for " & _Chk.EnglishName & " not found.")
                     End If
                     _Dictionary_EN = New List(Of String) : _Dictionary_Local = New List(Of String)
-                    Dim _tmp() As String = Nothing
+                    Dim _Cells() As String = Nothing
                     For Thr As Integer = headerIDX + 1 To _Lines.Length - 1
                         If String.IsNullOrWhiteSpace(_Lines(Thr)) Then Continue For
                         If _Lines(Thr).StartsWith("//") Or _Lines(Thr).StartsWith("'") Then Continue For
-                        _tmp = _Lines(Thr).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
-                        If Not _tmp Is Nothing Then
+                        _Cells = _Lines(Thr).Split(Char.Parse(_ColumnSeparator), StringSplitOptions.None)
+                        If Not _Cells Is Nothing Then
                             ' Rows shorter than the active column, or with an empty English or
                             ' local cell, are dropped, so both lists stay parallel by index.
-                            If _tmp.Length - 1 >= _ActiveLCIDIndex AndAlso (_tmp(0).Length > 0 And _tmp(_ActiveLCIDIndex).Length > 0) Then
-                                _Dictionary_EN.Add(_tmp(0))
-                                _Dictionary_Local.Add(_tmp(_ActiveLCIDIndex))
+                            If _Cells.Length - 1 >= _ActiveLCIDIndex AndAlso (_Cells(0).Length > 0 And _Cells(_ActiveLCIDIndex).Length > 0) Then
+                                _Dictionary_EN.Add(_Cells(0))
+                                _Dictionary_Local.Add(_Cells(_ActiveLCIDIndex))
                             End If
                         End If
                     Next
@@ -247,10 +247,10 @@ Failed:
     ''' </summary>
     Public Function [Get](ivEnglishString As String()) As String()
         Try
-            Dim rival As String() = New String(0 To (ivEnglishString.Length - 1)) {}
-            For iV As Integer = 0 To rival.Length - 1
-                rival(iV) = [Get](ivEnglishString(iV))
-            Next : Return rival
+            Dim translated As String() = New String(0 To (ivEnglishString.Length - 1)) {}
+            For iV As Integer = 0 To translated.Length - 1
+                translated(iV) = [Get](ivEnglishString(iV))
+            Next : Return translated
         Catch ex As Exception
         End Try
         Return Nothing
