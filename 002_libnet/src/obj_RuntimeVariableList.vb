@@ -38,8 +38,8 @@ Public Class obj_RuntimeVariableList
       If item.Count > 0 Then
         For i As Integer = 0 To item.Count - 1
           ' Each entry is a new item built from the source item.
-          Dim nx As New obj_RuntimeVariableItem(item(i))
-          _objlist.Add(nx)
+          Dim vCopy As New obj_RuntimeVariableItem(item(i))
+          _objlist.Add(vCopy)
         Next
       End If
 
@@ -142,18 +142,18 @@ Public Class obj_RuntimeVariableList
 
   Public Function ToXElement() As XElement
     Try
-      Dim b As New XElement(Me.GetType().Name)
+      Dim vRoot As New XElement(Me.GetType().Name)
 
       ' Version
-      b.Add(New XElement("Version", Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()))
+      vRoot.Add(New XElement("Version", Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()))
 
       ' List items
       For i As Integer = 0 To Count - 1
         ' Elements are named item1, item2, …, numbered from 1.
-        b.Add(New XElement("item" & (i + 1).ToString, _objlist(i).ToXElement))
+        vRoot.Add(New XElement("item" & (i + 1).ToString, _objlist(i).ToXElement))
       Next
 
-      Return b
+      Return vRoot
     Catch ex As Exception
     End Try
     Return Nothing
@@ -278,13 +278,13 @@ Public Class obj_RuntimeVariableList
 
   Public Function GetList() As List(Of String)
     Try
-      Dim x As New List(Of String)
+      Dim vNames As New List(Of String)
 
       For i As Integer = 0 To Count - 1
-        x.Add("[" & Me(i).Name & "]")
+        vNames.Add("[" & Me(i).Name & "]")
       Next
 
-      Return x
+      Return vNames
     Catch ex As Exception
     End Try
     Return Nothing
@@ -292,14 +292,14 @@ Public Class obj_RuntimeVariableList
 
   Public Function GetList(ivTextInVariableName As String) As List(Of obj_RuntimeVariableItem)
     Try
-      Dim x As New List(Of obj_RuntimeVariableItem)
+      Dim vItems As New List(Of obj_RuntimeVariableItem)
 
       For i As Integer = 0 To Count - 1
         ' A case-sensitive substring match. A null search text gives Nothing.
-        If Me(i).Name.IndexOf(ivTextInVariableName) >= 0 Then x.Add(Me(i))
+        If Me(i).Name.IndexOf(ivTextInVariableName) >= 0 Then vItems.Add(Me(i))
       Next
 
-      Return x
+      Return vItems
     Catch ex As Exception
     End Try
     Return Nothing
@@ -385,24 +385,24 @@ Public Class obj_RuntimeVariableList
             For i As Integer = 0 To fParams.Length - 1
               If fParams(i).StartsWith("'") AndAlso fParams(i).EndsWith("'") Then fParams(i) = fParams(i).Substring(1, fParams(i).Length - 2)
             Next
-            Dim f0 As Integer = 0
-            If fParams.Length >= 2 AndAlso Not IntegerTryParse(fParams(1), f0) Then GoTo NextFunction
-            Dim f1 As Integer = 0
-            If fParams.Length >= 3 AndAlso Not IntegerTryParse(fParams(2), f1) Then GoTo NextFunction
-            Dim f2 As String = Nothing
-            If fParams.Length >= 4 Then f2 = fParams(3)
+            Dim vStart As Integer = 0
+            If fParams.Length >= 2 AndAlso Not IntegerTryParse(fParams(1), vStart) Then GoTo NextFunction
+            Dim vLength As Integer = 0
+            If fParams.Length >= 3 AndAlso Not IntegerTryParse(fParams(2), vLength) Then GoTo NextFunction
+            Dim vPad As String = Nothing
+            If fParams.Length >= 4 Then vPad = fParams(3)
             ' The pad is appended until start + length fits. For 'ab',0,4,'x' this gives "abxx"
             ' and the result "abxx". A blank or whitespace pad disables padding.
             Do
-              If String.IsNullOrWhiteSpace(f2) OrElse f0 + f1 <= fParams(0).Length Then Exit Do
-              fParams(0) &= f2
+              If String.IsNullOrWhiteSpace(vPad) OrElse vStart + vLength <= fParams(0).Length Then Exit Do
+              fParams(0) &= vPad
             Loop
 
             ' A length of 0 or none takes the text from start to the end.
-            If f1 > 0 Then
-              vRet = fParams(0).Substring(f0, f1)
+            If vLength > 0 Then
+              vRet = fParams(0).Substring(vStart, vLength)
             Else
-              vRet = fParams(0).Substring(f0)
+              vRet = fParams(0).Substring(vStart)
             End If
             item.RuntimeValue = item.RuntimeValue.Replace(vNextFct, vRet)
             Continue While
@@ -415,23 +415,23 @@ Public Class obj_RuntimeVariableList
               If fParams(i).StartsWith("'") AndAlso fParams(i).EndsWith("'") Then fParams(i) = fParams(i).Substring(1, fParams(i).Length - 2)
             Next
 
-            Dim f0 As Double
-            Dim f1 As Integer
-            Dim f2 As Integer
-            If Not DoubleTryParse(fParams(0), f0) OrElse Not IntegerTryParse(fParams(1), f1) OrElse Not IntegerTryParse(fParams(2), f2) Then GoTo NextFunction
-            vRet = lib_Utils.FormatNumber(f0, f2, False, True)
-            If f1 > 0 Then
-              ' The integer part is the text before '.'. It is cut to its last f1 digits or
+            Dim vNumber As Double
+            Dim vWidth As Integer
+            Dim vDecimals As Integer
+            If Not DoubleTryParse(fParams(0), vNumber) OrElse Not IntegerTryParse(fParams(1), vWidth) OrElse Not IntegerTryParse(fParams(2), vDecimals) Then GoTo NextFunction
+            vRet = lib_Utils.FormatNumber(vNumber, vDecimals, False, True)
+            If vWidth > 0 Then
+              ' The integer part is the text before '.'. It is cut to its last vWidth digits or
               ' left-padded with zeros. With width 3, "12345.6" becomes "345.6" and "7.50"
               ' becomes "007.50".
               Do
                 Dim spl() As String = Split_v2(vRet, ".", "'")
                 If spl Is Nothing OrElse spl.Length = 0 Then GoTo NextFunction
-                If spl(0).Length > f1 Then
-                  vRet = spl(0).Substring(spl(0).Length - f1, f1)
+                If spl(0).Length > vWidth Then
+                  vRet = spl(0).Substring(spl(0).Length - vWidth, vWidth)
                   If spl.Length = 2 Then vRet &= "." & spl(1)
                   Exit Do
-                ElseIf spl(0).Length >= f1 Then
+                ElseIf spl(0).Length >= vWidth Then
                   Exit Do
                 Else
                   vRet = "0" & vRet
@@ -454,86 +454,86 @@ Public Class obj_RuntimeVariableList
             For i As Integer = 0 To fParams.Length - 1
               If i = fParams.Length - 1 AndAlso fParams(i).ToUpper.StartsWith("ELSE,") Then
                 If String.IsNullOrWhiteSpace(vRet) Then
-                  Dim f0 As String() = Split_v2(fParams(i), ",", "'")
-                  If f0 Is Nothing OrElse f0.Length <> 2 Then GoTo NextFunction
-                  vRet = f0(1)
+                  Dim vElseParts As String() = Split_v2(fParams(i), ",", "'")
+                  If vElseParts Is Nothing OrElse vElseParts.Length <> 2 Then GoTo NextFunction
+                  vRet = vElseParts(1)
                 End If
               Else
-                Dim f0 As String = Nothing
+                Dim vOperator As String = Nothing
                 ' Two-character operators are checked before single ones so ">=" is not split on
                 ' ">". An alternate spelling is rewritten to the one it stands for, which the split
                 ' below looks for.
                 If fParams(i).IndexOf("<>") >= 0 Then
-                  f0 = "<>"
+                  vOperator = "<>"
                 ElseIf fParams(i).IndexOf("><") >= 0 Then
-                  f0 = "<>" : fParams(i) = fParams(i).Replace("><", "<>")
+                  vOperator = "<>" : fParams(i) = fParams(i).Replace("><", "<>")
                 ElseIf fParams(i).IndexOf("|=") >= 0 Then
-                  f0 = "<>" : fParams(i) = fParams(i).Replace("|=", "<>")
+                  vOperator = "<>" : fParams(i) = fParams(i).Replace("|=", "<>")
                 ElseIf fParams(i).IndexOf("=!") >= 0 Then
-                  f0 = "<>" : fParams(i) = fParams(i).Replace("=!", "<>")
+                  vOperator = "<>" : fParams(i) = fParams(i).Replace("=!", "<>")
                 ElseIf fParams(i).IndexOf(">=") >= 0 Then
-                  f0 = ">="
+                  vOperator = ">="
                 ElseIf fParams(i).IndexOf("=>") >= 0 Then
-                  f0 = ">=" : fParams(i) = fParams(i).Replace("=>", ">=")
+                  vOperator = ">=" : fParams(i) = fParams(i).Replace("=>", ">=")
                 ElseIf fParams(i).IndexOf("<=") >= 0 Then
-                  f0 = "<="
+                  vOperator = "<="
                 ElseIf fParams(i).IndexOf("=<") >= 0 Then
-                  f0 = "<=" : fParams(i) = fParams(i).Replace("=<", "<=")
+                  vOperator = "<=" : fParams(i) = fParams(i).Replace("=<", "<=")
                 ElseIf fParams(i).IndexOf(">") >= 0 Then
-                  f0 = ">"
+                  vOperator = ">"
                 ElseIf fParams(i).IndexOf("<") >= 0 Then
-                  f0 = "<"
+                  vOperator = "<"
                 ElseIf fParams(i).IndexOf("=") >= 0 Then
-                  f0 = "="
+                  vOperator = "="
                 End If
-                If String.IsNullOrWhiteSpace(f0) Then GoTo NextFunction
-                Dim f3 As String() = Split_v2(fParams(i), f0, "'")
-                If f3 Is Nothing OrElse f3.Length <> 2 Then GoTo NextFunction
+                If String.IsNullOrWhiteSpace(vOperator) Then GoTo NextFunction
+                Dim vSides As String() = Split_v2(fParams(i), vOperator, "'")
+                If vSides Is Nothing OrElse vSides.Length <> 2 Then GoTo NextFunction
 
-                For ii As Integer = 0 To f3.Length - 1
-                  If f3(ii).StartsWith("'") AndAlso f3(ii).EndsWith("'") Then f3(ii) = f3(ii).Substring(1, f3(ii).Length - 2)
+                For ii As Integer = 0 To vSides.Length - 1
+                  If vSides(ii).StartsWith("'") AndAlso vSides(ii).EndsWith("'") Then vSides(ii) = vSides(ii).Substring(1, vSides(ii).Length - 2)
                 Next
 
-                Dim f1() As String = Split_v2(f3(1), ",", "'")
-                If f1 Is Nothing OrElse f1.Length <> 2 Then GoTo NextFunction
-                For ii As Integer = 0 To f1.Length - 1
-                  If f1(ii).StartsWith("'") AndAlso f1(ii).EndsWith("'") Then f1(ii) = f1(ii).Substring(1, f1(ii).Length - 2)
+                Dim vRightAndResult() As String = Split_v2(vSides(1), ",", "'")
+                If vRightAndResult Is Nothing OrElse vRightAndResult.Length <> 2 Then GoTo NextFunction
+                For ii As Integer = 0 To vRightAndResult.Length - 1
+                  If vRightAndResult(ii).StartsWith("'") AndAlso vRightAndResult(ii).EndsWith("'") Then vRightAndResult(ii) = vRightAndResult(ii).Substring(1, vRightAndResult(ii).Length - 2)
                 Next
 
-                Dim vv1 As Double = 0
-                If Not DoubleTryParse(f3(0), vv1) Then vv1 = Double.NaN
-                Dim vv2 As Double = 0
-                If Not DoubleTryParse(f1(0), vv2) Then vv2 = Double.NaN
+                Dim vLeftNumber As Double = 0
+                If Not DoubleTryParse(vSides(0), vLeftNumber) Then vLeftNumber = Double.NaN
+                Dim vRightNumber As Double = 0
+                If Not DoubleTryParse(vRightAndResult(0), vRightNumber) Then vRightNumber = Double.NaN
                 Dim vIsOk As Boolean = False
 
                 ' If either side is not a number, only = and <> are evaluated,
                 ' case-insensitively. Other operators leave the condition false.
-                If Not DoubleIsValid(vv1) OrElse Not DoubleIsValid(vv2) Then
-                  If f0 = "=" Then
-                    vIsOk = (f3(0).ToUpper = f1(0).ToUpper)
-                  ElseIf f0 = "<>" Then
-                    vIsOk = (f3(0).ToUpper <> f1(0).ToUpper)
+                If Not DoubleIsValid(vLeftNumber) OrElse Not DoubleIsValid(vRightNumber) Then
+                  If vOperator = "=" Then
+                    vIsOk = (vSides(0).ToUpper = vRightAndResult(0).ToUpper)
+                  ElseIf vOperator = "<>" Then
+                    vIsOk = (vSides(0).ToUpper <> vRightAndResult(0).ToUpper)
                   End If
                 Else
-                  If f0 = "=" Then
-                    vIsOk = vv1 = vv2
-                  ElseIf f0 = "<>" Then
-                    vIsOk = vv1 <> vv2
-                  ElseIf f0 = ">" Then
-                    vIsOk = vv1 > vv2
-                  ElseIf f0 = "<" Then
-                    vIsOk = vv1 < vv2
-                  ElseIf f0 = ">=" Then
-                    vIsOk = vv1 >= vv2
-                  ElseIf f0 = "<=" Then
-                    vIsOk = vv1 <= vv2
+                  If vOperator = "=" Then
+                    vIsOk = vLeftNumber = vRightNumber
+                  ElseIf vOperator = "<>" Then
+                    vIsOk = vLeftNumber <> vRightNumber
+                  ElseIf vOperator = ">" Then
+                    vIsOk = vLeftNumber > vRightNumber
+                  ElseIf vOperator = "<" Then
+                    vIsOk = vLeftNumber < vRightNumber
+                  ElseIf vOperator = ">=" Then
+                    vIsOk = vLeftNumber >= vRightNumber
+                  ElseIf vOperator = "<=" Then
+                    vIsOk = vLeftNumber <= vRightNumber
                   Else
                     GoTo NextFunction
                   End If
                 End If
 
                 If vIsOk Then
-                  vRet = f1(1)
+                  vRet = vRightAndResult(1)
                 End If
               End If
 
@@ -638,11 +638,11 @@ NextFunction:
   Public Function DebugList() As String
     Try
       ' An empty list returns Nothing, not an empty string.
-      Dim x As String = Nothing
+      Dim vText As String = Nothing
       For i As Integer = 0 To _objlist.Count - 1
-        x &= _objlist(i).Name & " : " & _objlist(i).Value & " : " & _objlist(i).RuntimeValue & Environment.NewLine
+        vText &= _objlist(i).Name & " : " & _objlist(i).Value & " : " & _objlist(i).RuntimeValue & Environment.NewLine
       Next
-      Return x
+      Return vText
     Catch ex As Exception
     End Try
     Return Nothing
