@@ -49,12 +49,12 @@ Public Class lib_Remote
             If Not String.IsNullOrEmpty(vDomainCandidate) Then
 
                 If vDomainCandidate.Contains("@") Then ' Potentielle Email-Adresse
-                    Dim ex As Mail.MailAddress = Nothing
+                    Dim vMailAddress As Mail.MailAddress = Nothing
                     ' Parse und Vergleich der E-Mail-Domains
-                    If Not lib_Parse.EmailTryParse(vDomainCandidate, ex) Then
+                    If Not lib_Parse.EmailTryParse(vDomainCandidate, vMailAddress) Then
                         Return Nothing
                     Else
-                        Return ex.Host
+                        Return vMailAddress.Host
                     End If
                 Else ' Potentielle URL
                     Dim uriResult As Uri = Nothing
@@ -163,7 +163,7 @@ Public Class lib_Remote
                                 Dim fractPart As UInteger = SwapEndianness(BitConverter.ToUInt32(NTPData, 44))
 
                                 ' Die eigentliche Zeit berechnen (ms)
-                                Dim milliseconds As Long = (Long.Parse(intPart.ToString) * 1000) + ((Long.Parse(fractPart.ToString) * 1000) \ &H100000000L)
+                                Dim milliseconds As Long = (CLng(intPart) * 1000) + ((CLng(fractPart) * 1000) \ &H100000000L)
 
                                 ' Die NTP-Zeit ist die Anzahl der Sekunden seit 1.1.1900 UTC. Konvertiere nach DateTime und füge Zeitstempel hinzu.
                                 Return (New DateTime(1900, 1, 1, 0, 0, 0, DateTimeKind.Utc)).AddMilliseconds(milliseconds)
