@@ -93,7 +93,7 @@ Public NotInheritable Class LWH
   End Sub
 
   Public Overrides Function ToString() As String
-    Return ToString(12)
+    Return ToString(cDefaultDecimalResolution)
   End Function
 
   ''' <summary>
@@ -113,7 +113,7 @@ Public NotInheritable Class LWH
   End Function
 
   Public Overloads Function ToStringArray() As String()
-    Return ToStringArray(12)
+    Return ToStringArray(cDefaultDecimalResolution)
   End Function
 
   Public Overloads Function ToStringArray(ByVal ivDecimalResolution As Integer) As String()

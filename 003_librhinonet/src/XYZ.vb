@@ -81,7 +81,7 @@ Public NotInheritable Class XYZ
     End Sub
 
     Public Overrides Function ToString() As String
-        Return ToString(12)
+        Return ToString(cDefaultDecimalResolution)
     End Function
     ''' <summary>
     ''' Coordinates are joined with an apostrophe. The string TryParse also splits on apostrophes.
@@ -96,7 +96,7 @@ Public NotInheritable Class XYZ
         End Try
     End Function
     Public Function ToStringArray() As String()
-        Return ToStringArray(12)
+        Return ToStringArray(cDefaultDecimalResolution)
     End Function
     Public Function ToStringArray(ivDecimalResolution As Integer) As String()
         Try

@@ -58,7 +58,7 @@ Public Class obj_GradingRange
 
   Public Overrides Function ToString() As String
     ' The default output uses 12 decimals and commas, the first separator TryParse tries.
-    Return ToString(12, ",")
+    Return ToString(cDefaultDecimalResolution, ",")
   End Function
 
   Public Overloads Function ToString(ivDecimalResolution As Integer,
