@@ -51,7 +51,7 @@ Public NotInheritable Class lib_3d
           Dim vSrf As Surface = lib_Cast.Surface(iv3DObjs.Item(i))
           vOrigBreps.Add(vSrf.ToBrep())
         ElseIf iv3DObjs.Item(i).ObjectType = ObjectType.Extrusion Then
-          Dim vNurbSrf As NurbsSurface = CType(lib_Cast.Extrusion(iv3DObjs.Item(i)), Surface).ToNurbsSurface
+          Dim vNurbSrf As NurbsSurface = lib_Cast.Extrusion(iv3DObjs.Item(i)).ToNurbsSurface
           vOrigBreps.Add(vNurbSrf.ToBrep)
         ElseIf iv3DObjs.Item(i).ObjectType = ObjectType.Mesh Then
           vOrigMeshes.Add(lib_Cast.Mesh(iv3DObjs.Item(i)))
@@ -394,7 +394,7 @@ Err_Exit:
               If vIndex.ComponentIndexType <> ComponentIndexType.BrepFace Then
                 Dim vVecList As New List(Of Vector3d)
                 For iSrf As Integer = 0 To vClosestBrep.Faces.Count - 1
-                  vClosestSrf = CType(vClosestBrep.Faces(iSrf), Surface).ToNurbsSurface
+                  vClosestSrf = vClosestBrep.Faces(iSrf).ToNurbsSurface
                   If vClosestSrf.ClosestPoint(vCPt, v, v2) Then
                     Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
                     Dim vN2 As Vector3d = vClosestSrf.NormalAt(v, v2)
@@ -420,7 +420,7 @@ Err_Exit:
               Else
                 ' The distance is recomputed against the face's NURBS surface, so the stored best
                 ' distance can differ from vD.
-                vClosestSrf = CType(vClosestBrep.Faces(vIndex.Index), Surface).ToNurbsSurface
+                vClosestSrf = vClosestBrep.Faces(vIndex.Index).ToNurbsSurface
                 If vClosestSrf.ClosestPoint(ivPtLocation, v, v2) Then
                   Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
                   Dim vD2 As Double = ivPtLocation.DistanceTo(vP2)
@@ -435,7 +435,7 @@ Err_Exit:
           End If
         ElseIf iv3DObjs(iMain).ObjectType = ObjectType.Surface Or iv3DObjs(iMain).ObjectType = ObjectType.Extrusion Then
           If iv3DObjs(iMain).ObjectType = ObjectType.Extrusion Then
-            vClosestSrf = CType(lib_Cast.Extrusion(iv3DObjs(iMain)), Surface).ToNurbsSurface
+            vClosestSrf = lib_Cast.Extrusion(iv3DObjs(iMain)).ToNurbsSurface
           Else
             vClosestSrf = lib_Cast.Surface(iv3DObjs(iMain))
           End If

@@ -110,14 +110,14 @@ Public NotInheritable Class lib_BottomCurve
                 'so intersection line and curve intersect on 2 points
                 If footWidthPts.Count <> 2 Then Exit Try
                 'this is the heel line all the way through the foot
-                fromPoint = (CType(footWidthPts(0), Point3d) + CType(footWidthPts(1), Point3d)) / 2
+                fromPoint = (footWidthPts(0) + footWidthPts(1)) / 2
 
                 '2/4
                 footWidthLine = New Line(New Point3d(curveBox.Min.X + optlength / 4, curveBox.Min.Y - curveBox.Diagonal.Length, 0), New Point3d(curveBox.Min.X + optlength / 4, curveBox.Max.Y + curveBox.Diagonal.Length, 0))
                 footWidthPts = GetIntersectPoints(Intersection.CurveCurve(footWidthLine.ToNurbsCurve(), bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
                 If footWidthPts.Count <> 2 Then Exit Try
                 'this is the wide point of approx 1/4 line all the way through the foot
-                toPoint = (CType(footWidthPts(0), Point3d) + CType(footWidthPts(1), Point3d)) / 2
+                toPoint = (footWidthPts(0) + footWidthPts(1)) / 2
                 iovAxisLine = New Line(fromPoint, toPoint)
                 ' VectorAngle with a plane gives the counterclockwise angle from +X to the line in
                 ' world XY, from 0 to 2π. Turning by its negative lays the line on +X.
@@ -137,7 +137,7 @@ Public NotInheritable Class lib_BottomCurve
             'so intersection line and curve intersect on 2 points
             If footWidthPts.Count <> 2 Then Exit Try
 
-            iovAxisLine = New Line(CType(footWidthPts(0), Point3d), CType(footWidthPts(1), Point3d))
+            iovAxisLine = New Line(footWidthPts(0), footWidthPts(1))
             transformObject = Transform.PlaneToPlane(worldPlane, Plane.WorldXY)
             iovAxisLine.Transform(transformObject)
 
@@ -343,7 +343,7 @@ Public NotInheritable Class lib_BottomCurve
             End If
 
             'the crossingpoint can now be used as the rotating point
-            crossingpoint = CType(footCrvInt(0), Point3d)
+            crossingpoint = footCrvInt(0)
 
 
             'construct a line between the optical and the heel axis
@@ -374,11 +374,11 @@ Public NotInheritable Class lib_BottomCurve
             footCrvInt = GetIntersectPoints(Intersection.CurveCurve(lnXAxis.ToNurbsCurve, bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
             If IsNothing(footCrvInt) = True Then Return Nothing
             If footCrvInt.Count = 1 Then
-                point1 = CType(footCrvInt(0), Point3d)
+                point1 = footCrvInt(0)
             ElseIf footCrvInt.Count = 2 Then
                 'if the contour of the foot is shaped as a normal distribution then 
                 'this takes the rough middle between the two extremities
-                point1 = (CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2
+                point1 = (footCrvInt(0) + footCrvInt(1)) / 2
             Else
                 Return Nothing
             End If
@@ -389,11 +389,11 @@ Public NotInheritable Class lib_BottomCurve
             footCrvInt = GetIntersectPoints(Intersection.CurveCurve(lnXAxis.ToNurbsCurve, bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
             If IsNothing(footCrvInt) = True Then Return Nothing
             If footCrvInt.Count = 1 Then
-                point2 = CType(footCrvInt(0), Point3d)
+                point2 = footCrvInt(0)
             ElseIf footCrvInt.Count = 2 Then
                 'if the contour of the foot is shaped as a normal distribution then 
                 'this takes the rough middle between the two extremities
-                point2 = (CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2
+                point2 = (footCrvInt(0) + footCrvInt(1)) / 2
             Else
                 Return Nothing
             End If
@@ -417,7 +417,7 @@ Public NotInheritable Class lib_BottomCurve
             If footCrvInt.Count <> 2 Then Return Nothing
 
             ' Clipped to its two outline crossings, then mapped back to the outline's plane.
-            iovAxisLine = New Line(CType(footCrvInt(0), Point3d), CType(footCrvInt(1), Point3d))
+            iovAxisLine = New Line(footCrvInt(0), footCrvInt(1))
             'transform back to the original plane
             planeTransform = Transform.PlaneToPlane(worldPlane, Global.Rhino.Geometry.Plane.WorldXY)
             iovAxisLine.Transform(planeTransform)
@@ -874,7 +874,7 @@ Public NotInheritable Class lib_BottomCurve
                 ' Each end cut must cross the outline exactly twice.
                 If IsNothing(footCrvInt) = True OrElse footCrvInt.Count <> 2 Then Return Nothing
                 '
-                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, CType((CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2, Point3d), eAxisDirection.X, True, Plane.WorldXY, 0.01)
+                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, (footCrvInt(0) + footCrvInt(1)) / 2, eAxisDirection.X, True, Plane.WorldXY, 0.01)
                 If slicedFootCrvInt.Count <> 1 Then Return Nothing
                 ' The points sit one tolerance below the lowest Z, so the vertical extrusion from
                 ' them spans the whole curve height.
@@ -884,7 +884,7 @@ Public NotInheritable Class lib_BottomCurve
                 footCrvInt = GetIntersectPoints(Intersection.CurveCurve(cutLine.ToNurbsCurve(), slicedFootCrv, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
                 If footCrvInt.Count <> 2 Then Return Nothing
                 '
-                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, CType((CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2, Point3d), eAxisDirection.X, True, Plane.WorldXY, 0.01)
+                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, (footCrvInt(0) + footCrvInt(1)) / 2, eAxisDirection.X, True, Plane.WorldXY, 0.01)
                 If slicedFootCrvInt.Count <> 1 Then Return Nothing
                 point2 = New Point3d(slicedFootCrvInt(0).X, slicedFootCrvInt(0).Y, curveBox.Min.Z - ivToleranceMillimeters)
 
@@ -925,8 +925,8 @@ Public NotInheritable Class lib_BottomCurve
                 Quadrants.Add(footCrvInt(1))
                 Quadrants.Add(footCrvInt(0))
             Else
-                Quadrants.Add(CType(footCrvInt(0), Point3d))
-                Quadrants.Add(CType(footCrvInt(1), Point3d))
+                Quadrants.Add(footCrvInt(0))
+                Quadrants.Add(footCrvInt(1))
             End If
 
             ' Each branch applies the inverse of the turn made above, so the points come back in

@@ -533,7 +533,7 @@ Public NotInheritable Class lib_Curve
             Dim nurbsCircle As Global.Rhino.Geometry.NurbsCurve = ivCircle.ToNurbsCurve
 
             ' This is the parameter of the circle's own start point.
-            If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(CType(nurbsCircle, Global.Rhino.Geometry.Curve).PointAtStart, startCrvTParam) Then Throw New Exception()
+            If Not nurbsCircle.ClosestPoint(nurbsCircle.PointAtStart, startCrvTParam) Then Throw New Exception()
 
             Dim sorters As New List(Of ObjectSorter)
             For i As Integer = 0 To ivCrvsToSort.Count - 1
@@ -548,7 +548,7 @@ Public NotInheritable Class lib_Curve
                 End If
 
                 'Get the parameters on the input circle closest to the ivCrvsToSort start and end
-                If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(ivCrvsToSort(i).PointAtStart, circleCrvTParam) Then Throw New Exception()
+                If Not nurbsCircle.ClosestPoint(ivCrvsToSort(i).PointAtStart, circleCrvTParam) Then Throw New Exception()
 
                 'Get the distance from the circle's start parameter to the ivCrvsToSort start parameter
                 Dim dx As Global.Rhino.Geometry.Interval
@@ -560,10 +560,10 @@ Public NotInheritable Class lib_Curve
                 ' round scores 2.5 from the domain start or -7.5 from the domain end.
                 If startCrvTParam > circleCrvTParam Then
                     dx = New Global.Rhino.Geometry.Interval(circleCrvTParam, startCrvTParam)
-                    distance = -CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = -nurbsCircle.GetLength(dx)
                 Else
                     dx = New Global.Rhino.Geometry.Interval(startCrvTParam, circleCrvTParam)
-                    distance = CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = nurbsCircle.GetLength(dx)
                 End If
 
                 'Store the distance value with the object
@@ -641,7 +641,7 @@ Public NotInheritable Class lib_Curve
 
             'We don't need the direction of the circle for anything.  
             'The ObjectSorter.SortValue will give the direction to get the distanceparam.
-            Dim closeCheck As Boolean = CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(CType(nurbsCircle, Global.Rhino.Geometry.Curve).PointAtStart, startCrvTParam)
+            Dim closeCheck As Boolean = nurbsCircle.ClosestPoint(nurbsCircle.PointAtStart, startCrvTParam)
             If Not closeCheck Then
                 Return Nothing
             End If
@@ -651,7 +651,7 @@ Public NotInheritable Class lib_Curve
             ' angle but different radii tie.
             For i As Integer = 0 To ivPtsToSort.Count - 1
                 'Get the parameter on the input circle closest to the point
-                If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(ivPtsToSort(i), circleCrvTParam) Then Throw New Exception()
+                If Not nurbsCircle.ClosestPoint(ivPtsToSort(i), circleCrvTParam) Then Throw New Exception()
 
                 'Get the distance from the circle's start parameter to the point's parameter
                 Dim dx As Global.Rhino.Geometry.Interval
@@ -661,10 +661,10 @@ Public NotInheritable Class lib_Curve
                 ' circle's direction.
                 If startCrvTParam > circleCrvTParam Then
                     dx = New Global.Rhino.Geometry.Interval(circleCrvTParam, startCrvTParam)
-                    distance = -CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = -nurbsCircle.GetLength(dx)
                 Else
                     dx = New Global.Rhino.Geometry.Interval(startCrvTParam, circleCrvTParam)
-                    distance = CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = nurbsCircle.GetLength(dx)
                 End If
 
                 'Store the distance value with the object

@@ -137,7 +137,7 @@ Public NotInheritable Class sel_Directions
                     ElseIf selObj.ObjectType = DocObjects.ObjectType.Extrusion Then
                       Dim plan As Geometry.Plane = Nothing
                       ' The extrusion is tested as a NURBS surface.
-                      If DirectCast(lib_Cast.Extrusion(selObj).ToNurbsSurface(), Geometry.Surface).TryGetPlane(plan, ivToleranceMillimeters) Then
+                      If lib_Cast.Extrusion(selObj).ToNurbsSurface().TryGetPlane(plan, ivToleranceMillimeters) Then
                         plnCplane = plan
                       End If
 
@@ -347,7 +347,7 @@ Public NotInheritable Class sel_Directions
         Return _Brep.Faces.Item(0).TryGetPlane(plan, _ToleranceMillimeters)
       ElseIf ivRhObj.ObjectType = DocObjects.ObjectType.Extrusion Then
         Dim plan As Geometry.Plane = Nothing
-        Return DirectCast(lib_Cast.Extrusion(ivRhObj).ToNurbsSurface(), Geometry.Surface).TryGetPlane(plan, _ToleranceMillimeters)
+        Return lib_Cast.Extrusion(ivRhObj).ToNurbsSurface().TryGetPlane(plan, _ToleranceMillimeters)
       ElseIf ivRhObj.ObjectType = DocObjects.ObjectType.Surface Then
         Dim plan As Geometry.Plane = Nothing
         Return lib_Cast.Surface(ivRhObj).TryGetPlane(plan, _ToleranceMillimeters)
