@@ -122,7 +122,7 @@ Public NotInheritable Class lib_BottomCurve
                 ' VectorAngle with a plane gives the counterclockwise angle from +X to the line in
                 ' world XY, from 0 to 2π. Turning by its negative lays the line on +X.
                 optangle = Vector3d.VectorAngle(Vector3d.XAxis, (New Line(fromPoint, toPoint)).Direction, Global.Rhino.Geometry.Plane.WorldXY)
-                transformObject = Transform.Rotation(-optangle, New Vector3d(0, 0, 1), Point3d.Origin)
+                transformObject = Transform.Rotation(-optangle, Vector3d.ZAxis, Point3d.Origin)
                 bottomCurve.Transform(transformObject)
                 iovAxisLine.Transform(transformObject)
                 worldPlane.Transform(transformObject)
@@ -213,7 +213,7 @@ Public NotInheritable Class lib_BottomCurve
             ' divides 360.
             For iLoopAng As Double = ivToleranceAngleDegrees To 360 Step ivToleranceAngleDegrees
                 'rotate it
-                tr = Transform.Rotation(RhinoMath.ToRadians(ivToleranceAngleDegrees), New Vector3d(0, 0, 1), Point3d.Origin)
+                tr = Transform.Rotation(RhinoMath.ToRadians(ivToleranceAngleDegrees), Vector3d.ZAxis, Point3d.Origin)
                 footCrvNew.Transform(tr)
 
                 bbox = footCrvNew.GetBoundingBox(True)
@@ -227,7 +227,7 @@ Public NotInheritable Class lib_BottomCurve
 
             ' optangle is the cumulative turn at which the X extent was largest. Applying it to
             ' the curve after its full turn brings the curve to that widest orientation.
-            tr = Transform.Rotation(RhinoMath.ToRadians(optangle), New Vector3d(0, 0, 1), Point3d.Origin)
+            tr = Transform.Rotation(RhinoMath.ToRadians(optangle), Vector3d.ZAxis, Point3d.Origin)
             footCrvNew.Transform(tr)
             worldPlane.Transform(tr)
 
@@ -241,7 +241,7 @@ Public NotInheritable Class lib_BottomCurve
             End If
             ' Afterwards the wider end is at +X, as GetXQuadrants expects.
             If footDirection = eFootDirection.XReversed Then
-                tr = Transform.Rotation(RhinoMath.ToRadians(180), New Vector3d(0, 0, 1), Point3d.Origin)
+                tr = Transform.Rotation(RhinoMath.ToRadians(180), Vector3d.ZAxis, Point3d.Origin)
                 footCrvNew.Transform(tr)
                 worldPlane.Transform(tr)
             End If
@@ -355,7 +355,7 @@ Public NotInheritable Class lib_BottomCurve
 
             Dim transformObject As Transform
             'transform to x=0
-            transformObject = Transform.Rotation(linebetweenaxis.Direction, New Vector3d(1, 0, 0), Point3d.Origin)
+            transformObject = Transform.Rotation(linebetweenaxis.Direction, Vector3d.XAxis, Point3d.Origin)
             ' The curve, both axes, the crossing point and worldPlane are turned together so that
             ' this direction lies along +X.
             bottomCurve.Transform(transformObject)
@@ -1313,7 +1313,7 @@ Public NotInheritable Class lib_BottomCurve
             extrusion = extrusion.Rebuild(3, 3, 5, ivRebuildVPoints)
             'project the curve to the bottomsurface
             'for this we have to place the extrusion always at the correct position
-            splitSideviewCrvs = Curve.ProjectToBrep(ivBottomCurve, extrusion.ToBrep(), New Vector3d(0, 0, 1), ivToleranceMillimeters)
+            splitSideviewCrvs = Curve.ProjectToBrep(ivBottomCurve, extrusion.ToBrep(), Vector3d.ZAxis, ivToleranceMillimeters)
             ' The projection along Z must give exactly one curve, which replaces the bottom
             ' outline from here on.
             If (IsNothing(splitSideviewCrvs) = True) OrElse (splitSideviewCrvs.Length <> 1) Then Return Nothing
