@@ -79,15 +79,15 @@ Public NotInheritable Class gp_GetLine
                                                e.Viewport.CameraDirection,
                                                _ToleranceMillimeters * 1000)
 
-        Dim ptIntersectionNewPlane As Geometry.Point3d = Geometry.Point3d.Unset
-        Dim ptIntersectionBasePlane As Geometry.Point3d = Geometry.Point3d.Unset
+        Dim ptOnBaseLine As Geometry.Point3d = Geometry.Point3d.Unset
+        Dim ptOnViewLine As Geometry.Point3d = Geometry.Point3d.Unset
         'get on the vector closest point from line from that intersection point
         If lib_Geometry.ClosestPointsBetweenInfiniteLines(lnBase,
                                                           lnOnviewplane,
-                                                          ptIntersectionNewPlane,
-                                                          ptIntersectionBasePlane) Then
+                                                          ptOnBaseLine,
+                                                          ptOnViewLine) Then
           ' Only the point on the base line (the first, of lnBase) is used, so the end stays on the vector.
-          _ThisLine = New Geometry.Line(_StartPt, ptIntersectionNewPlane)
+          _ThisLine = New Geometry.Line(_StartPt, ptOnBaseLine)
         Else
           ' With no closest points, nothing is drawn and IsValid returns False.
           _ThisLine = Geometry.Line.Unset

@@ -474,9 +474,9 @@ Public NotInheritable Class lib_BottomCurve
             forefootLine = New Line(point1, point2)
             extrusionDirection = New Vector3d(0, 0, ((curveBox.Max.Z) - (curveBox.Min.Z)))
 
-            heelHeightExtrusion = Surface.CreateExtrusion(forefootLine.ToNurbsCurve(), extrusionDirection)
+            forefootHeightExtrusion = Surface.CreateExtrusion(forefootLine.ToNurbsCurve(), extrusionDirection)
 
-            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, heelHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
+            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, forefootHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
 
             ' Each cut must meet the curve exactly twice.
             If footCrvInt.Count <> 2 Then Return Plane.Unset
@@ -489,9 +489,9 @@ Public NotInheritable Class lib_BottomCurve
             'get the intersection that forms the heel tilt line
             Dim heelLine As Line = New Line(heelpoint1, heelpoint2)
 
-            forefootHeightExtrusion = Surface.CreateExtrusion(heelLine.ToNurbsCurve(), extrusionDirection)
+            heelHeightExtrusion = Surface.CreateExtrusion(heelLine.ToNurbsCurve(), extrusionDirection)
 
-            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, forefootHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
+            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, heelHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
 
             If footCrvInt.Count <> 2 Then Return Plane.Unset
             ' Crossings by rising Y, whatever way the curve runs, so the normal points up (+Z).

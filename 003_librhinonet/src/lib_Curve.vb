@@ -397,8 +397,8 @@ Public NotInheritable Class lib_Curve
                 Dim fullDistance As New Circle(crvPlane, ivPoint, bB.Diagonal.Length)
                 Dim circlePoint As Global.Rhino.Geometry.Point3d, extremePoint As Global.Rhino.Geometry.Point3d
                 ' The first out value lies on ivCurve, the second on the circle.
-                If ivCurve.ClosestPoints(fullDistance.ToNurbsCurve, circlePoint, extremePoint) Then
-                    Return circlePoint
+                If ivCurve.ClosestPoints(fullDistance.ToNurbsCurve, extremePoint, circlePoint) Then
+                    Return extremePoint
                 Else
                     Throw New Exception()
                 End If
