@@ -364,7 +364,7 @@ Err_Exit:
       iovPtOnObj = Point3d.Unset
       Dim vDistanceBest As Double = Double.MaxValue, vClosestPt As Point3d = Point3d.Unset
       Dim vNormalBest As Vector3d = Vector3d.Unset
-      Dim v As Double, v2 As Double
+      Dim vU As Double, vV As Double
       Dim vClosestSrf As Surface
       Dim vClosestBrep As Brep
 
@@ -384,7 +384,7 @@ Err_Exit:
           Dim vIndex As ComponentIndex
           Dim vDefNoUse As Vector3d
           ' A maximum distance of 0 means the search is not limited by distance.
-          If vClosestBrep.ClosestPoint(ivPtLocation, vCPt, vIndex, v, v2, 0.0, vDefNoUse) Then
+          If vClosestBrep.ClosestPoint(ivPtLocation, vCPt, vIndex, vU, vV, 0.0, vDefNoUse) Then
             Dim vD As Double = ivPtLocation.DistanceTo(vCPt)
             If vDistanceBest > vD Then
               ' When the nearest brep point lies on an edge or vertex there is no single face, so
@@ -395,9 +395,9 @@ Err_Exit:
                 Dim vVecList As New List(Of Vector3d)
                 For iSrf As Integer = 0 To vClosestBrep.Faces.Count - 1
                   vClosestSrf = vClosestBrep.Faces(iSrf).ToNurbsSurface
-                  If vClosestSrf.ClosestPoint(vCPt, v, v2) Then
-                    Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
-                    Dim vN2 As Vector3d = vClosestSrf.NormalAt(v, v2)
+                  If vClosestSrf.ClosestPoint(vCPt, vU, vV) Then
+                    Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
+                    Dim vN2 As Vector3d = vClosestSrf.NormalAt(vU, vV)
                     If vCPt.DistanceTo(vP2) <= ivToleranceMillimeters Then vVecList.Add(vN2)
                   End If
                 Next
@@ -421,12 +421,12 @@ Err_Exit:
                 ' The distance is recomputed against the face's NURBS surface, so the stored best
                 ' distance can differ from vD.
                 vClosestSrf = vClosestBrep.Faces(vIndex.Index).ToNurbsSurface
-                If vClosestSrf.ClosestPoint(ivPtLocation, v, v2) Then
-                  Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
+                If vClosestSrf.ClosestPoint(ivPtLocation, vU, vV) Then
+                  Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
                   Dim vD2 As Double = ivPtLocation.DistanceTo(vP2)
                   If vDistanceBest > vD2 Then
                     vDistanceBest = vD2
-                    vNormalBest = vClosestSrf.NormalAt(v, v2)
+                    vNormalBest = vClosestSrf.NormalAt(vU, vV)
                     vClosestPt = New Point3d(vP2)
                   End If
                 End If
@@ -439,12 +439,12 @@ Err_Exit:
           Else
             vClosestSrf = lib_Cast.Surface(iv3DObjs(iMain))
           End If
-          If vClosestSrf.ClosestPoint(ivPtLocation, v, v2) Then
-            Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
+          If vClosestSrf.ClosestPoint(ivPtLocation, vU, vV) Then
+            Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
             Dim vD As Double = ivPtLocation.DistanceTo(vP2)
             If vDistanceBest > vD Then
               vDistanceBest = vD
-              vNormalBest = vClosestSrf.NormalAt(v, v2)
+              vNormalBest = vClosestSrf.NormalAt(vU, vV)
               vClosestPt = New Point3d(vP2)
             End If
           End If

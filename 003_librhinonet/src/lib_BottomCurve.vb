@@ -1337,14 +1337,14 @@ Public NotInheritable Class lib_BottomCurve
             ' Morphing from the curved strip to the flat one carries the projected outline onto
             ' the flat strip.
             morphdefinition.PreserveStructure = False
-            Dim thingy As GeometryBase
-            thingy = ivBottomCurve.Duplicate
-            morphdefinition.Morph(thingy)
+            Dim morphedGeometry As GeometryBase
+            morphedGeometry = ivBottomCurve.Duplicate
+            morphdefinition.Morph(morphedGeometry)
             morphdefinition.Dispose()
             Dim newCrv As Curve
             ' TryCast yields Nothing if the morph result is not a curve. The next use then throws,
             ' and the Catch returns Nothing.
-            newCrv = TryCast(thingy, Curve)
+            newCrv = TryCast(morphedGeometry, Curve)
 
             'Back to original plane
             transform1 = Transform.PlaneToPlane(writablePlane, sideViewPlane)

@@ -120,8 +120,8 @@ Public NotInheritable Class lib_Cast
     Public Shared Function BrepLoop(ByVal ivGeoObj As GeometryBase) As BrepLoop
         Try
             If ivGeoObj IsNot Nothing Then
-                Dim crv As BrepLoop = TryCast(ivGeoObj, BrepLoop)
-                If crv IsNot Nothing Then Return crv.Duplicate()
+                Dim o As BrepLoop = TryCast(ivGeoObj, BrepLoop)
+                If o IsNot Nothing Then Return o.Duplicate()
             End If
         Catch ex As Exception
 
@@ -185,8 +185,8 @@ Public NotInheritable Class lib_Cast
     Public Shared Function Detail(ByVal ivGeoObj As GeometryBase) As DetailView
         Try
             If ivGeoObj IsNot Nothing Then
-                Dim crv As DetailView = TryCast(ivGeoObj, DetailView)
-                If crv IsNot Nothing Then Return crv.Duplicate()
+                Dim o As DetailView = TryCast(ivGeoObj, DetailView)
+                If o IsNot Nothing Then Return o.Duplicate()
             End If
         Catch ex As Exception
 
@@ -209,8 +209,8 @@ Public NotInheritable Class lib_Cast
     Public Shared Function Extrusion(ByVal ivGeoObj As GeometryBase) As Extrusion
         Try
             If ivGeoObj IsNot Nothing Then
-                Dim srf As Surface = TryCast(ivGeoObj, Extrusion)
-                If srf IsNot Nothing Then Return srf.Duplicate()
+                Dim xtr As Extrusion = TryCast(ivGeoObj, Extrusion)
+                If xtr IsNot Nothing Then Return xtr.Duplicate()
             End If
         Catch ex As Exception
 

@@ -679,13 +679,13 @@ Public NotInheritable Class lib_Curve
             sorters.Sort(Function(x, y) x.SortValue.CompareTo(y.SortValue))
 
             'This list is sorted by the distance along the circle from its start.  
-            Dim returnCurve As New List(Of Global.Rhino.Geometry.Point3d)
+            Dim returnPoints As New List(Of Global.Rhino.Geometry.Point3d)
             For i As Integer = 0 To sorters.Count - 1
                 Dim value As Global.Rhino.Geometry.Point3d = CType(sorters(i).Object, Global.Rhino.Geometry.Point3d)
-                returnCurve.Add(value)
+                returnPoints.Add(value)
             Next
 
-            Return returnCurve
+            Return returnPoints
 
         Catch ex As Exception
 
@@ -739,8 +739,8 @@ Public NotInheritable Class lib_Curve
             Dim multiplier As Double = totalLength / divisorSum
 
             Dim traverseLength As Double = 0 'running distance total
-            Dim returnLengths As New List(Of Global.Rhino.Geometry.Point3d)
-            returnLengths.Add(ivCurve.PointAtStart)
+            Dim returnPoints As New List(Of Global.Rhino.Geometry.Point3d)
+            returnPoints.Add(ivCurve.PointAtStart)
 
             For i As Integer = 0 To divisors.Count - 1
 
@@ -759,10 +759,10 @@ Public NotInheritable Class lib_Curve
                 End If
 
                 If Not pt.IsValid Then Throw New Exception()
-                returnLengths.Add(pt)
+                returnPoints.Add(pt)
             Next
 
-            Return returnLengths
+            Return returnPoints
 
         Catch ex As Exception
 
@@ -868,14 +868,14 @@ Public NotInheritable Class lib_Curve
     ''' <summary>
     ''' One-sided: it measures only from samples on crvA to crvB, so a part of crvB far from crvA is
     ''' not counted. With ends included, an open curve gives 101 samples and a closed one 100. If
-    ''' division fails, sampleParams stays Nothing and the loop throws to the caller.
+    ''' division fails, samplePoints stays Nothing and the loop throws to the caller.
     ''' </summary>
     Private Shared Function CalculateMaxDeviation(crvA As Global.Rhino.Geometry.Curve, crvB As Global.Rhino.Geometry.Curve) As Double
         Dim maxDeviation As Double = 0
         Dim numSamples As Integer = 100
-        Dim sampleParams() As Global.Rhino.Geometry.Point3d = Nothing
-        crvA.DivideByCount(numSamples, True, sampleParams)
-        For Each pt As Global.Rhino.Geometry.Point3d In sampleParams
+        Dim samplePoints() As Global.Rhino.Geometry.Point3d = Nothing
+        crvA.DivideByCount(numSamples, True, samplePoints)
+        For Each pt As Global.Rhino.Geometry.Point3d In samplePoints
             Dim closeParamOnCrvB As Double = 0
             crvB.ClosestPoint(pt, closeParamOnCrvB)
             Dim closeCrvBPt As Point3d = crvB.PointAt(closeParamOnCrvB)

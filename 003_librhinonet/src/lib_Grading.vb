@@ -180,7 +180,7 @@ Public Class lib_Grading
 
          Dim loRes As New Point3d(1, 1, 1)
          Dim loBottomLength, loBall As Curve
-         Dim loTransform, loTransformBack As Transform
+         Dim loTransform, loScaleTransform As Transform
          Dim loPlane As Plane
          Dim loBBox As BoundingBox
          Dim lvScaleBottomLength, lvScaleBall As Double
@@ -237,9 +237,9 @@ Public Class lib_Grading
 
             ' X takes the bottom-length factor; Y and Z take the ball factor. Each curve's length
             ' therefore depends on both factors.
-            loTransformBack = Transform.Scale(loPlane, lvScaleBottomLength, lvScaleBall, lvScaleBall)
-            loScaledBottomLength.Transform(loTransformBack)
-            loScaledBall.Transform(loTransformBack)
+            loScaleTransform = Transform.Scale(loPlane, lvScaleBottomLength, lvScaleBall, lvScaleBall)
+            loScaledBottomLength.Transform(loScaleTransform)
+            loScaledBall.Transform(loScaleTransform)
 
             lvDeltaBottomLength = ivBottomLength - loScaledBottomLength.GetLength
             ' The bottom length is fitted first. The ball factor is adjusted only once the bottom

@@ -261,8 +261,8 @@ Public Class obj_SizeItem
 
   Friend Function ToXML(ByVal ivDecimalResolution As Integer) As String
     Try
-      Dim plane As XElement = Me.ToXElement(ivDecimalResolution)
-      Return plane?.ToString
+      Dim xele As XElement = Me.ToXElement(ivDecimalResolution)
+      Return xele?.ToString
     Catch ex As Exception
       Return Nothing
     End Try
