@@ -39,10 +39,6 @@ Public NotInheritable Class lib_BottomCurve
                 Exit Try
             End If
 
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Purple
-
             ' The transforms below work on a copy, so the caller's curve is left unchanged.
             Dim bottomCurve As Curve = ivBottomCurve.DuplicateCurve
             'check curve
@@ -180,10 +176,6 @@ Public NotInheritable Class lib_BottomCurve
 
             Dim bnd As Plane
 
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Coral
-
 
             footCrvNew = ivBottomCurve.DuplicateCurve
             If footCrvNew.IsClosed = False Then Exit Try
@@ -290,10 +282,6 @@ Public NotInheritable Class lib_BottomCurve
             If ivToleranceAngleDegrees < (Double.Epsilon) Then
                 Return Nothing
             End If
-
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Salmon
 
             Dim lnXAxis As Line
             Dim point1 As Point3d

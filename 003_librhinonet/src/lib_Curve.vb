@@ -416,7 +416,6 @@ Public NotInheritable Class lib_Curve
             ' curve point nearest its surface is the one farthest from ivPoint in space.
             Dim maxDistance As Double = crvBox.Diagonal.Length * 2
             Dim sphereLimited As New Global.Rhino.Geometry.Sphere(ivPoint, maxDistance)
-            Dim extremeSphereNurbs As Global.Rhino.Geometry.NurbsSurface = sphereLimited.ToNurbsSurface
             Dim sphereList As New List(Of Geometry.GeometryBase)
             sphereList.Add(sphereLimited.ToBrep)
 

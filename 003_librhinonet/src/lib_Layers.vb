@@ -78,7 +78,6 @@ Public NotInheritable Class lib_Layers
             If basestart.IsVisible = False Then Exit Try
 
             Do
-                Dim parentLayId = basestart.ParentLayerId
                 Dim parent = RhinoDoc.ActiveDoc.Layers.FindId(basestart.ParentLayerId)
                 ' A layer without a parent ends the walk, and every layer checked on the way was
                 ' visible.
@@ -131,7 +130,6 @@ Public NotInheritable Class lib_Layers
 
             ' Climbs to the top-level layer, turning on each hidden ancestor.
             Do
-                Dim parentLayId = basestart.ParentLayerId
                 Dim parent = RhinoDoc.ActiveDoc.Layers.FindId(basestart.ParentLayerId)
                 If parent Is Nothing Then Exit Do
 
@@ -157,7 +155,6 @@ Public NotInheritable Class lib_Layers
             If basestart.IsLocked Then Return True
 
             Do
-                Dim parentLayId = basestart.ParentLayerId
                 Dim parent = RhinoDoc.ActiveDoc.Layers.FindId(basestart.ParentLayerId)
                 If parent Is Nothing Then Return False
 
@@ -204,7 +201,6 @@ Public NotInheritable Class lib_Layers
 
             End If
 
-            Dim parentLayId = basestart.ParentLayerId
             Dim parent = RhinoDoc.ActiveDoc.Layers.FindId(basestart.ParentLayerId)
             ' The parent chain is unlocked up to the root before this layer. Children and objects
             ' are not passed, so siblings keep their locks.
