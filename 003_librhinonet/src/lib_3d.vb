@@ -51,7 +51,7 @@ Public NotInheritable Class lib_3d
           Dim vSrf As Surface = lib_Cast.Surface(iv3DObjs.Item(i))
           vOrigBreps.Add(vSrf.ToBrep())
         ElseIf iv3DObjs.Item(i).ObjectType = ObjectType.Extrusion Then
-          Dim vNurbSrf As NurbsSurface = CType(lib_Cast.Extrusion(iv3DObjs.Item(i)), Surface).ToNurbsSurface
+          Dim vNurbSrf As NurbsSurface = lib_Cast.Extrusion(iv3DObjs.Item(i)).ToNurbsSurface
           vOrigBreps.Add(vNurbSrf.ToBrep)
         ElseIf iv3DObjs.Item(i).ObjectType = ObjectType.Mesh Then
           vOrigMeshes.Add(lib_Cast.Mesh(iv3DObjs.Item(i)))
@@ -364,7 +364,7 @@ Err_Exit:
       iovPtOnObj = Point3d.Unset
       Dim vDistanceBest As Double = Double.MaxValue, vClosestPt As Point3d = Point3d.Unset
       Dim vNormalBest As Vector3d = Vector3d.Unset
-      Dim v As Double, v2 As Double
+      Dim vU As Double, vV As Double
       Dim vClosestSrf As Surface
       Dim vClosestBrep As Brep
 
@@ -384,7 +384,7 @@ Err_Exit:
           Dim vIndex As ComponentIndex
           Dim vDefNoUse As Vector3d
           ' A maximum distance of 0 means the search is not limited by distance.
-          If vClosestBrep.ClosestPoint(ivPtLocation, vCPt, vIndex, v, v2, 0.0, vDefNoUse) Then
+          If vClosestBrep.ClosestPoint(ivPtLocation, vCPt, vIndex, vU, vV, 0.0, vDefNoUse) Then
             Dim vD As Double = ivPtLocation.DistanceTo(vCPt)
             If vDistanceBest > vD Then
               ' When the nearest brep point lies on an edge or vertex there is no single face, so
@@ -394,10 +394,10 @@ Err_Exit:
               If vIndex.ComponentIndexType <> ComponentIndexType.BrepFace Then
                 Dim vVecList As New List(Of Vector3d)
                 For iSrf As Integer = 0 To vClosestBrep.Faces.Count - 1
-                  vClosestSrf = CType(vClosestBrep.Faces(iSrf), Surface).ToNurbsSurface
-                  If vClosestSrf.ClosestPoint(vCPt, v, v2) Then
-                    Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
-                    Dim vN2 As Vector3d = vClosestSrf.NormalAt(v, v2)
+                  vClosestSrf = vClosestBrep.Faces(iSrf).ToNurbsSurface
+                  If vClosestSrf.ClosestPoint(vCPt, vU, vV) Then
+                    Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
+                    Dim vN2 As Vector3d = vClosestSrf.NormalAt(vU, vV)
                     If vCPt.DistanceTo(vP2) <= ivToleranceMillimeters Then vVecList.Add(vN2)
                   End If
                 Next
@@ -420,13 +420,13 @@ Err_Exit:
               Else
                 ' The distance is recomputed against the face's NURBS surface, so the stored best
                 ' distance can differ from vD.
-                vClosestSrf = CType(vClosestBrep.Faces(vIndex.Index), Surface).ToNurbsSurface
-                If vClosestSrf.ClosestPoint(ivPtLocation, v, v2) Then
-                  Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
+                vClosestSrf = vClosestBrep.Faces(vIndex.Index).ToNurbsSurface
+                If vClosestSrf.ClosestPoint(ivPtLocation, vU, vV) Then
+                  Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
                   Dim vD2 As Double = ivPtLocation.DistanceTo(vP2)
                   If vDistanceBest > vD2 Then
                     vDistanceBest = vD2
-                    vNormalBest = vClosestSrf.NormalAt(v, v2)
+                    vNormalBest = vClosestSrf.NormalAt(vU, vV)
                     vClosestPt = New Point3d(vP2)
                   End If
                 End If
@@ -435,16 +435,16 @@ Err_Exit:
           End If
         ElseIf iv3DObjs(iMain).ObjectType = ObjectType.Surface Or iv3DObjs(iMain).ObjectType = ObjectType.Extrusion Then
           If iv3DObjs(iMain).ObjectType = ObjectType.Extrusion Then
-            vClosestSrf = CType(lib_Cast.Extrusion(iv3DObjs(iMain)), Surface).ToNurbsSurface
+            vClosestSrf = lib_Cast.Extrusion(iv3DObjs(iMain)).ToNurbsSurface
           Else
             vClosestSrf = lib_Cast.Surface(iv3DObjs(iMain))
           End If
-          If vClosestSrf.ClosestPoint(ivPtLocation, v, v2) Then
-            Dim vP2 As Point3d = vClosestSrf.PointAt(v, v2)
+          If vClosestSrf.ClosestPoint(ivPtLocation, vU, vV) Then
+            Dim vP2 As Point3d = vClosestSrf.PointAt(vU, vV)
             Dim vD As Double = ivPtLocation.DistanceTo(vP2)
             If vDistanceBest > vD Then
               vDistanceBest = vD
-              vNormalBest = vClosestSrf.NormalAt(v, v2)
+              vNormalBest = vClosestSrf.NormalAt(vU, vV)
               vClosestPt = New Point3d(vP2)
             End If
           End If

@@ -39,10 +39,6 @@ Public NotInheritable Class lib_BottomCurve
                 Exit Try
             End If
 
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Purple
-
             ' The transforms below work on a copy, so the caller's curve is left unchanged.
             Dim bottomCurve As Curve = ivBottomCurve.DuplicateCurve
             'check curve
@@ -110,19 +106,19 @@ Public NotInheritable Class lib_BottomCurve
                 'so intersection line and curve intersect on 2 points
                 If footWidthPts.Count <> 2 Then Exit Try
                 'this is the heel line all the way through the foot
-                fromPoint = (CType(footWidthPts(0), Point3d) + CType(footWidthPts(1), Point3d)) / 2
+                fromPoint = (footWidthPts(0) + footWidthPts(1)) / 2
 
                 '2/4
                 footWidthLine = New Line(New Point3d(curveBox.Min.X + optlength / 4, curveBox.Min.Y - curveBox.Diagonal.Length, 0), New Point3d(curveBox.Min.X + optlength / 4, curveBox.Max.Y + curveBox.Diagonal.Length, 0))
                 footWidthPts = GetIntersectPoints(Intersection.CurveCurve(footWidthLine.ToNurbsCurve(), bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
                 If footWidthPts.Count <> 2 Then Exit Try
                 'this is the wide point of approx 1/4 line all the way through the foot
-                toPoint = (CType(footWidthPts(0), Point3d) + CType(footWidthPts(1), Point3d)) / 2
+                toPoint = (footWidthPts(0) + footWidthPts(1)) / 2
                 iovAxisLine = New Line(fromPoint, toPoint)
                 ' VectorAngle with a plane gives the counterclockwise angle from +X to the line in
                 ' world XY, from 0 to 2π. Turning by its negative lays the line on +X.
                 optangle = Vector3d.VectorAngle(Vector3d.XAxis, (New Line(fromPoint, toPoint)).Direction, Global.Rhino.Geometry.Plane.WorldXY)
-                transformObject = Transform.Rotation(-optangle, New Vector3d(0, 0, 1), Point3d.Origin)
+                transformObject = Transform.Rotation(-optangle, Vector3d.ZAxis, Point3d.Origin)
                 bottomCurve.Transform(transformObject)
                 iovAxisLine.Transform(transformObject)
                 worldPlane.Transform(transformObject)
@@ -137,7 +133,7 @@ Public NotInheritable Class lib_BottomCurve
             'so intersection line and curve intersect on 2 points
             If footWidthPts.Count <> 2 Then Exit Try
 
-            iovAxisLine = New Line(CType(footWidthPts(0), Point3d), CType(footWidthPts(1), Point3d))
+            iovAxisLine = New Line(footWidthPts(0), footWidthPts(1))
             transformObject = Transform.PlaneToPlane(worldPlane, Plane.WorldXY)
             iovAxisLine.Transform(transformObject)
 
@@ -180,10 +176,6 @@ Public NotInheritable Class lib_BottomCurve
 
             Dim bnd As Plane
 
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Coral
-
 
             footCrvNew = ivBottomCurve.DuplicateCurve
             If footCrvNew.IsClosed = False Then Exit Try
@@ -213,7 +205,7 @@ Public NotInheritable Class lib_BottomCurve
             ' divides 360.
             For iLoopAng As Double = ivToleranceAngleDegrees To 360 Step ivToleranceAngleDegrees
                 'rotate it
-                tr = Transform.Rotation(RhinoMath.ToRadians(ivToleranceAngleDegrees), New Vector3d(0, 0, 1), Point3d.Origin)
+                tr = Transform.Rotation(RhinoMath.ToRadians(ivToleranceAngleDegrees), Vector3d.ZAxis, Point3d.Origin)
                 footCrvNew.Transform(tr)
 
                 bbox = footCrvNew.GetBoundingBox(True)
@@ -227,7 +219,7 @@ Public NotInheritable Class lib_BottomCurve
 
             ' optangle is the cumulative turn at which the X extent was largest. Applying it to
             ' the curve after its full turn brings the curve to that widest orientation.
-            tr = Transform.Rotation(RhinoMath.ToRadians(optangle), New Vector3d(0, 0, 1), Point3d.Origin)
+            tr = Transform.Rotation(RhinoMath.ToRadians(optangle), Vector3d.ZAxis, Point3d.Origin)
             footCrvNew.Transform(tr)
             worldPlane.Transform(tr)
 
@@ -241,7 +233,7 @@ Public NotInheritable Class lib_BottomCurve
             End If
             ' Afterwards the wider end is at +X, as GetXQuadrants expects.
             If footDirection = eFootDirection.XReversed Then
-                tr = Transform.Rotation(RhinoMath.ToRadians(180), New Vector3d(0, 0, 1), Point3d.Origin)
+                tr = Transform.Rotation(RhinoMath.ToRadians(180), Vector3d.ZAxis, Point3d.Origin)
                 footCrvNew.Transform(tr)
                 worldPlane.Transform(tr)
             End If
@@ -291,10 +283,6 @@ Public NotInheritable Class lib_BottomCurve
                 Return Nothing
             End If
 
-            Dim axisAttributes As ObjectAttributes = New ObjectAttributes()
-            axisAttributes.ColorSource = ObjectColorSource.ColorFromObject
-            axisAttributes.ObjectColor = Drawing.Color.Salmon
-
             Dim lnXAxis As Line
             Dim point1 As Point3d
             Dim point2 As Point3d
@@ -343,7 +331,7 @@ Public NotInheritable Class lib_BottomCurve
             End If
 
             'the crossingpoint can now be used as the rotating point
-            crossingpoint = CType(footCrvInt(0), Point3d)
+            crossingpoint = footCrvInt(0)
 
 
             'construct a line between the optical and the heel axis
@@ -355,7 +343,7 @@ Public NotInheritable Class lib_BottomCurve
 
             Dim transformObject As Transform
             'transform to x=0
-            transformObject = Transform.Rotation(linebetweenaxis.Direction, New Vector3d(1, 0, 0), Point3d.Origin)
+            transformObject = Transform.Rotation(linebetweenaxis.Direction, Vector3d.XAxis, Point3d.Origin)
             ' The curve, both axes, the crossing point and worldPlane are turned together so that
             ' this direction lies along +X.
             bottomCurve.Transform(transformObject)
@@ -374,11 +362,11 @@ Public NotInheritable Class lib_BottomCurve
             footCrvInt = GetIntersectPoints(Intersection.CurveCurve(lnXAxis.ToNurbsCurve, bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
             If IsNothing(footCrvInt) = True Then Return Nothing
             If footCrvInt.Count = 1 Then
-                point1 = CType(footCrvInt(0), Point3d)
+                point1 = footCrvInt(0)
             ElseIf footCrvInt.Count = 2 Then
                 'if the contour of the foot is shaped as a normal distribution then 
                 'this takes the rough middle between the two extremities
-                point1 = (CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2
+                point1 = (footCrvInt(0) + footCrvInt(1)) / 2
             Else
                 Return Nothing
             End If
@@ -389,11 +377,11 @@ Public NotInheritable Class lib_BottomCurve
             footCrvInt = GetIntersectPoints(Intersection.CurveCurve(lnXAxis.ToNurbsCurve, bottomCurve, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
             If IsNothing(footCrvInt) = True Then Return Nothing
             If footCrvInt.Count = 1 Then
-                point2 = CType(footCrvInt(0), Point3d)
+                point2 = footCrvInt(0)
             ElseIf footCrvInt.Count = 2 Then
                 'if the contour of the foot is shaped as a normal distribution then 
                 'this takes the rough middle between the two extremities
-                point2 = (CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2
+                point2 = (footCrvInt(0) + footCrvInt(1)) / 2
             Else
                 Return Nothing
             End If
@@ -417,7 +405,7 @@ Public NotInheritable Class lib_BottomCurve
             If footCrvInt.Count <> 2 Then Return Nothing
 
             ' Clipped to its two outline crossings, then mapped back to the outline's plane.
-            iovAxisLine = New Line(CType(footCrvInt(0), Point3d), CType(footCrvInt(1), Point3d))
+            iovAxisLine = New Line(footCrvInt(0), footCrvInt(1))
             'transform back to the original plane
             planeTransform = Transform.PlaneToPlane(worldPlane, Global.Rhino.Geometry.Plane.WorldXY)
             iovAxisLine.Transform(planeTransform)
@@ -474,9 +462,9 @@ Public NotInheritable Class lib_BottomCurve
             forefootLine = New Line(point1, point2)
             extrusionDirection = New Vector3d(0, 0, ((curveBox.Max.Z) - (curveBox.Min.Z)))
 
-            heelHeightExtrusion = Surface.CreateExtrusion(forefootLine.ToNurbsCurve(), extrusionDirection)
+            forefootHeightExtrusion = Surface.CreateExtrusion(forefootLine.ToNurbsCurve(), extrusionDirection)
 
-            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, heelHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
+            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, forefootHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
 
             ' Each cut must meet the curve exactly twice.
             If footCrvInt.Count <> 2 Then Return Plane.Unset
@@ -489,9 +477,9 @@ Public NotInheritable Class lib_BottomCurve
             'get the intersection that forms the heel tilt line
             Dim heelLine As Line = New Line(heelpoint1, heelpoint2)
 
-            forefootHeightExtrusion = Surface.CreateExtrusion(heelLine.ToNurbsCurve(), extrusionDirection)
+            heelHeightExtrusion = Surface.CreateExtrusion(heelLine.ToNurbsCurve(), extrusionDirection)
 
-            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, forefootHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
+            footCrvInt = GetIntersectPoints(Intersection.CurveSurface(footCrv, heelHeightExtrusion, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
 
             If footCrvInt.Count <> 2 Then Return Plane.Unset
             ' Crossings by rising Y, whatever way the curve runs, so the normal points up (+Z).
@@ -874,7 +862,7 @@ Public NotInheritable Class lib_BottomCurve
                 ' Each end cut must cross the outline exactly twice.
                 If IsNothing(footCrvInt) = True OrElse footCrvInt.Count <> 2 Then Return Nothing
                 '
-                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, CType((CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2, Point3d), eAxisDirection.X, True, Plane.WorldXY, 0.01)
+                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, (footCrvInt(0) + footCrvInt(1)) / 2, eAxisDirection.X, True, Plane.WorldXY, 0.01)
                 If slicedFootCrvInt.Count <> 1 Then Return Nothing
                 ' The points sit one tolerance below the lowest Z, so the vertical extrusion from
                 ' them spans the whole curve height.
@@ -884,7 +872,7 @@ Public NotInheritable Class lib_BottomCurve
                 footCrvInt = GetIntersectPoints(Intersection.CurveCurve(cutLine.ToNurbsCurve(), slicedFootCrv, ivToleranceMillimeters, ivToleranceMillimeters), ivToleranceMillimeters)
                 If footCrvInt.Count <> 2 Then Return Nothing
                 '
-                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, CType((CType(footCrvInt(0), Point3d) + CType(footCrvInt(1), Point3d)) / 2, Point3d), eAxisDirection.X, True, Plane.WorldXY, 0.01)
+                slicedFootCrvInt = lib_Curve.ExtendToIntersect(slicedFootCrv, (footCrvInt(0) + footCrvInt(1)) / 2, eAxisDirection.X, True, Plane.WorldXY, 0.01)
                 If slicedFootCrvInt.Count <> 1 Then Return Nothing
                 point2 = New Point3d(slicedFootCrvInt(0).X, slicedFootCrvInt(0).Y, curveBox.Min.Z - ivToleranceMillimeters)
 
@@ -925,8 +913,8 @@ Public NotInheritable Class lib_BottomCurve
                 Quadrants.Add(footCrvInt(1))
                 Quadrants.Add(footCrvInt(0))
             Else
-                Quadrants.Add(CType(footCrvInt(0), Point3d))
-                Quadrants.Add(CType(footCrvInt(1), Point3d))
+                Quadrants.Add(footCrvInt(0))
+                Quadrants.Add(footCrvInt(1))
             End If
 
             ' Each branch applies the inverse of the turn made above, so the points come back in
@@ -1313,7 +1301,7 @@ Public NotInheritable Class lib_BottomCurve
             extrusion = extrusion.Rebuild(3, 3, 5, ivRebuildVPoints)
             'project the curve to the bottomsurface
             'for this we have to place the extrusion always at the correct position
-            splitSideviewCrvs = Curve.ProjectToBrep(ivBottomCurve, extrusion.ToBrep(), New Vector3d(0, 0, 1), ivToleranceMillimeters)
+            splitSideviewCrvs = Curve.ProjectToBrep(ivBottomCurve, extrusion.ToBrep(), Vector3d.ZAxis, ivToleranceMillimeters)
             ' The projection along Z must give exactly one curve, which replaces the bottom
             ' outline from here on.
             If (IsNothing(splitSideviewCrvs) = True) OrElse (splitSideviewCrvs.Length <> 1) Then Return Nothing
@@ -1337,14 +1325,14 @@ Public NotInheritable Class lib_BottomCurve
             ' Morphing from the curved strip to the flat one carries the projected outline onto
             ' the flat strip.
             morphdefinition.PreserveStructure = False
-            Dim thingy As GeometryBase
-            thingy = ivBottomCurve.Duplicate
-            morphdefinition.Morph(thingy)
+            Dim morphedGeometry As GeometryBase
+            morphedGeometry = ivBottomCurve.Duplicate
+            morphdefinition.Morph(morphedGeometry)
             morphdefinition.Dispose()
             Dim newCrv As Curve
             ' TryCast yields Nothing if the morph result is not a curve. The next use then throws,
             ' and the Catch returns Nothing.
-            newCrv = TryCast(thingy, Curve)
+            newCrv = TryCast(morphedGeometry, Curve)
 
             'Back to original plane
             transform1 = Transform.PlaneToPlane(writablePlane, sideViewPlane)

@@ -397,8 +397,8 @@ Public NotInheritable Class lib_Curve
                 Dim fullDistance As New Circle(crvPlane, ivPoint, bB.Diagonal.Length)
                 Dim circlePoint As Global.Rhino.Geometry.Point3d, extremePoint As Global.Rhino.Geometry.Point3d
                 ' The first out value lies on ivCurve, the second on the circle.
-                If ivCurve.ClosestPoints(fullDistance.ToNurbsCurve, circlePoint, extremePoint) Then
-                    Return circlePoint
+                If ivCurve.ClosestPoints(fullDistance.ToNurbsCurve, extremePoint, circlePoint) Then
+                    Return extremePoint
                 Else
                     Throw New Exception()
                 End If
@@ -416,7 +416,6 @@ Public NotInheritable Class lib_Curve
             ' curve point nearest its surface is the one farthest from ivPoint in space.
             Dim maxDistance As Double = crvBox.Diagonal.Length * 2
             Dim sphereLimited As New Global.Rhino.Geometry.Sphere(ivPoint, maxDistance)
-            Dim extremeSphereNurbs As Global.Rhino.Geometry.NurbsSurface = sphereLimited.ToNurbsSurface
             Dim sphereList As New List(Of Geometry.GeometryBase)
             sphereList.Add(sphereLimited.ToBrep)
 
@@ -533,7 +532,7 @@ Public NotInheritable Class lib_Curve
             Dim nurbsCircle As Global.Rhino.Geometry.NurbsCurve = ivCircle.ToNurbsCurve
 
             ' This is the parameter of the circle's own start point.
-            If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(CType(nurbsCircle, Global.Rhino.Geometry.Curve).PointAtStart, startCrvTParam) Then Throw New Exception()
+            If Not nurbsCircle.ClosestPoint(nurbsCircle.PointAtStart, startCrvTParam) Then Throw New Exception()
 
             Dim sorters As New List(Of ObjectSorter)
             For i As Integer = 0 To ivCrvsToSort.Count - 1
@@ -548,7 +547,7 @@ Public NotInheritable Class lib_Curve
                 End If
 
                 'Get the parameters on the input circle closest to the ivCrvsToSort start and end
-                If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(ivCrvsToSort(i).PointAtStart, circleCrvTParam) Then Throw New Exception()
+                If Not nurbsCircle.ClosestPoint(ivCrvsToSort(i).PointAtStart, circleCrvTParam) Then Throw New Exception()
 
                 'Get the distance from the circle's start parameter to the ivCrvsToSort start parameter
                 Dim dx As Global.Rhino.Geometry.Interval
@@ -560,10 +559,10 @@ Public NotInheritable Class lib_Curve
                 ' round scores 2.5 from the domain start or -7.5 from the domain end.
                 If startCrvTParam > circleCrvTParam Then
                     dx = New Global.Rhino.Geometry.Interval(circleCrvTParam, startCrvTParam)
-                    distance = -CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = -nurbsCircle.GetLength(dx)
                 Else
                     dx = New Global.Rhino.Geometry.Interval(startCrvTParam, circleCrvTParam)
-                    distance = CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = nurbsCircle.GetLength(dx)
                 End If
 
                 'Store the distance value with the object
@@ -641,7 +640,7 @@ Public NotInheritable Class lib_Curve
 
             'We don't need the direction of the circle for anything.  
             'The ObjectSorter.SortValue will give the direction to get the distanceparam.
-            Dim closeCheck As Boolean = CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(CType(nurbsCircle, Global.Rhino.Geometry.Curve).PointAtStart, startCrvTParam)
+            Dim closeCheck As Boolean = nurbsCircle.ClosestPoint(nurbsCircle.PointAtStart, startCrvTParam)
             If Not closeCheck Then
                 Return Nothing
             End If
@@ -651,7 +650,7 @@ Public NotInheritable Class lib_Curve
             ' angle but different radii tie.
             For i As Integer = 0 To ivPtsToSort.Count - 1
                 'Get the parameter on the input circle closest to the point
-                If Not CType(nurbsCircle, Global.Rhino.Geometry.Curve).ClosestPoint(ivPtsToSort(i), circleCrvTParam) Then Throw New Exception()
+                If Not nurbsCircle.ClosestPoint(ivPtsToSort(i), circleCrvTParam) Then Throw New Exception()
 
                 'Get the distance from the circle's start parameter to the point's parameter
                 Dim dx As Global.Rhino.Geometry.Interval
@@ -661,10 +660,10 @@ Public NotInheritable Class lib_Curve
                 ' circle's direction.
                 If startCrvTParam > circleCrvTParam Then
                     dx = New Global.Rhino.Geometry.Interval(circleCrvTParam, startCrvTParam)
-                    distance = -CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = -nurbsCircle.GetLength(dx)
                 Else
                     dx = New Global.Rhino.Geometry.Interval(startCrvTParam, circleCrvTParam)
-                    distance = CType(nurbsCircle, Global.Rhino.Geometry.Curve).GetLength(dx)
+                    distance = nurbsCircle.GetLength(dx)
                 End If
 
                 'Store the distance value with the object
@@ -679,13 +678,13 @@ Public NotInheritable Class lib_Curve
             sorters.Sort(Function(x, y) x.SortValue.CompareTo(y.SortValue))
 
             'This list is sorted by the distance along the circle from its start.  
-            Dim returnCurve As New List(Of Global.Rhino.Geometry.Point3d)
+            Dim returnPoints As New List(Of Global.Rhino.Geometry.Point3d)
             For i As Integer = 0 To sorters.Count - 1
                 Dim value As Global.Rhino.Geometry.Point3d = CType(sorters(i).Object, Global.Rhino.Geometry.Point3d)
-                returnCurve.Add(value)
+                returnPoints.Add(value)
             Next
 
-            Return returnCurve
+            Return returnPoints
 
         Catch ex As Exception
 
@@ -739,8 +738,8 @@ Public NotInheritable Class lib_Curve
             Dim multiplier As Double = totalLength / divisorSum
 
             Dim traverseLength As Double = 0 'running distance total
-            Dim returnLengths As New List(Of Global.Rhino.Geometry.Point3d)
-            returnLengths.Add(ivCurve.PointAtStart)
+            Dim returnPoints As New List(Of Global.Rhino.Geometry.Point3d)
+            returnPoints.Add(ivCurve.PointAtStart)
 
             For i As Integer = 0 To divisors.Count - 1
 
@@ -759,10 +758,10 @@ Public NotInheritable Class lib_Curve
                 End If
 
                 If Not pt.IsValid Then Throw New Exception()
-                returnLengths.Add(pt)
+                returnPoints.Add(pt)
             Next
 
-            Return returnLengths
+            Return returnPoints
 
         Catch ex As Exception
 
@@ -868,14 +867,14 @@ Public NotInheritable Class lib_Curve
     ''' <summary>
     ''' One-sided: it measures only from samples on crvA to crvB, so a part of crvB far from crvA is
     ''' not counted. With ends included, an open curve gives 101 samples and a closed one 100. If
-    ''' division fails, sampleParams stays Nothing and the loop throws to the caller.
+    ''' division fails, samplePoints stays Nothing and the loop throws to the caller.
     ''' </summary>
     Private Shared Function CalculateMaxDeviation(crvA As Global.Rhino.Geometry.Curve, crvB As Global.Rhino.Geometry.Curve) As Double
         Dim maxDeviation As Double = 0
         Dim numSamples As Integer = 100
-        Dim sampleParams() As Global.Rhino.Geometry.Point3d = Nothing
-        crvA.DivideByCount(numSamples, True, sampleParams)
-        For Each pt As Global.Rhino.Geometry.Point3d In sampleParams
+        Dim samplePoints() As Global.Rhino.Geometry.Point3d = Nothing
+        crvA.DivideByCount(numSamples, True, samplePoints)
+        For Each pt As Global.Rhino.Geometry.Point3d In samplePoints
             Dim closeParamOnCrvB As Double = 0
             crvB.ClosestPoint(pt, closeParamOnCrvB)
             Dim closeCrvBPt As Point3d = crvB.PointAt(closeParamOnCrvB)
