@@ -7,7 +7,7 @@ Imports Rhino
 ''' come from the dictionary.
 ''' </summary>
 Public NotInheritable Class sel_Directions
-#Region "0 Declarations - Glocal properties"
+#Region "0 Declarations - Global properties"
 #Region "Class level - Private variables"
   ''' <summary>
   ''' Shared so the selection filter, which has no tolerance argument, can read it. The last call to
